@@ -145,7 +145,7 @@ Partial Public Class QueryBase
 
         Dim PageData As String = ""
         If mRecordsTotal > 0 AndAlso p_SupressPaging = False Then
-            Dim dvTmp As DataView = m_ActiveConnection.ExtractDataView(Me(sDNIds, True, ""))
+            Dim dvTmp As DataView = m_ActiveConnection.ExtractDataView(MainQuery(sDNIds, True, ""))
             For i = StartNo To EndNo
                 If PageData.Length > 0 Then PageData &= ","
                 PageData &= dvTmp.Item(i).Item(0)
@@ -158,7 +158,7 @@ Partial Public Class QueryBase
 
         With m_ActiveConnection
             Dim sSql As String = ""
-            sSql = Me(PageData, False, "")
+            sSql = MainQuery(PageData, False, "")
             Dim OriginalDS As System.Data.DataSet = .ExecuteDataset(sSql)
             ds2 = OriginalDS.Copy()
             If p_SupressPaging Then mRecordsTotal = OriginalDS.Tables.Item(0).Rows.Count

@@ -21,19 +21,19 @@ Partial Public Class QueryBase
             strSQL = "SELECT IC.IC_NId,IC.IC_Parent_NID,IC.IC_Name,IC.IC_GId FROM " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC, " & m_userSelection.DataPrefix & "Indicator_Classifications_IUS ICIUS WHERE IC.IC_NID=ICIUS.IC_NId AND ICIUS.IUSNID=" & p_NID & " And IC.IC_Type = "
 
             Select Case p_ClassificationType
-                Case eClassificationType.classificationforTHEMES
+                Case ClassificationType.CF
                     strSQL += "'CF'"
-                Case eClassificationType.classificationTYPE
+                Case ClassificationType.Convention
                     strSQL += "'CN'"
-                Case eClassificationType.classificationGEOGRAPHY
+                Case ClassificationType.Goal
                     strSQL += "'GL'"
-                Case eClassificationType.classificationIUS
+                Case ClassificationType.Institution
                     strSQL += "'IT'"
-                Case eClassificationType.classificationSC
+                Case ClassificationType.Sector
                     strSQL += "'SC'"
-                Case eClassificationType.classificationSRC
+                Case ClassificationType.Source
                     strSQL += "'SR'"
-                Case eClassificationType.classificationSUBG
+                Case ClassificationType.Theme
                     strSQL += "'TH'"
             End Select
             strSQL += " ORDER BY IC.IC_Parent_NId ASC"
@@ -195,8 +195,8 @@ Partial Public Class QueryBase
 
         '/// MRD Execption case Handeling;
         If m_userSelection.FilterType = CurrentFilterType.MRD Then
-            Dim l_dv As DataView = m_ActiveConnection.ExecuteDataset(GetMRDSQL_New("", False, "")).Tables(0).DefaultView
-            mrdQuery = get_MRDQuery_New(l_dv)
+            Dim l_dv As DataView = m_ActiveConnection.ExecuteDataset(MainQuery("", False, "")).Tables(0).DefaultView
+            mrdQuery = Me.MRDQuery_New(l_dv)
             l_dv.Dispose()
         End If
         If mrdQuery.Length > 0 Then

@@ -57,7 +57,7 @@ Partial Public Class QueryBase
         Try
 
             'Create DB if not exist else open
-            l_NewDB = New DataBase(DBServerType.DBServerMsAccess, p_NewSettings.DbName, p_NewSettings.Password, "", "") '-- MDB
+            l_NewDB = New DataBase(DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "") '-- MDB
 
             ' Every table name in the file starts with the default database's prefix plus an
             ' underscore; with prefix "UT" the data table is "UT_Data".

@@ -48,7 +48,7 @@ Partial Public Class QueryBase
     'New Indicator/Unit is Added if not exists in the .NET DB
     Public Function ExportDB_IUS(ByVal p_IndicatorName As String, ByVal p_IndicatorGID As String, ByVal p_UnitName As String, ByVal p_UNITGId As String, ByVal p_SubgroupName As String, ByVal p_SubgroupGID As String, ByVal p_NewSettings As UserSelections) As Integer
 
-        Using localDB As New DataBase(DBServerType.DI_DBServer_MsAccess, p_NewSettings.DbName, p_NewSettings.Password, "", "")
+        Using localDB As New DataBase(DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "")
 
             Dim IndicatorID As Object = localDB.ExecuteScalar("SELECT Indicator_NId FROM " + p_NewSettings.DataPrefix + "Indicator" + p_NewSettings.DefaultLanguage + " WHERE Indicator_GId='" + Replace(p_IndicatorGID, "'", "''") + "'")
 
@@ -96,7 +96,7 @@ Partial Public Class QueryBase
     Public Sub ExportDB_MapClassifiction(ByVal p_ClassNId As Integer, ByVal p_IUSNId As Integer, ByVal p_NewSettings As UserSelections)
         Dim localParentId As Object
 
-        Using localDB As New DataBase(DBServerType.DI_DBServer_MsAccess, p_NewSettings.DbName, p_NewSettings.Password, "", "")
+        Using localDB As New DataBase(DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "")
 
             Dim ICIUSNID As Object = localDB.ExecuteScalar("SELECT IC_IUSNId FROM " + p_NewSettings.DataPrefix + "Indicator_Classifications_IUS WHERE IC_NId=" & p_ClassNId & " AND IUSNId=" & p_IUSNId)
             'get the classification mapping id
@@ -132,7 +132,7 @@ Partial Public Class QueryBase
     'Function to Export New Records(Created Because of Type conversion) to .NET DB
     Public Sub ExportDB_NewRecords(ByVal p_IUSNid As Integer, ByVal p_Data As DataTable, ByVal p_NewSettings As UserSelections, ByVal p_Decimals As Integer)
 
-        Using localDB As New DataBase(DBServerType.DI_DBServer_MsAccess, p_NewSettings.DbName, p_NewSettings.Password, "", "")
+        Using localDB As New DataBase(DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "")
 
             For Each row As DataRow In p_Data.Rows
                 localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," + row("timenid").ToString() + "," + row("AreaNID").ToString() + ",'" + FormatNumber(Val(row("AreaNID")), p_Decimals).ToString() + "'," + row("footnote").ToString() + "," + row("SourceNid").ToString() + ")")

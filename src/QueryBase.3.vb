@@ -386,7 +386,7 @@ Partial Public Class QueryBase
             Case CurrentFilterType.MRD
                 dvActual = Data_GetMostRecent(True)
             Case CurrentFilterType.Normal
-                dvActual = m_ActiveConnection.ExtractDataView(Data_GetDataView("", True, ""))
+                dvActual = m_ActiveConnection.ExtractDataView(MainQuery("", True, ""))
         End Select
         Dim rowView As DataRowView
         Dim strData_nIDs As String = ""
@@ -432,7 +432,7 @@ Partial Public Class QueryBase
 
             dsActual = New DataSet
 
-            dvHack = m_ActiveConnection.ExtractDataView(Data_GetDataView("", True, ""))
+            dvHack = m_ActiveConnection.ExtractDataView(MainQuery("", True, ""))
             Dim strData_NId As String
             strData_NId = ""
             dv = dvHack
@@ -446,20 +446,6 @@ Partial Public Class QueryBase
     End Function
 
 #End Region
-
-    ''' <summary>
-    ''' Each comma-separated item is parsed as an Int32 with the invariant culture and written
-    ''' back, so only digits and an optional sign reach the SQL. For example, " 5, -3 ,12"
-    ''' becomes "5,-3,12". An empty string, an empty item such as "4,,7", or a value outside
-    ''' Int32 throws, so callers must not pass an empty list.
-    ''' </summary>
-    Private Shared Function ToNIdList(ByVal p_List As String) As String
-        Dim parts() As String = p_List.Split(","c)
-        For i As Integer = 0 To parts.Length - 1
-            parts(i) = Integer.Parse(parts(i).Trim(), Globalization.NumberStyles.AllowLeadingSign, Globalization.CultureInfo.InvariantCulture).ToString(Globalization.CultureInfo.InvariantCulture)
-        Next
-        Return String.Join(",", parts)
-    End Function
 
     ''' <summary>
     ''' One pair of surrounding single quotes is stripped and its doubled quotes are undone,

@@ -17,7 +17,7 @@ Partial Public Class QueryBase
         Dim l_fromRec As Integer
         Dim l_toRec As Integer
         If (Not p_SupressPaging) Then
-            l_dataview = m_ActiveConnection.ExtractDataView(Me.FilteredReportingDataQuery("", True, ""))
+            l_dataview = m_ActiveConnection.ExtractDataView(Me.MainQuery("", True, ""))
             l_recs = l_dataview.Count
             If l_recs = 0 Then
                 m_Records = 0
@@ -66,7 +66,7 @@ Partial Public Class QueryBase
         Dim l_detaildataview As DataView
 
         With m_ActiveConnection
-            Dim l_detaildataset As DataSet = .ExecuteDataset(Me.FilteredReportingDataQuery(l_Filter, False, ""))
+            Dim l_detaildataset As DataSet = .ExecuteDataset(Me.MainQuery(l_Filter, False, ""))
 
             p_dataset = l_detaildataset.Copy()
 

@@ -272,7 +272,7 @@ Partial Public Class QueryBase
         Dim sSortTemp As String
 
         With Me.m_ActiveConnection
-            Dim dsTemp As DataSet = .ExecuteDataset(Me.Data_Commands("", False, ""))
+            Dim dsTemp As DataSet = .ExecuteDataset(Me.MainQuery("", False, ""))
             ' We need to read data from database multiple times hence including SS_Data table again
             dsData = dsTemp.Copy
             dsData.Tables(0).TableName = "Parent"
@@ -444,7 +444,7 @@ Partial Public Class QueryBase
 
         dvMRD = dsData.Tables(0).DefaultView()
         ' Find out MRD filter for current DataView
-        strFilter = get_MRDQuery_New(dvMRD)
+        strFilter = Me.MRDQuery_New(dvMRD)
 
         If strFilter <> "" Then dvMRD.RowFilter = "Data_NId IN (" & strFilter & ")"
 

@@ -26,8 +26,8 @@ Partial Public Class QueryBase
 
         If m_userSelection.FilterType = CurrentFilterType.MRD Then
             Dim l_sNIds As String = ""
-            l_dvExportDataN_Ids = m_ActiveConnection.ExecuteDataset(Me.Data_MRD_SelectDistinct()).Tables(0).DefaultView
-            l_sNIds = QueryBase.MRDQuery_New(l_dvExportDataN_Ids)
+            l_dvExportDataN_Ids = m_ActiveConnection.ExecuteDataset(Me.MainQuery()).Tables(0).DefaultView
+            l_sNIds = Me.MRDQuery_New(l_dvExportDataN_Ids)
             l_dvExportDataN_Ids.Dispose()
 
             l_sSelect = "SELECT DISTINCT D.Data_NId, D.IUSNID, D.TimePeriod_NId, D.Area_NId, D.Data_Value, " & _

@@ -65,14 +65,6 @@ Partial Public Class QueryBase
         Return m_ActiveConnection.ExecuteDataset(strSQL).Tables(0).DefaultView
     End Function
 
-    Private Shared Function ToNIdList(ByVal p_NIds As String) As String
-        Dim parts As String() = p_NIds.Split(","c)
-        For i As Integer = 0 To parts.Length - 1
-            parts(i) = Long.Parse(parts(i), NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture)
-        Next
-        Return String.Join(",", parts)
-    End Function
-
     Public Function Map_GetData(ByVal p_IndicatorNId As String, Optional ByVal p_Unit_Nid As String = "", Optional ByVal p_SubgroupNID As String = "", Optional ByVal p_TimePeriod As Integer = 0, Optional ByVal p_Area_Level As Integer = -1) As DataView
         Dim dvData As DataView
         m_NumericDataOnly = True

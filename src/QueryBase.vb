@@ -327,19 +327,19 @@ Partial Public Class QueryBase
         If sIndNameLike.Length = 0 Then
             SQLString &= " AND IUS.IUSNID=CIUS.IUSNid AND CIUS.IC_Nid=IC.IC_nid AND IC.IC_Type='"
             Select Case p_Classification
-                Case Global.Galtario.Data_Access.Classifications.SubgroupClassification
+                Case ClassificationType.Sector
                     SQLString &= "SC"
-                Case Global.Galtario.Data_Access.Classifications.CfClassification
+                Case ClassificationType.CF
                     SQLString &= "CF"
-                Case Global.Galtario.Data_Access.Classifications.Classification
+                Case ClassificationType.Convention
                     SQLString &= "CN"
-                Case Global.Galtario.Data_Access.Classifications.GlobalClassification
+                Case ClassificationType.Goal
                     SQLString &= "GL"
-                Case Global.Galtario.Data_Access.Classifications.IUSClassification
+                Case ClassificationType.Institution
                     SQLString &= "IT"
-                Case Global.Galtario.Data_Access.Classifications.SourceClassification
+                Case ClassificationType.Source
                     SQLString &= "SR"
-                Case Global.Galtario.Data_Access.Classifications.ThemeClassification
+                Case ClassificationType.Theme
                     SQLString &= "TH"
 
             End Select
@@ -399,23 +399,23 @@ Partial Public Class QueryBase
         End If
         SQLString &= " AND IC.IC_TYPE='"
         Select Case p_Classification
-            Case Global.Galtario.Data_Access.Classifications.SubgroupClassification
+            Case ClassificationType.Sector
                 SQLString &= "SC"
 
-            Case Global.Galtario.Data_Access.Classifications.CfClassification
+            Case ClassificationType.CF
                 SQLString &= "CF"
-            Case Global.Galtario.Data_Access.Classifications.Classification
+            Case ClassificationType.Convention
                 SQLString &= "CN"
 
-            Case Global.Galtario.Data_Access.Classifications.GlobalClassification
+            Case ClassificationType.Goal
                 SQLString &= "GL"
-            Case Global.Galtario.Data_Access.Classifications.IUSClassification
+            Case ClassificationType.Institution
                 SQLString &= "IT"
 
-            Case Global.Galtario.Data_Access.Classifications.SourceClassification
+            Case ClassificationType.Source
                 SQLString &= "SR"
 
-            Case Global.Galtario.Data_Access.Classifications.ThemeClassification
+            Case ClassificationType.Theme
                 SQLString &= "TH"
 
         End Select

@@ -26,7 +26,7 @@ Partial Public Class QueryBase_Web
 
         ' Extracting Data
         Try
-            lobjDB = New DataBase(DBServerType.DIMicrosoftAccess, p_NewSettings.DbName, p_NewSettings.Password, "", "")
+            lobjDB = New DataBase(DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "")
 
             Dim fstrBiblioDBPrefix As String = lobjDB.ExecuteScalar("SELECT AvlDB_Prefix FROM DB_Available_Databases WHERE AvlDB_Default=true").ToString() & "_"
             'Copying Language Data

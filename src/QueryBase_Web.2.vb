@@ -507,14 +507,6 @@ Partial Public Class QueryBase_Web
         Return CType(m_ActiveConnection.ExecuteScalar(sSQL), Integer)
     End Function
 
-    Private Shared Function ToNIdList(ByVal p_IDs As String) As String
-        Dim parts() As String = p_IDs.Split(","c)
-        For i As Integer = 0 To parts.Length - 1
-            parts(i) = Long.Parse(parts(i), Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture).ToString(Globalization.CultureInfo.InvariantCulture)
-        Next
-        Return String.Join(",", parts)
-    End Function
-
 
 #End Region
 

@@ -131,7 +131,7 @@ Partial Public Class QueryBase_Web
     ''' <param name="p_UseInClause">For a string type p_SearchValue, when set true, the search values will be strung together within the ' quotes and comma seperated for use in SQL IN clause </param>
     ''' <returns>A dataview containing either the indicator or subgroups or unit information</returns>
     ''' <remarks>The p_SearchValue can be a single element or multiple element in a comma seperated string</remarks>
-    Public Function GetElementDetails(ByVal p_SearchValue As String, ByVal p_SearchType As SearchType, ByVal p_SearchElement As GaltaRio.Userinterface.SelectionType, ByVal p_UseInClause As Boolean) As DataView
+    Public Function GetElementDetails(ByVal p_SearchValue As String, ByVal p_SearchType As SearchType, ByVal p_SearchElement As SelectionType, ByVal p_UseInClause As Boolean) As DataView
 
         Dim sSqlString As String = ""
 
@@ -144,7 +144,7 @@ Partial Public Class QueryBase_Web
 
         Select Case p_SearchElement
             'Indicator
-            Case GaltaRio.Userinterface.SelectionType.Indicator
+            Case SelectionType.Indicator
                 sSqlString = "SELECT Indicator_NId, Indicator_Name, Indicator_GId, Indicator_Global FROM " + m_userSelection.DataPrefix + "Indicator" & m_userSelection.DefaultLanguage
                 Select Case p_SearchType
                     Case SearchType.GUID
@@ -170,7 +170,7 @@ Partial Public Class QueryBase_Web
                 End Select
 
                 'Subgroup
-            Case GaltaRio.Userinterface.SelectionType.Subgroup
+            Case SelectionType.Subgroup
                 sSqlString = "SELECT Subgroup_Val_NId, Subgroup_Val, Subgroup_Val_GId, Subgroup_Val_Global FROM " + m_userSelection.DataPrefix + "Subgroup_Vals" & m_userSelection.DefaultLanguage
                 Select Case p_SearchType
                     Case SearchType.GUID
@@ -196,7 +196,7 @@ Partial Public Class QueryBase_Web
                 End Select
 
                 'Unit
-            Case GaltaRio.Userinterface.SelectionType.Units
+            Case SelectionType.Units
                 sSqlString = "SELECT Unit_NId, Unit_Name, Unit_GId, Unit_Global FROM " + m_userSelection.DataPrefix + "Unit" & m_userSelection.DefaultLanguage
                 Select Case p_SearchType
                     Case SearchType.GUID

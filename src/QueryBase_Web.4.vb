@@ -160,7 +160,7 @@ Partial Public Class QueryBase_Web
                 dvNId = Me.Data_GetMostRecent(True)
             Case CurrentFilterType.Normal
                 dvNId = Me.ExtractDataView( _
-              Me.getQuery("", True, ""))
+              Me.MainQuery("", True, ""))
         End Select
         'taking out DN_NIDs in variable
         Dim drvDNIds As DataRowView
@@ -200,7 +200,7 @@ Partial Public Class QueryBase_Web
     Public Function Data_GetDataViewCount(Optional ByVal p_SupressPaging As Boolean = False) As Integer
         ' The result is the row count of one page, capped at PageSize and independent of
         ' PageNumber. With PageSize 50, 230 matches give 50 and 30 matches give 30.
-        Dim intCount As Integer = CInt(m_ActiveConnection.ExecuteScalar(Me.getQuery("", True, "count(D.Data_Nid)")))
+        Dim intCount As Integer = CInt(m_ActiveConnection.ExecuteScalar(Me.MainQuery("", True, "count(D.Data_Nid)")))
         If p_SupressPaging Then
             Return intCount
         End If
@@ -232,7 +232,7 @@ Partial Public Class QueryBase_Web
             ' The count and the id list read below both come from getQuery with the same
             ' selection arguments, so page bounds computed from the count index into that
             ' list.
-            intCount = CInt(m_ActiveConnection.ExecuteScalar(Me.getQuery("", True, "count(D.Data_Nid)")))
+            intCount = CInt(m_ActiveConnection.ExecuteScalar(Me.MainQuery("", True, "count(D.Data_Nid)")))
             If intCount = 0 Then
                 m_Records = 0
                 m_PagingRequired = False
@@ -275,7 +275,7 @@ Partial Public Class QueryBase_Web
             ' Paging happens here, not in SQL. Rows before intFromRecord are read and skipped,
             ' reading stops after intToRecord, and column 0 of each row is taken as the
             ' Data_NId.
-            Dim myReader As IDataReader = m_ActiveConnection.ExecuteReader(getQuery("", True, ""))
+            Dim myReader As IDataReader = m_ActiveConnection.ExecuteReader(MainQuery("", True, ""))
             ' i starts at 0, matching the zero-based intFromRecord.
             Dim i As Integer
 
@@ -306,7 +306,7 @@ Partial Public Class QueryBase_Web
         Else
             m_DFIDDataNids = ""
             Datareader = m_ActiveConnection.ExecuteReader( _
-              getQuery(strReturn, False, "") _
+              MainQuery(strReturn, False, "") _
             )
             Return Datareader
         End If
@@ -340,7 +340,7 @@ Partial Public Class QueryBase_Web
         If Not p_SupressPaging Then
             ' The whole unpaged id set is loaded once and used both for the count and for
             ' slicing out the page, so a large selection is held in memory.
-            myDataView = m_ActiveConnection.ExtractDataView(Me.getQuery("", True, ""))
+            myDataView = m_ActiveConnection.ExtractDataView(Me.MainQuery("", True, ""))
             intCount = myDataView.Count
             If intCount = 0 Then
                 m_Records = 0
@@ -381,10 +381,10 @@ Partial Public Class QueryBase_Web
                 strSelection += myDataView.Item(intRow)(0)
             Next
         End If
-        strQuery = Me.getQuery(strSelection, False, "")
+        strQuery = Me.MainQuery(strSelection, False, "")
 
         dsData = m_ActiveConnection.ExecuteDataset( _
-          Me.getQuery(strSelection, False, ""))
+          Me.MainQuery(strSelection, False, ""))
         Try
             ' DefaultView holds its own reference to Tables(0), so the view is still returned
             ' after the DataSet is disposed. If there is no table, dvData stays Nothing and so
@@ -448,7 +448,7 @@ Partial Public Class QueryBase_Web
 
         ' Get the dv of all possibly data_nids
         dvIds = m_ActiveConnection.ExecuteDataset( _
-          Me.getQuery("", False, "") _
+          Me.MainQuery("", False, "") _
         ).Tables(0).DefaultView
 
         ' Strip out all but the most recent ones
@@ -516,7 +516,7 @@ Partial Public Class QueryBase_Web
         End If
 
         ' Get the final query
-        Return Me.getQuery(strMRDIds, False, "")
+        Return Me.MainQuery(strMRDIds, False, "")
 
     End Function
 
@@ -747,25 +747,6 @@ Partial Public Class QueryBase_Web
         For Each strItem As String In p_List.Split(","c)
             If Long.TryParse(strItem.Trim(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, lngValue) Then
                 lstValues.Add(lngValue.ToString(System.Globalization.CultureInfo.InvariantCulture))
-            End If
-        Next
-        Return String.Join(",", lstValues.ToArray())
-    End Function
-
-    ''' <summary>
-    ''' Wraps each item as a SQL string literal: one pair of surrounding quotes is stripped,
-    ''' inner quotes are doubled and empty items are dropped. "A1, 'B2', O'C" gives
-    ''' "'A1','B2','O''C'". The list is split on commas, so an item cannot contain one.
-    ''' </summary>
-    Private Shared Function ToQuotedList(ByVal p_List As String) As String
-        Dim lstValues As New System.Collections.Generic.List(Of String)
-        For Each strItem As String In p_List.Split(","c)
-            Dim strValue As String = strItem.Trim()
-            If strValue.Length >= 2 AndAlso strValue.StartsWith("'") AndAlso strValue.EndsWith("'") Then
-                strValue = strValue.Substring(1, strValue.Length - 2)
-            End If
-            If strValue.Length > 0 Then
-                lstValues.Add("'" & strValue.Replace("'", "''") & "'")
             End If
         Next
         Return String.Join(",", lstValues.ToArray())

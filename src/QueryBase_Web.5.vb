@@ -257,7 +257,7 @@ Partial Public Class QueryBase_Web
             Dim ds As New DataSet
 
             Dim idatareader As Object =
-                 m_ActiveConnection.ExecuteReader(Me.Data_GetSQL("", True, ""), CommandBehavior.Default)
+                 m_ActiveConnection.ExecuteReader(Me.MainQuery("", True, ""), CommandBehavior.Default)
 
             Dim sSQL As String = ""
 

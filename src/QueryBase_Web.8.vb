@@ -300,18 +300,6 @@ Partial Public Class QueryBase_Web
         Return ExtractDataView("SELECT ND.Data_Nid,N.Notes_NId,N.Notes FROM " & m_userSelection.DataPrefix & "Notes" & m_userSelection.DefaultLanguage & " AS N," & m_userSelection.DataPrefix & "Notes_Data AS ND WHERE N.Notes_NId=ND.Notes_NId AND ND.Data_NId IN (" & ToNIdList(p_DataIds) & ")")
     End Function
 
-    Private Function ToNIdList(ByVal p_NIds As String) As String
-        Dim sParts() As String = p_NIds.Split(","c)
-        For i As Integer = 0 To sParts.Length - 1
-            Dim iNId As Integer
-            If Not Integer.TryParse(sParts(i).Trim, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, iNId) Then
-                Throw New ArgumentException("The id list must contain comma separated integers.", "p_NIds")
-            End If
-            sParts(i) = iNId.ToString(System.Globalization.CultureInfo.InvariantCulture)
-        Next
-        Return String.Join(",", sParts)
-    End Function
-
     Public Function Data_Notes_DV(ByVal p_Dataids As String, ByVal GetUniqueNotes As Boolean) As DataView
         If GetUniqueNotes Then
             Return ExtractDataView("SELECT N.Notes_Nid,N.Notes FROM " & m_userSelection.DataPrefix & "Notes" & m_userSelection.DefaultLanguage & " AS N," & m_userSelection.DataPrefix & "Notes_Data AS ND WHERE N.Notes_NId=ND.Notes_NId AND ND.Data_NId IN (" & ToNIdList(p_Dataids) & ")")
