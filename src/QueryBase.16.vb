@@ -325,7 +325,7 @@ Partial Public Class QueryBase
                             RemoveQuotes(l_dRowView("IC_GId").ToString) & "', '" & _
                             RemoveQuotes(l_dRowView("IC_Name").ToString) & "', " & _
                             l_dRowView("IC_Global").ToString & ", '" & _
-                            RemoveQuotes(l_dRowView("IC_GId").ToString) & "', '" & _
+                            RemoveQuotes(l_dRowView("IC_Info").ToString) & "', '" & _
                             RemoveQuotes(l_dRowView("IC_Type").ToString) & "')"
 
                         If InStr(1, l_temp, "," & l_ParentIdValue.ToString & ",") = 0 And _
@@ -404,7 +404,7 @@ Partial Public Class QueryBase
             l_NodeFeatIds = ""
             ' Layer and feature type ids are gathered from these map rows as ",a,b," lists for
             ' the feature type, layer and metadata copies that follow.
-            l_DataView = Data_GetMasters("AREA_MAP", l_NodeIds)
+            l_DataView = Data_GetMasters("AREA_MAP", l_AreaNodeIds)
             For Each l_dRowView In l_DataView
 
                 l_LayerNid = CInt(l_dRowView("Layer_NId"))

@@ -263,7 +263,7 @@ Partial Public Class QueryBase_Web
                         & ", '" & RemoveQuotes(lDRV("IC_GId").ToString) _
                         & "', '" & RemoveQuotes(lDRV("IC_Name").ToString()) _
                         & "', " & lDRV("IC_Global").ToString _
-                            & ", '" & RemoveQuotes(lDRV("IC_GId").ToString()) _
+                            & ", '" & RemoveQuotes(lDRV("IC_Info").ToString()) _
                         & "', '" & RemoveQuotes(lDRV("IC_Type").ToString()) _
                         & "')"
                         If InStr(1, lIC_NIds_ToAdd, "," & lTempNId.ToString & ",") = 0 And InStr(1, lIndicatorNIds, "," & lTempNId.ToString & ",") = 0 Then
@@ -335,7 +335,7 @@ Partial Public Class QueryBase_Web
 
             'Area_map and Area_Map_Layer have to be added to table before, as Area_Map_Metadata needs a filled table Area_Map_Layer for Referential Integrity!
             Dim lstrFeatureTypeNId As String = ""
-            ldvData = Data_GetMasters("AREA_MAP", lLayerNIds)
+            ldvData = Data_GetMasters("AREA_MAP", lAreas)
             Dim lIntFeatureTypeNId As Integer
             Dim lIntLayerTypeNId As Integer
             For Each lDRV As DataRowView In ldvData
@@ -489,7 +489,7 @@ Partial Public Class QueryBase_Web
 
                 lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "FootNote" & lLanguageCode & " (FootNote_NId, FootNote, FootNote_GId) " _
                 & " VALUES (" & lDRV("FootNote_NId").ToString _
-                & ", '" & RemoveQuotes(lstrFootNote) _
+                & ", '" & lstrFootNote _
                 & "', '" & RemoveQuotes(IIf(IsDBNull(lDRV("FootNote_GId")), "", lDRV("FootNote_GId")).ToString) _
                 & "')"
                 lobjDB.ExecuteNonQuery(lSQL)
