@@ -445,9 +445,46 @@ Public Class UserSettings
     End Function
 
     Public Sub SaveToXML(ByVal p_FileName As String)
+        Dim l_Document As New System.Xml.XmlDocument
+        Dim l_Element As System.Xml.XmlElement
+        Dim l_Settings As Settings
+        Dim l_FontConverter As New System.Drawing.FontConverter
+        Dim l_ColorConverter As New System.Drawing.ColorConverter
+
+        l_Document.AppendChild(l_Document.CreateElement("UserSettings"))
+        For Each l_Key As String In m_UserSelections.Keys
+            l_Settings = m_UserSelections.Item(l_Key)
+            l_Element = l_Document.CreateElement("Settings")
+            l_Element.SetAttribute("Key", l_Key)
+            l_Element.SetAttribute("Font", l_FontConverter.ConvertToInvariantString(l_Settings.Font))
+            l_Element.SetAttribute("FontColor", l_ColorConverter.ConvertToInvariantString(l_Settings.FontColor))
+            l_Element.SetAttribute("BackColor", l_ColorConverter.ConvertToInvariantString(l_Settings.BackColor))
+            l_Element.SetAttribute("Alignment", l_Settings.Alignment.ToString)
+            l_Document.DocumentElement.AppendChild(l_Element)
+        Next
+
+        l_Document.Save(p_FileName)
     End Sub
 
     Public Sub LoadXML(ByVal p_FileName As String)
+        Dim l_Document As New System.Xml.XmlDocument
+        Dim l_Settings As Settings
+        Dim l_FontConverter As New System.Drawing.FontConverter
+        Dim l_ColorConverter As New System.Drawing.ColorConverter
+
+        m_UserSelections.Clear()
+        If Not IO.File.Exists(p_FileName) Then
+            Return
+        End If
+
+        l_Document.Load(p_FileName)
+        For Each l_Element As System.Xml.XmlElement In l_Document.DocumentElement.ChildNodes
+            l_Settings.Font = l_FontConverter.ConvertFromInvariantString(l_Element.GetAttribute("Font"))
+            l_Settings.FontColor = l_ColorConverter.ConvertFromInvariantString(l_Element.GetAttribute("FontColor"))
+            l_Settings.BackColor = l_ColorConverter.ConvertFromInvariantString(l_Element.GetAttribute("BackColor"))
+            l_Settings.Alignment = CShort(l_Element.GetAttribute("Alignment"))
+            Add(l_Element.GetAttribute("Key"), l_Settings)
+        Next
     End Sub
 
 End Class
