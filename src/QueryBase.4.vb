@@ -230,7 +230,7 @@ Partial Public Class QueryBase
             l_Query = l_Query & " AND D.Timeperiod_NId in (" & m_userSelection.Time.TrimEnd(","c) & ")"
         End If
 
-        l_Query = l_Query & " ORDER BY 'TARGET' ASC,ICB.IC_Name,I.Indicator_Nid,D.IUSNID,ICIUS.RecommendedSource"
+        l_Query = l_Query & " ORDER BY TARGET ASC,ICB.IC_Name,I.Indicator_Nid,D.IUSNID,ICIUS.RecommendedSource"
 
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing

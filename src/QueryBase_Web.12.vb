@@ -268,7 +268,7 @@ Partial Public Class QueryBase_Web
             this_query = this_query & " AND D.Timeperiod_NId in (" & m_userSelection.Time.TrimEnd(",") & ")"
         End If
 
-        this_query = this_query & " ORDER BY 'TARGET' ASC,ICB.IC_Name,I.Indicator_Nid,D.IUSNID,ICIUS.RecommendedSource"
+        this_query = this_query & " ORDER BY TARGET ASC,ICB.IC_Name,I.Indicator_Nid,D.IUSNID,ICIUS.RecommendedSource"
 
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
