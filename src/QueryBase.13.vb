@@ -17,7 +17,7 @@ Partial Public Class QueryBase
         sSql.Append(String.Format(" FROM {0}Data", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
 
         sSql.Append(String.Format(" GROUP BY {0}Data.IUSNId, {0}Data.TimePeriod_NId, {0}Data.Area_NId", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
-        sSql.Append(String.Format(" HAVING (((Count(*))>0)))t2 )  t1, ({0}Subgroup_Vals{1}", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
+        sSql.Append(String.Format(" HAVING (((Count(*))>1)))t2 )  t1, ({0}Subgroup_Vals{1}", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
         sSql.Append(String.Format(" INNER JOIN (((((({0}Data INNER JOIN {0}Area{1} ON {0}Data.Area_NId = {0}Area{1}.Area_NId)", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
         sSql.Append(String.Format(" INNER JOIN {0}Indicator_Unit_Subgroup ON {0}Data.IUSNId = {0}Indicator_Unit_Subgroup.IUSNId)", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
         sSql.Append(String.Format(" INNER JOIN {0}Indicator{1} ON {0}Indicator_Unit_Subgroup.Indicator_NId = {0}Indicator{1}.Indicator_NId)", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
@@ -26,7 +26,7 @@ Partial Public Class QueryBase
         sSql.Append(String.Format(" INNER JOIN {0}Indicator_Classifications{1} ON {0}Data.Source_NId = {0}Indicator_Classifications{1}.IC_NId) ON {0}Subgroup_Vals{1}.Subgroup_Val_NId = {0}Indicator_Unit_Subgroup.Subgroup_Val_NId)", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
         sSql.Append(String.Format(" INNER JOIN {0}Indicator_Classifications_IUS ON ({0}Indicator_Unit_Subgroup.IUSNId = {0}Indicator_Classifications_IUS.IUSNId) AND ({0}Indicator_Classifications{1}.IC_NId = {0}Indicator_Classifications_IUS.IC_NId)", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
         sSql.Append(String.Format(" WHERE ((({0}Data.IUSNId)=[t1].[IUSNid]) AND (({0}Data.TimePeriod_NId)=[t1].[TimePeriod_NId]) AND (({0}Data.Area_NId)=[t1].[Area_Nid]))", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
-        sSql.Append(String.Format(" AND (({0}Indicator_Classifications{1}.IC_Type='GL'))", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
+        sSql.Append(String.Format(" AND (({0}Indicator_Classifications{1}.IC_Type='SR'))", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
 
 
         If sIUSNIds.Length > 0 Then

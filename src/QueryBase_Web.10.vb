@@ -233,9 +233,7 @@ Partial Public Class QueryBase_Web
         sbSql.Append(String.Format(" FROM {0}Data D, {0}Indicator_Unit_Subgroup IUS, {0}Area{1} A, ", m_userSelection.DataPrefix, m_userSelection.DefaultLanguage))
         sbSql.Append(String.Format(" {0}Timeperiod T ", m_userSelection.DataPrefix))
         sbSql.Append(String.Format(" WHERE D.IUSNID = IUS.IUSNId and D.Area_Nid=A.Area_Nid and D.Timeperiod_Nid=T.Timeperiod_Nid "))
-        ' The area filter is always applied, so sAreaId must hold at least one id. An empty value
-        ' makes ToIdList throw.
-        sbSql.Append(String.Format(" AND D.AREA_NID IN ({0})", ToIdList(sAreaId)))
+        If sAreaId.Length > 0 Then sbSql.Append(String.Format(" AND D.AREA_NID IN ({0})", ToIdList(sAreaId)))
         If sTimeperiods.Length > 0 Then sbSql.Append(String.Format(" AND T.TIMEPERIOD IN ({0})", ToQuotedList(sTimeperiods)))
         If (sIndNids.Length <> 0) Then
             sbSql.Append(" AND IUS.Indicator_Nid IN (" + ToIdList(sIndNids) + ")")
