@@ -163,7 +163,7 @@ Partial Public Class QueryBase_Web
         rdr.close()
         rdr = Nothing
 
-        Dim values() As String = sb.ToString.Split(",")
+        Dim values() As String = sb.ToString.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
         m_Records = values.Length
 
         If p_SupressPaging = False AndAlso m_Records > m_userSelection.PageAfter Then
@@ -194,6 +194,7 @@ Partial Public Class QueryBase_Web
         End If
 
         values = Nothing
+        If sb.Length = 0 Then sb.Append("0")
 
         If m_userSelection.ShowIUS Then
             sSQL = "SELECT DISTINCT I.Indicator_NId, I.Indicator_Name, I.Indicator_Global, IUS.IUSNId, U.Unit_NId, U.Unit_Name, U.Unit_Global, S.Subgroup_Val_NId, S.Subgroup_Val,S.Subgroup_Val_Global" _
@@ -270,7 +271,7 @@ Partial Public Class QueryBase_Web
         rdr.close()
         rdr = Nothing
 
-        Dim values() As String = sb.ToString.Split(",")
+        Dim values() As String = sb.ToString.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
         m_Records = values.Length
 
         If p_SupressPaging = False AndAlso m_Records > m_userSelection.PageAfter Then
@@ -301,6 +302,7 @@ Partial Public Class QueryBase_Web
         End If
 
         values = Nothing
+        If sb.Length = 0 Then sb.Append("0")
 
         If m_userSelection.ShowIUS Then
             sSQL = "SELECT DISTINCT I.Indicator_NId, I.Indicator_Name, I.Indicator_Global, IUS.IUSNId, U.Unit_NId, U.Unit_Name, U.Unit_Global, S.Subgroup_Val_NId, S.Subgroup_Val,S.Subgroup_Val_Global" _
