@@ -249,12 +249,12 @@ Partial Public Class QueryBase_Web
                 sType += "CN"
         End Select
         sSql = "SELECT DISTINCT IC.IC_Name, IC.IC_NId, IC.IC_Parent_NId, IC_GId FROM " + m_userSelection.DataPrefix + "Indicator_Unit_Subgroup  IUS, " + m_userSelection.DataPrefix + "Indicator_Classifications_IUS IC_IUS, " + m_userSelection.DataPrefix + "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC " & _
-                "WHERE IUS.IUSNId = IC_IUS.IUSNId AND IC_IUS.IC_NId = IC.IC_NId AND IC.IC_Type='" & sType & "' AND "
+                "WHERE IUS.IUSNId = IC_IUS.IUSNId AND IC_IUS.IC_NId = IC.IC_NId AND IC.IC_Type='" & sType & "'"
         If m_userSelection.Indicators.Length > 0 Then
             If Not m_userSelection.ShowIUS Then
-                sSql += " IUS.Indicator_NId IN (" & m_userSelection.Indicators & ") "
+                sSql += " AND IUS.Indicator_NId IN (" & m_userSelection.Indicators & ") "
             Else
-                sSql += " IUS.IUSNID in (" & m_userSelection.Indicators & ")"
+                sSql += " AND IUS.IUSNID in (" & m_userSelection.Indicators & ")"
             End If
         End If
 
