@@ -257,7 +257,7 @@ Partial Public Class QueryBase
 
         Try
             If sIndGIds.Length > 0 Then
-                sbQuery.Append("SELECT Indicator_NId as NId, Indicator_Name as Name, 'Indicator' as Field_Name ")
+                sbQuery.Append("SELECT Indicator_NId as NID, Indicator_Name as Name, 'Indicator' as Field_Name ")
                 sbQuery.Append(" FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I ")
                 sbQuery.Append(" WHERE I.Indicator_GId IN (" & sIndGIds & ")")
                 tblResult = m_ActiveConnection.ExtractDataView(sbQuery.ToString).Table
@@ -281,7 +281,7 @@ Partial Public Class QueryBase
                 sbQuery.Append(DataBase.GetConcatenatedValues(DataBase.TypeCastToString("I.Indicator_GId", m_userSelection.ServerType) & ",'{#}'," & DataBase.TypeCastToString("U.Unit_GId", m_userSelection.ServerType) & ",'{#}'," & DataBase.TypeCastToString("S.Subgroup_Val_GId", m_userSelection.ServerType), m_userSelection.ServerType) & " IN (" & Replace(sIUSGIds, "{[#]}", ",") & ")")
                 ds.Merge(m_ActiveConnection.ExtractDataView(sbQuery.ToString).Table)
             End If
-            Return tblResult.DefaultView
+            Return If(ds.Tables.Count > 0, ds.Tables(0), tblResult).DefaultView
         Catch ex As Exception
             Throw ex
         End Try
