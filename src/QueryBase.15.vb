@@ -43,7 +43,7 @@ Partial Public Class QueryBase
             dtComp = New DataTable
             With dtComp
                 .Columns.Add("IC_Nid", GetType(System.Int32)).Unique = True
-                .Columns.Add("IC_Parent_NId")
+                .Columns.Add("IC_Parent_NId", GetType(System.Int32))
                 .Columns.Add("IC_Name")
                 .Columns.Add("IC_GId")
             End With

@@ -353,7 +353,7 @@ Partial Public Class QueryBase_Web
 
             With odtHeirarchy
                 .Columns.Add("IC_Nid", GetType(System.Int32)).Unique = True
-                .Columns.Add("IC_Parent_NId")
+                .Columns.Add("IC_Parent_NId", GetType(System.Int32))
                 .Columns.Add("IC_Name")
                 .Columns.Add("IC_GId")
             End With
