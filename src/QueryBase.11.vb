@@ -285,6 +285,7 @@ Partial Public Class QueryBase
             If l_strClasification.Length > 0 Then l_strClasification = l_strClasification & ","
             l_strClasification = l_strClasification & l_drClassifications("Level" & p_levels & "NID").ToString()
         Next
+        If l_strClasification.Length = 0 Then l_strClasification = "0"
 
         Dim dvClassification As DataView
         With m_ActiveConnection

@@ -509,6 +509,7 @@ Partial Public Class QueryBase_Web
             If sSelectLevels.Length > 0 Then sSelectLevels += ","
             sSelectLevels += drParentRow.Item("Level" & p_levels & "NID").ToString
         Next
+        If sSelectLevels.Length = 0 Then sSelectLevels = "0"
         Using oDs As DataSet = m_ActiveConnection.ExecuteDataset("SELECT DISTINCT IC_NId,IUSNID FROM " & m_userSelection.DataPrefix & "Indicator_Classifications_IUS WHERE IC_NID IN(" & sSelectLevels & ")")
 
             dvIUS = oDs.Tables(0).Copy().DefaultView
