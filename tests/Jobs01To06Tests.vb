@@ -45,6 +45,22 @@ Public Class Jobs01To06Tests
         Return String.Join(",", Values(p_Result, p_Column))
     End Function
 
+    Private Shared Function SortedCsv(ByVal p_Result As Object, ByVal p_Column As String) As String
+        Dim l_Values() As String = Values(p_Result, p_Column)
+        Array.Sort(l_Values, StringComparer.Ordinal)
+        Return String.Join(",", l_Values)
+    End Function
+
+    ''' <summary>The test database after Seed, with these indicators, areas and periods selected.</summary>
+    Private Shared Function Seeded(ByVal p_Indicators As String, Optional ByVal p_Areas As String = "", Optional ByVal p_Time As String = "") As UserSelections
+        Seed()
+        Dim l_Selection As UserSelections = Selection()
+        l_Selection.Indicators = p_Indicators
+        l_Selection.Areas = p_Areas
+        l_Selection.Time = p_Time
+        Return l_Selection
+    End Function
+
     <Fact>
     Public Sub Job1_OpensASessionOnTheDatabaseAndListsItsNameAndLanguages()
         Seed()
@@ -64,11 +80,7 @@ Public Class Jobs01To06Tests
 
     <Fact>
     Public Sub Job2_ListsAndSearchesTheIndicatorsOfTheSelection()
-        Seed()
-        Dim l_Selection As UserSelections = Selection()
-        l_Selection.Indicators = "1,2"
-        l_Selection.Areas = "3,4"
-        l_Selection.Time = "1,2"
+        Dim l_Selection As UserSelections = Seeded("1,2", "3,4", "1,2")
         Using l_Query As New QueryBase(l_Selection)
             Assert.Equal("Literacy rate", Csv(l_Query.Indicator_GetAutoSelect(0), "Indicator_Name"))
             Assert.Equal("Mortality,Population", Csv(l_Query.Indicator_GetAvailable(4, True, ClassificationType.Sector), "Indicator_Name"))
@@ -129,20 +141,12 @@ Public Class Jobs01To06Tests
     <InlineData(False, "Female,Total", "1,2")>
     <InlineData(True, "Total", "1")>
     Public Sub ShowIUS_ReadsTheIndicatorListAsIUSOrIndicators(ByVal p_ShowIUS As Boolean, ByVal p_Subgroups As String, ByVal p_IUSNIds As String)
-        Seed()
-        Dim l_Selection As UserSelections = Selection()
+        Dim l_Selection As UserSelections = Seeded("1")
         l_Selection.ShowIUS = p_ShowIUS
-        l_Selection.Indicators = "1"
         Using l_Query As New QueryBase(l_Selection), l_Web As New QueryBase_Web(l_Selection)
-            Dim l_Subgroups() As String = Values(l_Query.Indicator_Subgroup_Selected(), "Subgroup_Val")
-            Array.Sort(l_Subgroups)
-            Assert.Equal(p_Subgroups, String.Join(",", l_Subgroups))
-            l_Subgroups = Values(l_Web.Indicator_Subgroup_Selected(), "Subgroup_Val")
-            Array.Sort(l_Subgroups)
-            Assert.Equal(p_Subgroups, String.Join(",", l_Subgroups))
-            Dim l_IUS As DataView = l_Query.GetDistinctIUS()
-            l_IUS.Sort = "IUSNID"
-            Assert.Equal(p_IUSNIds, Csv(l_IUS, "IUSNID"))
+            Assert.Equal(p_Subgroups, SortedCsv(l_Query.Indicator_Subgroup_Selected(), "Subgroup_Val"))
+            Assert.Equal(p_Subgroups, SortedCsv(l_Web.Indicator_Subgroup_Selected(), "Subgroup_Val"))
+            Assert.Equal(p_IUSNIds, SortedCsv(l_Query.GetDistinctIUS(), "IUSNID"))
         End Using
     End Sub
 
@@ -228,9 +232,7 @@ Public Class Jobs01To06Tests
             Dim l_Hierarchy As DataView = l_Web.Table_Web_GetHierarchy(ClassificationType.Sector, 2, "")
             l_Hierarchy.RowFilter = "Level2Name='Reading'"
             Assert.Equal("1,2", Csv(l_Hierarchy, "IUSNID"))
-            Dim l_Levels As DataView = l_Web.Table_GetClassificationLevels(ClassificationType.Sector)
-            l_Levels.Sort = "IC_Parent_Nid"
-            Assert.Equal("-1,1", Csv(l_Levels, "IC_Parent_Nid"))
+            Assert.Equal("-1,1", SortedCsv(l_Web.Table_GetClassificationLevels(ClassificationType.Sector), "IC_Parent_Nid"))
             Assert.Equal("Reading", Csv(l_Query.GetICName("1", 2, "Sector"), "IC_Name"))
             Assert.Equal("Reading", Csv(l_Query.GetSectorChain_Indicator(1), "IC_Name"))
         End Using
@@ -252,13 +254,9 @@ Public Class Jobs01To06Tests
     <InlineData("", "Health,Reading")>
     <InlineData("4", "Health")>
     Public Sub ClassificationLists_WorkWithOrWithoutSelection(ByVal p_Indicators As String, ByVal p_Names As String)
-        Seed()
-        Dim l_Selection As UserSelections = Selection()
-        l_Selection.Indicators = p_Indicators
+        Dim l_Selection As UserSelections = Seeded(p_Indicators)
         Using l_Query As New QueryBase(l_Selection), l_Web As New QueryBase_Web(l_Selection)
-            Dim l_Names() As String = Values(l_Web.IC_Selected(ClassificationType.Sector), "IC_Name")
-            Array.Sort(l_Names)
-            Assert.Equal(p_Names, String.Join(",", l_Names))
+            Assert.Equal(p_Names, SortedCsv(l_Web.IC_Selected(ClassificationType.Sector), "IC_Name"))
             Assert.Empty(Values(l_Query.Table_Web_GetHierarchy(ClassificationType.Convention, 1, p_Indicators), "Level1Name"))
             Assert.Empty(Values(l_Web.Table_Web_GetHierarchy(ClassificationType.Convention, 1, p_Indicators), "Level1Name"))
         End Using
@@ -266,10 +264,7 @@ Public Class Jobs01To06Tests
 
     <Fact>
     Public Sub Job5_ListsTimePeriodsAndAddsOne()
-        Seed()
-        Dim l_Selection As UserSelections = Selection()
-        l_Selection.Indicators = "1"
-        l_Selection.Areas = "3"
+        Dim l_Selection As UserSelections = Seeded("1", "3")
         Using l_Query As New QueryBase(l_Selection), l_Web As New QueryBase_Web(l_Selection)
             Assert.Equal("2001,2000", Csv(l_Query.Time_GetAutoSelect(), "TimePeriod"))
             Assert.Equal("2000,2001", Csv(l_Query.Time_GetTimePeriods(), "TimePeriod"))
@@ -297,10 +292,7 @@ Public Class Jobs01To06Tests
 
     <Fact>
     Public Sub Job6_ListsAreasByLevelParentAndKey()
-        Seed()
-        Dim l_Selection As UserSelections = Selection()
-        l_Selection.Indicators = "1"
-        l_Selection.Time = "1,2"
+        Dim l_Selection As UserSelections = Seeded("1", "", "1,2")
         Using l_Query As New QueryBase(l_Selection), l_Web As New QueryBase_Web(l_Selection)
             Assert.Equal("India,Nepal", Csv(l_Query.Area_GetAutoSelect(1, 1, 3), "Area_Name"))
             Assert.Equal("India,Nepal", Csv(l_Web.Area_GetAutoSelect(1, 1, 3), "Area_Name"))
