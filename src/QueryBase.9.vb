@@ -14,6 +14,7 @@ Partial Public Class QueryBase
         Dim dvData As DataView
 
         If p_MRD Then
+            Dim CurFilterType As CurrentFilterType = m_userSelection.FilterType
             dvData = Data_GetMostRecent(True)
             If m_userSelection.NotesFilter Then
                 If dvData.RowFilter.Length > 0 Then
@@ -22,6 +23,7 @@ Partial Public Class QueryBase
                     dvData.RowFilter = "Data_NId in (" & m_userSelection.Notes_DataNIds & ")"
                 End If
             End If
+            m_userSelection.FilterType = CurFilterType
         Else
             Select Case m_userSelection.FilterType
                 Case CurrentFilterType.MRD
@@ -89,6 +91,7 @@ Partial Public Class QueryBase
                     End If
             End Select
         Else
+            Dim CurFilterType As CurrentFilterType = m_userSelection.FilterType
             dvData = Data_GetMostRecent(True)
             If m_userSelection.NotesFilter Then
                 If dvData.RowFilter.Length > 0 Then
@@ -97,6 +100,7 @@ Partial Public Class QueryBase
                     dvData.RowFilter = "Data_NId in (" & m_userSelection.Notes_DataNIds & ")"
                 End If
             End If
+            m_userSelection.FilterType = CurFilterType
         End If
 
         If dvData.Count = 0 Then
@@ -276,7 +280,7 @@ Partial Public Class QueryBase
         Dim dv As DataView
 
         If p_LayerNids.Length > 0 Then
-            strSQL &= " AND Layer_NId in (" & ToNIdList(p_LayerNids) & ")"
+            strSQL &= " AND AML.Layer_NId in (" & ToNIdList(p_LayerNids) & ")"
         End If
 
         dv = ExtractDataView(strSQL)
@@ -420,7 +424,7 @@ Partial Public Class QueryBase
                 End If
                 If blnWrite Then
                     aryFileSize = rsLayer.GetString(1).Split(","c)
-                    ReDim imageLayer(CInt(aryFileSize(0)))
+                    ReDim imageLayer(CInt(aryFileSize(0)) - 1)
                     ShpFile = New FileStream(p_DestinationPath & "/" & drvCurRow.Item("Layer_Name").ToString & ".Shp", FileMode.Create)
                     bwLayer = New BinaryWriter(ShpFile)
                     rsLayer.GetBytes(2, 0, imageLayer, 0, CInt(aryFileSize(0)))
@@ -429,7 +433,7 @@ Partial Public Class QueryBase
                     bwLayer.Close()
                     ShpFile.Close()
 
-                    ReDim imageLayerX(CInt(aryFileSize(1)))
+                    ReDim imageLayerX(CInt(aryFileSize(1)) - 1)
                     ShxFile = New FileStream(p_DestinationPath & "/" & drvCurRow.Item("Layer_Name").ToString & ".Shx", FileMode.Create)
                     bwLayerX = New BinaryWriter(ShxFile)
                     rsLayer.GetBytes(3, 0, imageLayerX, 0, CInt(aryFileSize(1)))
@@ -438,7 +442,7 @@ Partial Public Class QueryBase
                     bwLayerX.Close()
                     ShxFile.Close()
 
-                    ReDim imageLayerDbf(CInt(aryFileSize(2)))
+                    ReDim imageLayerDbf(CInt(aryFileSize(2)) - 1)
                     DbfFile = New FileStream(p_DestinationPath & "/" & drvCurRow.Item("Layer_Name").ToString & ".Dbf", FileMode.Create)
                     bwLayerDbf = New BinaryWriter(DbfFile)
                     rsLayer.GetBytes(4, 0, imageLayerDbf, 0, CInt(aryFileSize(2)))

@@ -605,7 +605,7 @@ Partial Public Class QueryBase_Web
                         m_userSelection.DataPrefix & "Area_Map_Metadata" & m_userSelection.DefaultLanguage & _
                         " AMM WHERE AML.Layer_Nid=AMM.Layer_Nid "
         If p_LayerNids.Length > 0 Then
-            sSql = sSql & " AND Layer_NId in (" & p_LayerNids & ")"
+            sSql = sSql & " AND AML.Layer_NId in (" & p_LayerNids & ")"
         End If
 
         Area_GetLayers = ExtractDataView(sSql)

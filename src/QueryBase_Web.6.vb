@@ -154,7 +154,7 @@ Partial Public Class QueryBase_Web
                 If bIsFileNeedToCreated Then
                     LayerSizeArray = r.GetString(1).Split(","c)
 
-                    ReDim bArray(CInt(LayerSizeArray(0)))
+                    ReDim bArray(CInt(LayerSizeArray(0)) - 1)
                     bfsFile = New FileStream(p_DestinationPath & "/" & ClNid_Drv.Item("Layer_Name").ToString & ".Shp", FileMode.Create)
                     biFile = New BinaryWriter(bfsFile)
                     r.GetBytes(2, 0, bArray, 0, CInt(LayerSizeArray(0)))
@@ -163,7 +163,7 @@ Partial Public Class QueryBase_Web
                     biFile.Close()
                     bfsFile.Close()
 
-                    ReDim shxArray(CInt(LayerSizeArray(1)))
+                    ReDim shxArray(CInt(LayerSizeArray(1)) - 1)
                     bfsShxFile = New FileStream(p_DestinationPath & "/" & ClNid_Drv.Item("Layer_Name").ToString & ".Shx", FileMode.Create)
                     biShxFile = New BinaryWriter(bfsShxFile)
                     r.GetBytes(3, 0, shxArray, 0, CInt(LayerSizeArray(1)))
@@ -172,7 +172,7 @@ Partial Public Class QueryBase_Web
                     biShxFile.Close()
                     bfsShxFile.Close()
 
-                    ReDim dbfArray(CInt(LayerSizeArray(2)))
+                    ReDim dbfArray(CInt(LayerSizeArray(2)) - 1)
                     bfsDbfFile = New FileStream(p_DestinationPath & "/" & ClNid_Drv.Item("Layer_Name").ToString & ".Dbf", FileMode.Create)
                     biDbfFile = New BinaryWriter(bfsDbfFile)
                     r.GetBytes(4, 0, dbfArray, 0, CInt(LayerSizeArray(2)))

@@ -116,7 +116,7 @@ CREATE TABLE UT_Area_Map (
 
 CREATE TABLE UT_Area_Map_Layer (
     Layer_NId int AUTO_INCREMENT PRIMARY KEY,
-    Layer_Size int,
+    Layer_Size varchar(255),
     Layer_Shp longblob,
     Layer_Shx longblob,
     Layer_Dbf longblob,

@@ -1,0 +1,146 @@
+' Jobs 12 to 15: maps and shape files, footnotes/sources/metadata, notes, free-text search.
+' Each Theory runs QueryBase (web False) and QueryBase_Web (web True) where both have the member;
+' files go only under a temporary folder.
+Public Class Jobs12To15Tests
+    Implements IDisposable
+
+    Private ReadOnly m_Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "Jobs12To15_" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        SeedJobs12To15()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If IO.Directory.Exists(m_Folder) Then IO.Directory.Delete(m_Folder, True)
+    End Sub
+
+    Private Function Selection(ByVal p_Indicators As String, Optional ByVal p_Areas As String = "", Optional ByVal p_Time As String = "") As UserSelections
+        Dim l_Selection As UserSelections = TestDb.Selection()
+        l_Selection.Indicators = p_Indicators
+        l_Selection.Areas = p_Areas
+        l_Selection.Time = p_Time
+        l_Selection.StoragePath = IO.Path.Combine(m_Folder, "selection.bin")
+        Return l_Selection
+    End Function
+
+    Private Shared Function Open(ByVal p_Web As Boolean, ByVal p_Selection As UserSelections) As IDisposable
+        If p_Web Then Return New QueryBase_Web(p_Selection)
+        Return New QueryBase(p_Selection)
+    End Function
+
+    ' The column's values, in the view's order or sorted by p_Sort
+    Public Shared Function Column(ByVal p_View As DataView, ByVal p_Column As String, Optional ByVal p_Sort As String = "") As String
+        Dim l_Values As New List(Of String)
+        If p_Sort.Length > 0 Then p_View.Sort = p_Sort
+        For Each l_Row As DataRowView In p_View
+            l_Values.Add(l_Row(p_Column).ToString())
+        Next
+        Return String.Join(",", l_Values)
+    End Function
+
+    Public Shared Function Column(ByVal p_Reader As IDataReader, ByVal p_Column As String) As String
+        Dim l_Values As New List(Of String)
+        While p_Reader.Read()
+            l_Values.Add(p_Reader(p_Column).ToString())
+        End While
+        p_Reader.Close()
+        l_Values.Sort()
+        Return String.Join(",", l_Values)
+    End Function
+
+    ' A comma list with its items sorted
+    Public Shared Function Sorted(ByVal p_List As String) As String
+        Dim l_Items() As String = p_List.Split(","c)
+        Array.Sort(l_Items)
+        Return String.Join(",", l_Items)
+    End Function
+
+    Public Shared Function Values(ByVal p_Row As DataRowView) As String
+        Return String.Join("|", p_Row.Row.ItemArray)
+    End Function
+
+    ' The layer's three files in the folder hold exactly the stored bytes
+    Private Sub AssertLayerFiles(ByVal p_LayerNId As Integer, ByVal p_Name As String)
+        Dim l_Extensions() As String = {".Shp", ".Shx", ".Dbf"}
+        For l_Index As Integer = 0 To 2
+            Assert.Equal(LayerFiles(p_LayerNId)(l_Index), IO.File.ReadAllBytes(IO.Path.Combine(m_Folder, p_Name & l_Extensions(l_Index))))
+        Next
+    End Sub
+
+#Region "Job 12: maps and shape files"
+
+    <Theory, InlineData(False), InlineData(True)>
+    Public Sub Job12_MapDataAndLayerFiles(ByVal p_Web As Boolean)
+        Using l_Query As IDisposable = Open(p_Web, Selection("1"))
+            Dim q As Object = l_Query
+            Assert.Equal("Total,Female", Column(q.Map_IUS(), "Subgroup_Val"))
+            Assert.Equal("2,3", Column(q.Map_GetData("1", "", "", 2), "Data_NId", "Data_NId"))
+            Assert.Equal("1,3", Column(q.Area_GetLayers(m_Folder, "1,3"), "Layer_NId"))
+            AssertLayerFiles(1, "WorldLayer")
+            AssertLayerFiles(3, "NepalRivers")
+            Assert.Equal(LayerFiles(2)(0), q.Map_GetLayerObject_Online(2)(0)("Layer_Shp"))
+        End Using
+    End Sub
+
+    ' Areas chosen: their layers; else the layers of the areas that hold data of the indicators and time
+    <Theory>
+    <InlineData(False, "", "1", "", "WorldLayer")>
+    <InlineData(True, "", "1", "", "WorldLayer")>
+    <InlineData(False, "2", "", "3", "NepalLayer,NepalRivers")>
+    <InlineData(True, "2", "", "3", "NepalLayer,NepalRivers")>
+    <InlineData(False, "2", "", "1", "WorldLayer")>
+    <InlineData(True, "1", "", "1", "NepalLayer,NepalRivers")>
+    Public Sub Job12_MapGetAreasFollowsTheSelection(ByVal p_Web As Boolean, ByVal p_Indicators As String, ByVal p_Areas As String, ByVal p_Time As String, ByVal p_Layers As String)
+        Using l_Query As IDisposable = Open(p_Web, Selection(p_Indicators, p_Areas, p_Time))
+            Dim l_Layers As DataView = CObj(l_Query).Map_GetAreas(m_Folder)
+            Assert.Equal(p_Layers, Column(l_Layers, "Layer_Name", "Layer_Name"))
+            For Each l_Layer As DataRowView In l_Layers
+                AssertLayerFiles(CInt(l_Layer("Layer_NId")), l_Layer("Layer_Name").ToString())
+            Next
+        End Using
+    End Sub
+
+    ' A map of an area names only its base layer, not feature layers; a file already there is
+    ' written again only when the layer was updated after it
+    <Theory>
+    <InlineData(False, "2999-01-01", True)>
+    <InlineData(True, "2999-01-01", True)>
+    <InlineData(False, "2000-01-01", False)>
+    <InlineData(True, "2000-01-01", False)>
+    Public Sub Job12_AreaGetMapWritesOnlyNewerLayers(ByVal p_Web As Boolean, ByVal p_Updated As String, ByVal p_Written As Boolean)
+        Exec("UPDATE UT_Area_Map_Layer SET Update_Timestamp='" & p_Updated & "'")
+        IO.Directory.CreateDirectory(m_Folder)
+        Dim l_Shp As String = IO.Path.Combine(m_Folder, "NepalLayer.Shp")
+        IO.File.WriteAllBytes(l_Shp, {99})
+        Using l_Query As IDisposable = Open(p_Web, Selection(""))
+            Dim q As Object = l_Query
+            Assert.Equal("2", Column(q.Area_GetMapLayerName(2), "Layer_NId"))
+            Assert.Equal(l_Shp.Replace("\", "/"), q.Area_GetMap(2, m_Folder)(0)("AreaMapLocation").ToString().Replace("\", "/"))
+        End Using
+        If p_Written Then
+            AssertLayerFiles(2, "NepalLayer")
+        Else
+            Assert.Equal(New Byte() {99}, IO.File.ReadAllBytes(l_Shp))
+        End If
+        Assert.False(IO.File.Exists(IO.Path.Combine(m_Folder, "NepalRivers.Shp")))
+    End Sub
+
+    ' A most-recent map (time 0) leaves the selection's filter type as it was, so a later map
+    ' of one time period still reads the whole data view
+    <Theory, InlineData(False), InlineData(True)>
+    Public Sub Job12_MostRecentMapKeepsTheFilterType(ByVal p_Web As Boolean)
+        Using l_Query As IDisposable = Open(p_Web, Selection("1"))
+            Dim q As Object = l_Query
+            Assert.Equal("2", Column(q.Map_GetData(1, 1, 1), "Data_NId"))
+            Assert.Equal("3", Column(q.Map_GetData("1", "1", "2"), "Data_NId"))
+            Assert.Equal("1", Column(q.Map_GetData("1", "", "", 1), "Data_NId"))
+            If Not p_Web Then
+                Assert.Equal(2, CInt(q.MAP_IUS_MinMax("1", "", "", True)(0)("DV_COUNTS")))
+                Assert.Equal(3, CInt(q.MAP_IUS_MinMax("1")(0)("DV_COUNTS")))
+            End If
+        End Using
+    End Sub
+
+#End Region
+
+End Class
