@@ -273,7 +273,7 @@ Partial Public Class QueryBase
             If m_userSelection.ShowIUS Then
                 m_whereCriteria = m_whereCriteria & " D.IUSNID in (" & m_userSelection.Indicators & ")"
             Else
-                m_whereCriteria = m_whereCriteria & " ICIUS.IC_Nid=IC.IC_NId AND ICIUS.IC_IUSNID=IUS.IUSNID AND IUS.Indicator_Nid=I.Indicator_Nid AND IUS.Unit_Nid=U.Unit_Nid AND IUS.Subgroup_Val_Nid=S.Subgroup_Val_Nid AND I.Indicator_Nid in (" & m_userSelection.Indicators & ")"
+                m_whereCriteria = m_whereCriteria & " ICIUS.IC_Nid=IC.IC_NId AND ICIUS.IUSNId=IUS.IUSNID AND IUS.Indicator_Nid=I.Indicator_Nid AND IUS.Unit_Nid=U.Unit_Nid AND IUS.Subgroup_Val_Nid=S.Subgroup_Val_Nid AND I.Indicator_Nid in (" & m_userSelection.Indicators & ")"
             End If
         End If
 
@@ -340,7 +340,7 @@ Partial Public Class QueryBase
         Dim tempRow As DataRow = tblInfo.NewRow
         Dim valueData As DataView
 
-        valueData = ExtractDataView("SELECT I.Indicator_Name, U.Unit_Name, S.Subgroup_Val,D.Data_Denominator FROM " & m_userSelection.DataPrefix & "Data D," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS," & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I," & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage & " U WHERE D.Data_Denominator = IUS.IUSNId AND I.Indicator_NId = IUS.Indicator_NId AND U.Unit_NId = IUS.Unit_NId AND S.Subgroup_Val_NId = IUS.Subgroup_Val_NId AND D.Data_NId=" & p_RowNid)
+        valueData = ExtractDataView("SELECT I.Indicator_Name, U.Unit_Name, S.Subgroup_Val,D.Data_Denominator FROM " & m_userSelection.DataPrefix & "Data D," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS," & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I," & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage & " U WHERE D.IUSNId = IUS.IUSNId AND I.Indicator_NId = IUS.Indicator_NId AND U.Unit_NId = IUS.Unit_NId AND S.Subgroup_Val_NId = IUS.Subgroup_Val_NId AND D.Data_NId=" & p_RowNid)
         If valueData.Count > 0 Then
             tempRow(0) = valueData(0)("Indicator_Name")
             tempRow(1) = valueData(0)("Unit_Name")

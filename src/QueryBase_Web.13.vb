@@ -187,7 +187,7 @@ Partial Public Class QueryBase_Web
             If (m_userSelection.ShowIUS) Then
                 WhereClause = WhereClause & " D.Source_NId=IC.IC_NId AND D.IUSNID in (" & NIdList(m_userSelection.Indicators) & ")"
             Else
-                WhereClause = WhereClause & " D.Source_NId=IC.IC_NId AND ICIUS.IC_Nid=IC.IC_NId AND ICIUS.IC_IUSNID=IUS.IUSNID AND IUS.Indicator_Nid=I.Indicator_Nid AND IUS.Unit_Nid=U.Unit_Nid AND IUS.Subgroup_Val_Nid=S.Subgroup_Val_Nid AND I.Indicator_Nid in (" & NIdList(m_userSelection.Indicators) & ")"
+                WhereClause = WhereClause & " D.Source_NId=IC.IC_NId AND ICIUS.IC_Nid=IC.IC_NId AND ICIUS.IUSNId=IUS.IUSNID AND IUS.Indicator_Nid=I.Indicator_Nid AND IUS.Unit_Nid=U.Unit_Nid AND IUS.Subgroup_Val_Nid=S.Subgroup_Val_Nid AND I.Indicator_Nid in (" & NIdList(m_userSelection.Indicators) & ")"
             End If
         End If
         If (m_userSelection.NormalDeleted.Length > 0) Then
@@ -236,7 +236,7 @@ Partial Public Class QueryBase_Web
 
         'from IUSNId
         sSQL = "SELECT I.Indicator_Name, U.Unit_Name, S.Subgroup_Val,D.Data_Denominator FROM " & m_userSelection.DataPrefix & "Data D," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS," & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I," _
-             & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage & " U WHERE D.Data_Denominator = IUS.IUSNId AND I.Indicator_NId = IUS.Indicator_NId AND U.Unit_NId = IUS.Unit_NId AND S.Subgroup_Val_NId = IUS.Subgroup_Val_NId AND D.Data_NId=" & p_RowNid
+             & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage & " U WHERE D.IUSNId = IUS.IUSNId AND I.Indicator_NId = IUS.Indicator_NId AND U.Unit_NId = IUS.Unit_NId AND S.Subgroup_Val_NId = IUS.Subgroup_Val_NId AND D.Data_NId=" & p_RowNid
         oDataview = ExtractDataView(sSQL)
 
         If oDataview.Count > 0 Then

@@ -143,4 +143,43 @@ Public Class Jobs12To15Tests
 
 #End Region
 
+#Region "Job 13: footnotes, sources, metadata"
+
+    <Theory, InlineData(False), InlineData(True)>
+    Public Sub Job13_FootnotesSourcesAndMetadata(ByVal p_Web As Boolean)
+        Using l_Query As IDisposable = Open(p_Web, Selection("2"))
+            Dim q As Object = l_Query
+            Assert.Equal("Provisional,Estimated", Column(q.GetFootNote("1,2"), "FootNote"))
+            Assert.Equal("Census 2000,UNESCO_Survey 2001", Column(q.GetUniqueSourceList(), "IC_Name", "IC_Name"))
+            Assert.Equal("Literacy rate|Percent|Female|500|Estimated", Values(q.GetDataRowValues(3)(0)))
+            Assert.Equal("Literacy metadata", q.GetMetadataInfo("I", "1")(0)(0))
+            Assert.Equal("Indicator.xsl", q.GetXSLT("I", "2", True)(0)("XSLT_File"))
+            Assert.Equal("Nepal", q.GetInformationLabel(InformationSheets.Area, 2)(0)("Area_Name"))
+            If Not p_Web Then
+                Assert.Equal("Survey info", q.GetInformation(InformationSheets.Source, 21)(0)("ItemInfo"))
+                Assert.Equal("UNESCO_Survey 2001", Column(q.SelectAllSource(), "IC_Name"))
+                Assert.Equal("Census 2000,UNESCO_Survey 2001", Column(q.Source_GetAutoSelect(), "IC_Name"))
+            End If
+        End Using
+    End Sub
+
+    ' By indicator NIds the sources are those classified (Indicator_Classifications_IUS) for the
+    ' indicators' IUS; by IUS NIds those of the data rows
+    <Theory>
+    <InlineData(False, False, "1", "", "Census 2000")>
+    <InlineData(True, False, "1", "", "Census 2000")>
+    <InlineData(False, False, "2", "1", "Census 2000")>
+    <InlineData(True, False, "2", "1", "Census 2000")>
+    <InlineData(False, True, "3", "2", "UNESCO_Survey 2001")>
+    <InlineData(True, True, "3", "2", "UNESCO_Survey 2001")>
+    Public Sub Job13_GetUniqueSourceListFollowsTheSelection(ByVal p_Web As Boolean, ByVal p_ShowIUS As Boolean, ByVal p_Indicators As String, ByVal p_Time As String, ByVal p_Sources As String)
+        Dim l_Selection As UserSelections = Selection(p_Indicators, "", p_Time)
+        l_Selection.ShowIUS = p_ShowIUS
+        Using l_Query As IDisposable = Open(p_Web, l_Selection)
+            Assert.Equal(p_Sources, Column(CObj(l_Query).GetUniqueSourceList(), "IC_Name", "IC_Name"))
+        End Using
+    End Sub
+
+#End Region
+
 End Class
