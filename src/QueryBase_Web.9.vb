@@ -105,7 +105,7 @@ Partial Public Class QueryBase_Web
                         ' In this mode the selection holds indicator NIds, so they are matched
                         ' through IUS.Indicator_Nid. With ShowIUS on, they are IUS NIds
                         ' matched directly against D.IUSNID.
-                        strDataChnageFilter &= " AND IUS.Indicator_Nid in (" & strSelIndicators & ") "
+                        strDataChnageFilter &= " AND IUS.IUSNId=D.IUSNId AND IUS.Indicator_Nid in (" & strSelIndicators & ") "
                     Else
 
                         strDataChnageFilter &= " AND D.IUSNID in (" & strSelIndicators & ")"
@@ -122,7 +122,7 @@ Partial Public Class QueryBase_Web
                 ' saved IUS, time and area lists consistent with the saved Data_Nid filter.
                 If (m_userSelection.Indicators.Length > 0) Then
                     If Not m_userSelection.ShowIUS Then
-                        qryC &= " AND IUS.Indicator_Nid in (" & strSelIndicators & ") "
+                        qryC &= " AND IUS.IUSNId=D.IUSNId AND IUS.Indicator_Nid in (" & strSelIndicators & ") "
                     Else
 
                         qryC &= " AND D.IUSNID in (" & strSelIndicators & ")"
@@ -225,7 +225,7 @@ Partial Public Class QueryBase_Web
                 ' NIds, as the Indicator_Nid condition above shows. The collected IUS NIds are
                 ' therefore translated to indicator NIds before being stored.
                 If Not (m_userSelection.ShowIUS) Then
-                    qryC = "SELECT DISTINCT I.Indicator_Nid FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " AS I," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup AS IUS WHERE IUS.IUSNID IN (" & String.Join(",", aryStrQueryNoteNIDs) & ")"
+                    qryC = "SELECT DISTINCT I.Indicator_Nid FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " AS I," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup AS IUS WHERE I.Indicator_Nid=IUS.Indicator_Nid AND IUS.IUSNID IN (" & String.Join(",", aryStrQueryNoteNIDs) & ")"
                     ' Cleared so the loop below rebuilds the array from scratch with indicator
                     ' NIds instead of appending them to the IUS NIds. DISTINCT in the query
                     ' keeps it free of repeats.
@@ -368,7 +368,7 @@ Partial Public Class QueryBase_Web
                 End Try
 
                 If Not (m_userSelection.ShowIUS) Then
-                    qryC = "SELECT DISTINCT I.Indicator_Nid FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " AS I," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup AS IUS WHERE IUS.IUSNID IN (" & String.Join(",", aryStrQueryNoteNIDs) & ")"
+                    qryC = "SELECT DISTINCT I.Indicator_Nid FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " AS I," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup AS IUS WHERE I.Indicator_Nid=IUS.Indicator_Nid AND IUS.IUSNID IN (" & String.Join(",", aryStrQueryNoteNIDs) & ")"
                     ' Same translation as the comment-narrowed branch. The array is emptied so
                     ' it ends up holding only indicator NIds.
                     aryStrQueryNoteNIDs = Nothing ' Reinitialise the array variable

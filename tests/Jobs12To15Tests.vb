@@ -182,4 +182,74 @@ Public Class Jobs12To15Tests
 
 #End Region
 
+#Region "Job 14: notes"
+
+    <Theory, InlineData(False), InlineData(True)>
+    Public Sub Job14_NotesOnDataPoints(ByVal p_Web As Boolean)
+        Using l_Query As IDisposable = Open(p_Web, Selection("1,2"))
+            Dim q As Object = l_Query
+            If p_Web Then
+                Assert.True(q.isDFIDNotesAvailable())
+                Assert.Equal("Checked with census,Source agrees", Column(q.Data_Notes(1), "Notes"))
+                Assert.Equal("Ann,Bob", Column(q.Data_Notes_Profiles(), "Profile_Name"))
+                Assert.Equal("1,1,4", Column(q.Data_Notes_Filter(), "Data_Nid", "Data_Nid"))
+            Else
+                Assert.Equal(",1,3", Sorted(q.GetNotes("1")(0)("Note")))
+                Assert.Equal("Checked with census", q.GetNotesString("1")(0)("Notes"))
+                Assert.Equal("Literacy rate,Population", Column(q.Data_GetNotesDataView_Fast("1,4"), "Indicator_Name", "Data_NId"))
+            End If
+        End Using
+    End Sub
+
+    ' Only approved notes count, within the classification and profile asked for
+    <Theory>
+    <InlineData(-1, -1, "1:1,1:3,4:3")>
+    <InlineData(1, 1, "1:1")>
+    <InlineData(-1, 2, "1:3,4:3")>
+    <InlineData(2, -1, "")>
+    Public Sub Job14_WebNotesFilterTakesApprovedNotes(ByVal p_Classification As Integer, ByVal p_Profile As Integer, ByVal p_Pairs As String)
+        Using l_Query As New QueryBase_Web(Selection("1,2"))
+            Dim l_Pairs As New List(Of String)
+            Dim l_View As DataView = l_Query.Data_Notes_Filter(False, p_Classification, p_Profile)
+            l_View.Sort = "Data_Nid,Notes_NId"
+            For Each l_Row As DataRowView In l_View
+                l_Pairs.Add(l_Row("Data_Nid").ToString() & ":" & l_Row("Notes_NId").ToString())
+            Next
+            Assert.Equal(p_Pairs, String.Join(",", l_Pairs))
+        End Using
+    End Sub
+
+    ' Condition 0: data with notes, 1: by classification and/or profile, 2: of one note (taken
+    ' whether approved or not)
+    <Theory>
+    <InlineData(0, -1, -1, -1, True, "1,4")>
+    <InlineData(0, -1, -1, -1, False, "1,2,4")>
+    <InlineData(1, 2, -1, -1, True, "")>
+    <InlineData(1, 2, -1, -1, False, "2")>
+    <InlineData(1, 1, -1, 2, True, "1,4")>
+    <InlineData(2, -1, 2, -1, True, "2")>
+    Public Sub Job14_NotesFilteredDataViewTakesApprovedNotes(ByVal p_Condition As Integer, ByVal p_Classification As Integer, ByVal p_Note As Integer, ByVal p_Profile As Integer, ByVal p_ApprovedOnly As Boolean, ByVal p_DataNIds As String)
+        Using l_Query As New QueryBase(Selection("1,2"))
+            Dim l_View As DataView = l_Query.Data_GetNotesFilteredDataView(False, p_Classification, p_Note, p_Profile, p_Condition, "", p_ApprovedOnly)
+            Assert.Equal(p_DataNIds, Column(l_View, "Data_NId", "Data_NId"))
+        End Using
+    End Sub
+
+    ' Rebuilding the selection from the notes saves the indicators of the noted data only,
+    ' narrowed to the user's selection when p_WithComments is on
+    <Theory>
+    <InlineData(False, "1,2", "1", "1,2", "1,1,4")>
+    <InlineData(True, "1", "1", "2", "1")>
+    Public Sub Job14_WebNotesFilterSavesTheSelection(ByVal p_WithComments As Boolean, ByVal p_Indicators As String, ByVal p_Time As String, ByVal p_Areas As String, ByVal p_DataNIds As String)
+        Dim l_Selection As UserSelections = Selection("1")
+        Using l_Query As New QueryBase_Web(l_Selection)
+            Assert.NotNull(l_Query.Data_Notes_Filter(p_WithComments, -1, -1, False))
+        End Using
+        Dim l_Saved As UserSelections = UserSelections.Load(l_Selection.StoragePath)
+        Assert.Equal({p_Indicators, p_Time, p_Areas, p_DataNIds},
+                     {Sorted(l_Saved.Indicators), Sorted(l_Saved.Time), Sorted(l_Saved.Areas), Sorted(l_Saved.Filters.Replace("Data_Nid IN (", "").TrimEnd(")"c))})
+    End Sub
+
+#End Region
+
 End Class
