@@ -252,4 +252,42 @@ Public Class Jobs12To15Tests
 
 #End Region
 
+#Region "Job 15: free-text search"
+
+    <Theory, InlineData(False), InlineData(True)>
+    Public Sub Job15_TextSearchSetsTheSelection(ByVal p_Web As Boolean)
+        Dim l_Selection As UserSelections = Selection("")
+        Using l_Query As IDisposable = Open(p_Web, l_Selection)
+            Dim l_Result As Object = CObj(l_Query).Data_TextSearch("Nepal literacy")
+            If p_Web Then
+                Assert.True(l_Result)
+                Dim l_Saved As UserSelections = UserSelections.Load(l_Selection.StoragePath)
+                Assert.Equal({"True", "1,2", "1,2", "2"}, {l_Saved.ShowIUS.ToString(), Sorted(l_Saved.Indicators), Sorted(l_Saved.Time), l_Saved.Areas})
+            Else
+                Assert.Equal("1,2||2", Values(l_Result(0)))
+            End If
+        End Using
+    End Sub
+
+    ' Words are matched one by one; a quoted phrase as a whole; an unclosed quote splits at spaces
+    <Theory>
+    <InlineData("rate Nepal", "1,2||2")>
+    <InlineData("""rate Nepal""", Nothing)>
+    <InlineData("""Literacy rate"" 2001", "1,2|2|")>
+    <InlineData("""Literacy rate", "1,2||")>
+    <InlineData("female ""2001""", "2|2|")>
+    Public Sub Job15_TextSearchSplitsWordsAndPhrases(ByVal p_Pattern As String, ByVal p_Found As String)
+        Using l_Query As New QueryBase(Selection(""))
+            Dim l_Result As DataView = l_Query.Data_TextSearch(p_Pattern)
+            Assert.Equal(p_Found, If(l_Result Is Nothing, Nothing, Values(l_Result(0))))
+        End Using
+        Dim l_Selection As UserSelections = Selection("")
+        Using l_Query As New QueryBase_Web(l_Selection)
+            Assert.Equal(p_Found IsNot Nothing, l_Query.Data_TextSearch(p_Pattern))
+        End Using
+        Assert.Equal(p_Found IsNot Nothing, IO.File.Exists(l_Selection.StoragePath))
+    End Sub
+
+#End Region
+
 End Class
