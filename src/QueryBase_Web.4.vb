@@ -378,7 +378,7 @@ Partial Public Class QueryBase_Web
                 If strSelection.Length > 0 Then
                     strSelection += ","
                 End If
-                strSelection += myDataView.Item(intRow)(0)
+                strSelection &= myDataView.Item(intRow)(0)
             Next
         End If
         strQuery = Me.MainQuery(strSelection, False, "")
