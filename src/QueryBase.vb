@@ -49,7 +49,7 @@ Partial Public Class QueryBase
             Dim SQLString As String
             SQLString = "SELECT DISTINCT "
             If Not Me.m_userSelection.FilterBySubgroup Then
-                SQLString += "I.Indicator_NId, S.Subgroup_Val_NId, I.Indicator_Name, I.indicator_Global, I.Indicator_Nid,"
+                SQLString += DataBase.GetConcatenatedValues("I.Indicator_NId,S.Subgroup_Val_NId", m_userSelection.ServerType) & " As ISG, I.Indicator_NId, S.Subgroup_Val_NId, I.Indicator_Name, I.indicator_Global, I.Indicator_Nid,"
             Else
                 SQLString += "S.Subgroup_Val_NId,"
             End If
@@ -81,7 +81,7 @@ Partial Public Class QueryBase
             Dim SQLString As String
             SQLString = "SELECT DISTINCT "
             If Not Me.m_userSelection.FilterByUnit Then
-                SQLString += "I.Indicator_NId, U.Unit_NId, I.Indicator_Name, I.indicator_Global, I.Indicator_Nid"
+                SQLString += DataBase.GetConcatenatedValues("I.Indicator_NId,U.Unit_NId", m_userSelection.ServerType) & " As IU, I.Indicator_NId, U.Unit_NId, I.Indicator_Name, I.indicator_Global, I.Indicator_Nid"
             Else
                 SQLString += "U.Unit_Nid"
             End If

@@ -412,7 +412,7 @@ Partial Public Class QueryBase
             Dim strSourceQuery As String
             strSourceQuery = "SELECT DISTINCT "
             If Not m_userSelection.FilterBySource Then
-                strSourceQuery = strSourceQuery & "D.IUSNID, D.Source_NId, I.Indicator_Name,I.indicator_Global,I.Indicator_Nid,U.Unit_Name,S.Subgroup_Val,U.Unit_Global,S.Subgroup_Val_Global"
+                strSourceQuery = strSourceQuery & GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " As IUSS, D.IUSNID, D.Source_NId, I.Indicator_Name,I.indicator_Global,I.Indicator_Nid,U.Unit_Name,S.Subgroup_Val,U.Unit_Global,S.Subgroup_Val_Global"
             Else
                 strSourceQuery = strSourceQuery & "D.Source_NId"
             End If
