@@ -540,7 +540,7 @@ Partial Public Class QueryBase
                 Dim iCount As Integer
 
                 For iCount = 0 To strArray.Length - 1
-                    If m_userSelection.NormalDeleted.IndexOf(strArray(iCount)) = -1 Then
+                    If ("," & m_userSelection.NormalDeleted & ",").IndexOf("," & strArray(iCount) & ",") = -1 Then
                         If m_userSelection.NormalDeleted.Length > 0 Then
                             m_userSelection.NormalDeleted = m_userSelection.NormalDeleted & ","
                         End If
