@@ -54,11 +54,7 @@ Public Class Jobs01To06Tests
     ''' <summary>The test database after Seed, with these indicators, areas and periods selected.</summary>
     Private Shared Function Seeded(ByVal p_Indicators As String, Optional ByVal p_Areas As String = "", Optional ByVal p_Time As String = "") As UserSelections
         Seed()
-        Dim l_Selection As UserSelections = Selection()
-        l_Selection.Indicators = p_Indicators
-        l_Selection.Areas = p_Areas
-        l_Selection.Time = p_Time
-        Return l_Selection
+        Return Selection(p_Indicators, p_Areas, p_Time)
     End Function
 
     <Fact>

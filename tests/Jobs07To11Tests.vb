@@ -38,11 +38,6 @@ Public Class Jobs07To11Tests
     End Function
 
     ''' <summary>QueryBase_Web or QueryBase on the selection; its members are called late-bound.</summary>
-    Private Shared Function Open(ByVal p_Web As Boolean, ByVal p_Selection As UserSelections) As IDisposable
-        If p_Web Then Return New QueryBase_Web(p_Selection)
-        Return New QueryBase(p_Selection)
-    End Function
-
     ''' <summary>Runs the check on QueryBase, then on QueryBase_Web, each opened on the selection.</summary>
     Private Shared Sub OnBoth(ByVal p_Selection As UserSelections, ByVal p_Check As Action(Of Object, Boolean))
         For Each l_Web As Boolean In {False, True}

@@ -15,17 +15,9 @@ Public Class Jobs12To15Tests
     End Sub
 
     Private Function Selection(ByVal p_Indicators As String, Optional ByVal p_Areas As String = "", Optional ByVal p_Time As String = "") As UserSelections
-        Dim l_Selection As UserSelections = TestDb.Selection()
-        l_Selection.Indicators = p_Indicators
-        l_Selection.Areas = p_Areas
-        l_Selection.Time = p_Time
+        Dim l_Selection As UserSelections = TestDb.Selection(p_Indicators, p_Areas, p_Time)
         l_Selection.StoragePath = IO.Path.Combine(m_Folder, "selection.bin")
         Return l_Selection
-    End Function
-
-    Private Shared Function Open(ByVal p_Web As Boolean, ByVal p_Selection As UserSelections) As IDisposable
-        If p_Web Then Return New QueryBase_Web(p_Selection)
-        Return New QueryBase(p_Selection)
     End Function
 
     ' The column's values, in the view's order or sorted by p_Sort

@@ -1,14 +1,6 @@
 ' Jobs 16 to 19: goal/target report data, range check, data-entry grids, assistant.
 Public Class Jobs16To19Tests
 
-    Private Shared Function Selected(ByVal p_Indicators As String, ByVal p_Areas As String, Optional ByVal p_Time As String = "") As UserSelections
-        Dim l_Selection As UserSelections = Selection()
-        l_Selection.Indicators = p_Indicators
-        l_Selection.Areas = p_Areas
-        l_Selection.Time = p_Time
-        Return l_Selection
-    End Function
-
     Private Shared Function Column(ByVal p_View As DataView, ByVal p_Name As String) As String()
         Dim l_Values As New List(Of String)
         For Each l_Row As DataRowView In p_View
@@ -26,7 +18,7 @@ Public Class Jobs16To19Tests
     <Fact>
     Public Sub Job16_GoalReportOfTheSelection()
         SeedJobs16To19()
-        Using l_Query As New QueryBase(Selected("1,2", "1,2")), l_Web As New QueryBase_Web(Selected("1,2", "2"))
+        Using l_Query As New QueryBase(Selection("1,2", "1,2")), l_Web As New QueryBase_Web(Selection("1,2", "2"))
             Dim l_Data As DataView = l_Query.CAP_GetDataView("2", "1", "'2001'")
             Assert.Equal({"48"}, Column(l_Data, "Data_Value"))
             Assert.Equal("Goal 1", l_Data(0)("GOAL"))
@@ -47,11 +39,11 @@ Public Class Jobs16To19Tests
         SeedJobs16To19()
         Dim l_View As DataView
         If p_Web Then
-            Using l_Query As New QueryBase_Web(Selected("1,2", "1,2"))
+            Using l_Query As New QueryBase_Web(Selection("1,2", "1,2"))
                 l_View = l_Query.Data_CAPGetFilteredDataView_Fast_NEW()
             End Using
         Else
-            Using l_Query As New QueryBase(Selected("1,2", "1,2"))
+            Using l_Query As New QueryBase(Selection("1,2", "1,2"))
                 l_View = l_Query.Data_CAPGetFilteredDataView_Fast_NEW()
             End Using
         End If
@@ -62,12 +54,12 @@ Public Class Jobs16To19Tests
     <Fact>
     Public Sub Job16_RecommendedSourceIsChosen()
         SeedJobs16To19()
-        Using l_Query As New QueryBase(Selected("1,2", "")), l_Web As New QueryBase_Web(Selected("1", "2"))
+        Using l_Query As New QueryBase(Selection("1,2", "")), l_Web As New QueryBase_Web(Selection("1", "2"))
             Dim l_Sources As DataView = l_Query.CAP_GetRecommendSource("1,2", "1")
             l_Sources.Sort = "IUSNID"
             Assert.Equal({"1", "3"}, Column(l_Sources, "IUSNID"))
             Assert.Equal({"10", "11"}, Column(l_Sources, "Source_NId"))
-            Dim l_Data As DataView = l_Web.MainQueryWithRecommendedSource(Selected("1", "2", "1"), "Source_Nid").Tables(0).DefaultView
+            Dim l_Data As DataView = l_Web.MainQueryWithRecommendedSource(Selection("1", "2", "1"), "Source_Nid").Tables(0).DefaultView
             Assert.Equal({"10", "11"}, Column(l_Data, "Source_Nid"))
             Assert.Equal({"True", "False"}, Column(l_Data, "RecommendedSource"))
         End Using
@@ -113,7 +105,7 @@ Public Class Jobs16To19Tests
     <Fact>
     Public Sub Job18_DataEntryGrids()
         SeedJobs16To19()
-        Dim l_Selection As UserSelections = Selected("1", "2", "1,2")
+        Dim l_Selection As UserSelections = Selection("1", "2", "1,2")
         l_Selection.SG_Exp = "1"
         Using l_Query As New QueryBase(l_Selection)
             Dim l_Grid As DataView = l_Query.Data_GetAutoSelect_Exp()
@@ -128,7 +120,7 @@ Public Class Jobs16To19Tests
     <Fact>
     Public Sub Job18_MostRecentGrid()
         SeedJobs16To19()
-        Dim l_Selection As UserSelections = Selected("1,2", "2")
+        Dim l_Selection As UserSelections = Selection("1,2", "2")
         l_Selection.FilterType = CurrentFilterType.MRD
         Using l_Query As New QueryBase(l_Selection)
             Dim l_Grid As DataView = l_Query.Data_GetAutoSelect_Exp()
@@ -144,7 +136,7 @@ Public Class Jobs16To19Tests
     <InlineData("1,2", "", "", 24)>
     Public Sub Job18_BlankGridIsTheCrossProduct(ByVal p_Indicators As String, ByVal p_SG As String, ByVal p_Source As String, ByVal p_Rows As Integer)
         SeedJobs16To19()
-        Dim l_Selection As UserSelections = Selected(p_Indicators, "1,2", "1,2")
+        Dim l_Selection As UserSelections = Selection(p_Indicators, "1,2", "1,2")
         l_Selection.SG_Exp = p_SG
         l_Selection.Source = p_Source
         Using l_Query As New QueryBase(l_Selection)

@@ -35,12 +35,6 @@ Public Class Jobs20To21Tests
              "INSERT INTO UT_Assistant_Topic_en (Topic_NId,Topic_Name) VALUES (1,'Literacy')")
     End Sub
 
-    ''' <summary>The class as a caller opens it (late bound, so both classes take one path).</summary>
-    Private Shared Function Open(ByVal p_Web As Boolean, ByVal p_Selection As UserSelections) As Object
-        If p_Web Then Return New QueryBase_Web(p_Selection)
-        Return New QueryBase(p_Selection)
-    End Function
-
     ''' <summary>The values of one column, sorted and joined with commas.</summary>
     Private Shared Function Column(ByVal p_View As DataView, ByVal p_Name As String) As String
         Dim l_Values As New List(Of String)

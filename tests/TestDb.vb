@@ -29,6 +29,21 @@ Public Module TestDb
         Return l_Selection
     End Function
 
+    ''' <summary>The selection with these indicators, areas and periods.</summary>
+    Public Function Selection(ByVal p_Indicators As String, Optional ByVal p_Areas As String = "", Optional ByVal p_Time As String = "") As UserSelections
+        Dim l_Selection As UserSelections = Selection()
+        l_Selection.Indicators = p_Indicators
+        l_Selection.Areas = p_Areas
+        l_Selection.Time = p_Time
+        Return l_Selection
+    End Function
+
+    ''' <summary>QueryBase_Web or QueryBase on the selection, for checks that run on both classes.</summary>
+    Public Function Open(ByVal p_Web As Boolean, ByVal p_Selection As UserSelections) As IDisposable
+        If p_Web Then Return New QueryBase_Web(p_Selection)
+        Return New QueryBase(p_Selection)
+    End Function
+
     ''' <summary>Runs each statement on the test database.</summary>
     Public Sub Exec(ByVal ParamArray p_Sql() As String)
         Using l_Db As New DI5_DB.DataBase(DI5_DB.DBServerType.MY_SQL, Name, Password, Host, User)
