@@ -6,7 +6,7 @@ Partial Public Class QueryBase
     Public Function GetDistinctFootnote_NIDs() As DataView
         Dim sSQL As String
         Dim data As New DataView
-        sSQL = "SELECT D.FootNote_Nid,F.Footnote FROM " & _
+        sSQL = "SELECT DISTINCT D.FootNote_Nid,F.Footnote FROM " & _
                 m_userSelection.DataPrefix & "FootNote" & _
                 m_userSelection.DefaultLanguage & " F," & _
                 m_userSelection.DataPrefix & "Subgroup_Vals" & _

@@ -182,6 +182,8 @@ Partial Public Class QueryBase
         If sGID.Length > 0 And sUnitGID.Length = 0 And sSubgroupGID.Length = 0 Then
             'The Indicator wise I,U,S
             strQuery = strQuery & " AND I.Indicator_Gid in (" & sGID & ")"
+        ElseIf sGID.Length > 0 And sUnitGID.Length > 0 And sSubgroupGID.Length > 0 Then
+            strQuery = strQuery & " AND I.Indicator_Gid in (" & sGID & ") AND U.Unit_GId in (" & sUnitGID & ") AND SG.Subgroup_Val_GId in (" & sSubgroupGID & ")"
         End If
         If sItmSortOrder.Length > 0 Then
             strQuery = strQuery & " Order By " & sItmSortOrder

@@ -302,7 +302,7 @@ Partial Public Class QueryBase_Web
 
     Public Function Data_Notes_DV(ByVal p_Dataids As String, ByVal GetUniqueNotes As Boolean) As DataView
         If GetUniqueNotes Then
-            Return ExtractDataView("SELECT N.Notes_Nid,N.Notes FROM " & m_userSelection.DataPrefix & "Notes" & m_userSelection.DefaultLanguage & " AS N," & m_userSelection.DataPrefix & "Notes_Data AS ND WHERE N.Notes_NId=ND.Notes_NId AND ND.Data_NId IN (" & ToNIdList(p_Dataids) & ")")
+            Return ExtractDataView("SELECT DISTINCT N.Notes_Nid,N.Notes FROM " & m_userSelection.DataPrefix & "Notes" & m_userSelection.DefaultLanguage & " AS N," & m_userSelection.DataPrefix & "Notes_Data AS ND WHERE N.Notes_NId=ND.Notes_NId AND ND.Data_NId IN (" & ToNIdList(p_Dataids) & ")")
         End If
         Return ExtractDataView("SELECT ND.Data_Nid,N.Notes_Nid,N.Notes FROM " & m_userSelection.DataPrefix & "Notes" & m_userSelection.DefaultLanguage & " AS N," & m_userSelection.DataPrefix & "Notes_Data AS ND WHERE N.Notes_NId=ND.Notes_NId AND ND.Data_NId IN (" & ToNIdList(p_Dataids) & ")")
     End Function

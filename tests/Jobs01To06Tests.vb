@@ -197,6 +197,7 @@ Public Class Jobs01To06Tests
             l_NIds.Sort = "Field_Name, NID"
             Assert.Equal("11,1,2,2", Csv(l_NIds, "NID"))
             Assert.Equal("3", Csv(l_Query.MDG_GetGIdsAgainstIUSNID("3"), "IUSNId"))
+            Assert.Equal("2", Csv(l_Query.MDG_Get_IUS_GIds("'LIT'", "'PCT'", "'F'"), "IUSNId"))
             Assert.Equal("LIT,LIT", Csv(l_Web.MDG_IndicatorGid("LIT"), "Indicator_GId"))
         End Using
     End Sub

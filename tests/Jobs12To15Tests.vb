@@ -155,6 +155,14 @@ Public Class Jobs12To15Tests
         End Using
     End Sub
 
+    ' A footnote on several rows of the selection comes back once
+    <Theory, InlineData(False), InlineData(True)>
+    Public Sub Job13_DistinctFootnotesComeOnce(ByVal p_Web As Boolean)
+        Using l_Query As IDisposable = Open(p_Web, Selection("1"))
+            Assert.Equal("1,2", Column(CObj(l_Query).GetDistinctFootnote_NIDs(), "FootNote_Nid"))
+        End Using
+    End Sub
+
     ' By indicator NIds the sources are those classified (Indicator_Classifications_IUS) for the
     ' indicators' IUS; by IUS NIds those of the data rows
     <Theory>
@@ -185,6 +193,7 @@ Public Class Jobs12To15Tests
                 Assert.Equal("Checked with census,Source agrees", Column(q.Data_Notes(1), "Notes"))
                 Assert.Equal("Ann,Bob", Column(q.Data_Notes_Profiles(), "Profile_Name"))
                 Assert.Equal("1,1,4", Column(q.Data_Notes_Filter(), "Data_Nid", "Data_Nid"))
+                Assert.Equal("1,3", Column(q.Data_Notes_DV("1,4", True), "Notes_Nid", "Notes_Nid"))
             Else
                 Assert.Equal(",1,3", Sorted(q.GetNotes("1")(0)("Note")))
                 Assert.Equal("Checked with census", q.GetNotesString("1")(0)("Notes"))
