@@ -228,11 +228,11 @@ Partial Public Class QueryBase_Web
         Dim intCount As Integer
         Dim Datareader As IDataReader
 
+        ' The count and the id list read below both come from getQuery with the same
+        ' selection arguments, so page bounds computed from the count index into that
+        ' list.
+        intCount = CInt(m_ActiveConnection.ExecuteScalar(Me.MainQuery("", True, "count(D.Data_Nid)")))
         If Not p_SupressPaging Then
-            ' The count and the id list read below both come from getQuery with the same
-            ' selection arguments, so page bounds computed from the count index into that
-            ' list.
-            intCount = CInt(m_ActiveConnection.ExecuteScalar(Me.MainQuery("", True, "count(D.Data_Nid)")))
             If intCount = 0 Then
                 m_Records = 0
                 m_PagingRequired = False
@@ -241,6 +241,8 @@ Partial Public Class QueryBase_Web
             End If
             m_Records = intCount
             m_PagingRequired = True
+        Else
+            m_Records = intCount
         End If
 
         ' "/" is floating division, so a partial page rounds up: 230 records at PageSize 50 is
@@ -390,6 +392,7 @@ Partial Public Class QueryBase_Web
             ' after the DataSet is disposed. If there is no table, dvData stays Nothing and so
             ' does the return value.
             dvData = dsData.Tables(0).DefaultView
+            If p_SupressPaging Then intCount = dvData.Count
             dsData.Dispose()
         Catch ex As Exception
             objError = ex
@@ -454,6 +457,15 @@ Partial Public Class QueryBase_Web
         ' Strip out all but the most recent ones
         ' Get query and convert to comma separated list to use as Data_Nid input to further queries
         strMRDQuery = MRDQuery_New(dvIds)
+        ' Back to the rows' own order, the selection's sort, so that a page holds its rows
+        If strMRDQuery.Length > 0 Then
+            dvIds.Sort = ""
+            dvIds.RowFilter = "Data_NId IN (" & strMRDQuery & ")"
+            strMRDQuery = ""
+            For Each drvId As DataRowView In dvIds
+                strMRDQuery &= IIf(strMRDQuery.Length > 0, ",", "") & drvId("Data_NId").ToString
+            Next
+        End If
         dvIds.Dispose()
         ' MRDQuery_New's result is treated as a comma-separated Data_NId list. An empty string
         ' means none, and "4,7,9" counts as 3 records.

@@ -92,6 +92,7 @@ Public Class Jobs07To11Tests
     <InlineData(True, 9, 5, 5, False, "1,7", 3, True)>
     <InlineData(True, -99, 5, 5, False, "1,7", 3, True)>
     <InlineData(True, 1, 100, 20, False, AllIds, 1, False)>
+    <InlineData(True, 2, 5, 5, True, AllIds, 1, True)>
     Public Sub DataView_PageBounds(ByVal p_Web As Boolean, ByVal p_Page As Integer, ByVal p_PageSize As Integer, ByVal p_PageAfter As Integer, ByVal p_Suppress As Boolean,
                                    ByVal p_Ids As String, ByVal p_Pages As Integer, ByVal p_PagingRequired As Boolean)
         SeedData()
@@ -122,6 +123,19 @@ Public Class Jobs07To11Tests
             l_Query.IncludeNumericDataOnly = p_NumericOnly
             Assert.Equal(p_Ids, Ids(l_Query.Data_GetDataView_Fast()))
             If p_Web Then Assert.Equal(p_Ids, Ids(l_Query.Data_GetDataView_Web()))
+        End Using
+    End Sub
+
+    ' A call with paging suppressed counts the rows and leaves the page asked for to the next call
+    <Fact>
+    Public Sub DataViewWeb_SuppressedCallCountsAndKeepsThePage()
+        SeedData()
+        Dim l_Selection As UserSelections = Sel(5, 5)
+        l_Selection.PageNumber = 2
+        Using l_Query As New QueryBase_Web(l_Selection)
+            Assert.Equal(AllIds, Ids(l_Query.Data_GetDataView_Web(True)))
+            Assert.Equal(12, l_Query.Records)
+            Assert.Equal("9,12,2,5,10", Ids(l_Query.Data_GetDataView_Web(False)))
         End Using
     End Sub
 
@@ -183,10 +197,9 @@ Public Class Jobs07To11Tests
         Dim l_Selection As UserSelections = Sel(4, 4)
         l_Selection.PageNumber = 2
         OnBoth(l_Selection, Sub(l_Query, l_Web)
-            Dim l_Page As DataView = l_Query.Data_GetMostRecent()
-            ' QueryBase pages the sorted view; QueryBase_Web pages the ids and then sorts the page
-            If Not l_Web Then Assert.Equal("6,9", Ids(l_Page))
-            Assert.Equal(2, l_Page.Count)
+            ' The page is cut from the most recent rows in the selection's sort
+            Assert.Equal("6,9", Ids(l_Query.Data_GetMostRecent()))
+            If l_Web Then Assert.Equal("6,9", Ids(l_Query.Data_GetMostRecent_Web()))
             Assert.Equal({6, 2}, {CInt(l_Query.Records), CInt(l_Query.Pages)})
         End Sub)
     End Sub
