@@ -459,12 +459,12 @@ Partial Public Class QueryBase_Web
         strMRDQuery = MRDQuery_New(dvIds)
         ' Back to the rows' own order, the selection's sort, so that a page holds its rows
         If strMRDQuery.Length > 0 Then
-            dvIds.Sort = ""
-            dvIds.RowFilter = "Data_NId IN (" & strMRDQuery & ")"
-            strMRDQuery = ""
-            For Each drvId As DataRowView In dvIds
-                strMRDQuery &= IIf(strMRDQuery.Length > 0, ",", "") & drvId("Data_NId").ToString
+            Dim setMRDIds As New System.Collections.Generic.HashSet(Of String)(strMRDQuery.Split(","c))
+            Dim lstMRDIds As New System.Collections.Generic.List(Of String)
+            For Each drId As DataRow In dvIds.Table.Rows
+                If setMRDIds.Contains(drId("Data_NId").ToString) Then lstMRDIds.Add(drId("Data_NId").ToString)
             Next
+            strMRDQuery = String.Join(",", lstMRDIds)
         End If
         dvIds.Dispose()
         ' MRDQuery_New's result is treated as a comma-separated Data_NId list. An empty string
