@@ -36,7 +36,7 @@ Partial Public Class QueryBase_Web
             m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS WHERE " & _
             "IUS.Indicator_NId=I.Indicator_NId AND IUS.Unit_NId=U.Unit_NId AND " & _
             "IUS.Subgroup_Val_NId=S.Subgroup_Val_NId AND "
-        sSql = sSql & "IUS.IUSNId IN (" & p_IUSNIDs & ") "
+        sSql = sSql & "IUS.IUSNId IN (" & NIdList(p_IUSNIDs) & ") "
 
         Return m_ActiveConnection.ExecuteReader(sSql, CommandBehavior.Default)
     End Function
@@ -299,26 +299,26 @@ Partial Public Class QueryBase_Web
                     SQL = "SELECT I.Indicator_Info "
                     SQL = SQL & " FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I, "
                     SQL = SQL & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS "
-                    SQL = SQL & " WHERE  I.Indicator_NId = IUS.Indicator_NId AND IUS.IUSNId=" & ElementNId
+                    SQL = SQL & " WHERE  I.Indicator_NId = IUS.Indicator_NId AND IUS.IUSNId=" & NIdList(ElementNId)
 
                 Else
                     SQL = "SELECT I.Indicator_Info "
                     SQL = SQL & " FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I "
-                    SQL = SQL & " WHERE  I.Indicator_NId=" & ElementNId
+                    SQL = SQL & " WHERE  I.Indicator_NId=" & NIdList(ElementNId)
                 End If
             Case "A"
                 SQL = "SELECT AMM.Metadata_Text "
                 SQL = SQL & " FROM " & m_userSelection.DataPrefix & "Area_Map_Metadata" & m_userSelection.DefaultLanguage & " AMM, "
                 SQL = SQL & m_userSelection.DataPrefix & "Area_Map AM "
-                SQL = SQL & " WHERE AMM.Layer_NId = AM.Layer_NId AND AM.Area_NId = " & ElementNId
+                SQL = SQL & " WHERE AMM.Layer_NId = AM.Layer_NId AND AM.Area_NId = " & NIdList(ElementNId)
             Case "S" 'Source Metadata 
                 SQL = "SELECT IC.IC_Info "
                 SQL = SQL & " FROM " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC "
-                SQL = SQL & " WHERE IC.IC_TYPE='SR' AND IC.IC_NId=" & ElementNId
+                SQL = SQL & " WHERE IC.IC_TYPE='SR' AND IC.IC_NId=" & NIdList(ElementNId)
             Case "IC"
                 SQL = "SELECT IC.IC_Info,IC.IC_Name "
                 SQL = SQL & " FROM " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC "
-                SQL = SQL & " WHERE IC.IC_NId=" & ElementNId
+                SQL = SQL & " WHERE IC.IC_NId=" & NIdList(ElementNId)
 
         End Select
 
@@ -334,13 +334,13 @@ Partial Public Class QueryBase_Web
             SQL = SQL & m_userSelection.DataPrefix & "XSLT X, "
             SQL = SQL & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS, "
             SQL = SQL & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I "
-            SQL = SQL & " WHERE EX.XSLT_NId = X.XSLT_NId AND " & " EX.Element_NId = I.Indicator_NId AND I.Indicator_NId = IUS.Indicator_NId AND IUS.IUSNId = " & ElementNId & _
+            SQL = SQL & " WHERE EX.XSLT_NId = X.XSLT_NId AND " & " EX.Element_NId = I.Indicator_NId AND I.Indicator_NId = IUS.Indicator_NId AND IUS.IUSNId = " & NIdList(ElementNId) & _
                         " AND EX.Element_Type='" & Replace(ElementType, "'", "''") & "'"
         Else
             SQL = "SELECT X.XSLT_NId, X.XSLT_Text, X.XSLT_File  "
             SQL = SQL & "FROM " & m_userSelection.DataPrefix & "Element_XSLT EX, "
             SQL = SQL & m_userSelection.DataPrefix & "XSLT X"
-            SQL = SQL & " WHERE EX.XSLT_NId = X.XSLT_NId AND " & " EX.Element_NId=" & ElementNId & " AND EX.Element_Type='" & Replace(ElementType, "'", "''") & "'"
+            SQL = SQL & " WHERE EX.XSLT_NId = X.XSLT_NId AND " & " EX.Element_NId=" & NIdList(ElementNId) & " AND EX.Element_Type='" & Replace(ElementType, "'", "''") & "'"
 
         End If
         Return ExtractDataView(SQL)
