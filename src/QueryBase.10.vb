@@ -104,11 +104,11 @@ Partial Public Class QueryBase
         End If
 
         If m_userSelection.SourceDeleted.Length > 0 Then
-            l_strSelectQuery = l_strSelectQuery & " AND " & DI5_DB.DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & "+ '_' + " & DI5_DB.DataBase.TypeCastToString("D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")"
+            l_strSelectQuery = l_strSelectQuery & " AND " & DI5_DB.DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & "+ '_' + " & DI5_DB.DataBase.TypeCastToString("D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
         End If
 
         If m_userSelection.SubgroupDeleted.Length > 0 Then
-            l_strSelectQuery = l_strSelectQuery & " AND " & DI5_DB.DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DI5_DB.DataBase.TypeCastToString("S.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+            l_strSelectQuery = l_strSelectQuery & " AND " & DI5_DB.DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DI5_DB.DataBase.TypeCastToString("S.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
         End If
 
         If m_userSelection.UnitDeleted.Length > 0 Then
@@ -492,12 +492,12 @@ Partial Public Class QueryBase
         End If
 
         If m_userSelection.SourceDeleted.Length > 0 Then
-            l_strSelectQuery = l_strSelectQuery & " AND " & DI5_DB.DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & "+ '_' + " & DI5_DB.DataBase.TypeCastToString("D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")"
+            l_strSelectQuery = l_strSelectQuery & " AND " & DI5_DB.DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & "+ '_' + " & DI5_DB.DataBase.TypeCastToString("D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
         End If
 
 
         If m_userSelection.SubgroupDeleted.Length > 0 Then
-            l_strSelectQuery = l_strSelectQuery & " AND " & DI5_DB.DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DI5_DB.DataBase.TypeCastToString("S.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+            l_strSelectQuery = l_strSelectQuery & " AND " & DI5_DB.DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DI5_DB.DataBase.TypeCastToString("S.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
         End If
 
         If m_userSelection.UnitDeleted.Length > 0 Then

@@ -131,10 +131,10 @@ Partial Public Class QueryBase
                 'we need to see what is needed for Deleted items also and after this, 
                 'this code must be verified on the basis that how the deleted items are compared in all queries.
                 If m_userSelection.FilterBySubgroup Then
-                    Sql += " AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                    Sql += " AND IUS.Subgroup_Val_NId NOT IN (" & ToNIdList(m_userSelection.SubgroupDeleted) & ")"
 
                 Else
-                    Sql += " AND " & DataBase.TypeCastToString("IUS.Indicator_NId", m_userSelection.ServerType) + " + '_' + " & DataBase.TypeCastToString("IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                    Sql += " AND " & DataBase.TypeCastToString("IUS.Indicator_NId", m_userSelection.ServerType) + " + '_' + " & DataBase.TypeCastToString("IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
 
                 End If
             End If

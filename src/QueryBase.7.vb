@@ -220,11 +220,11 @@ Partial Public Class QueryBase
                     If m_userSelection.Areas.Length > 0 Then strSQL &= " AND D.Area_NId in (" & m_userSelection.Areas & ")"
                     If m_userSelection.Time.Length > 0 Then strSQL &= " AND D.Timeperiod_NId in (" & m_userSelection.Time & ")"
                     If bUniqueSourceChecked Then
-                        strSQL &= " AND D.Source_NId IN (" & m_userSelection.SourceDeleted & ")"
+                        strSQL &= " AND D.Source_NId IN (" & ToNIdList(m_userSelection.SourceDeleted) & ")"
                     Else
                         strSQL &= " AND " & DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) _
                                 & " + '_' + " & DataBase.TypeCastToString("D.Source_NId", m_userSelection.ServerType) _
-                                & " IN (" & m_userSelection.SourceDeleted & ")"
+                                & " IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
                     End If
                 End If
             Case 3
@@ -273,11 +273,11 @@ Partial Public Class QueryBase
                     If m_userSelection.Areas.Length > 0 Then strSQL &= " AND D.Area_NId in (" & m_userSelection.Areas & ")"
                     If m_userSelection.Time.Length > 0 Then strSQL &= " AND D.Timeperiod_NId in (" & m_userSelection.Time & ")"
                     If bUniqueSourceChecked Then
-                        strSQL &= " AND S.Subgroup_Val_NId IN (" & m_userSelection.SubgroupDeleted & ")"
+                        strSQL &= " AND S.Subgroup_Val_NId IN (" & ToNIdList(m_userSelection.SubgroupDeleted) & ")"
                     Else
                         strSQL &= " AND " & DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) _
                                 & "+ '_' + " & DataBase.TypeCastToString("S.Subgroup_Val_NId", m_userSelection.ServerType) _
-                                & " IN (" & m_userSelection.SubgroupDeleted & ")"
+                                & " IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
                     End If
                 End If
             Case 2

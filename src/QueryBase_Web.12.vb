@@ -93,16 +93,16 @@ Partial Public Class QueryBase_Web
         End If
         If tempUserSelection.SourceDeleted.Length > 0 Then
             If Not tempUserSelection.FilterBySource Then
-                this_query = this_query & " AND " & DI5_DB.DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", tempUserSelection.ServerType) & " NOT IN (" & tempUserSelection.SourceDeleted & ")"
+                this_query = this_query & " AND " & DI5_DB.DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", tempUserSelection.ServerType) & " NOT IN (" & ToQuotedList(tempUserSelection.SourceDeleted) & ")"
             Else
-                this_query = this_query & " AND D.Source_Nid NOT IN (" & tempUserSelection.SourceDeleted & ")"
+                this_query = this_query & " AND D.Source_Nid NOT IN (" & ToNumericList(tempUserSelection.SourceDeleted) & ")"
             End If
         End If
         If tempUserSelection.SubgroupDeleted.Length > 0 Then
             If Not tempUserSelection.FilterBySubgroup Then
-                this_query = this_query & " AND " & DI5_DB.DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", tempUserSelection.ServerType) & " NOT IN (" & tempUserSelection.SubgroupDeleted & ")"
+                this_query = this_query & " AND " & DI5_DB.DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", tempUserSelection.ServerType) & " NOT IN (" & ToQuotedList(tempUserSelection.SubgroupDeleted) & ")"
             Else
-                this_query = this_query & " AND IUS.Subgroup_Val_NId NOT IN (" & tempUserSelection.SubgroupDeleted & ")"
+                this_query = this_query & " AND IUS.Subgroup_Val_NId NOT IN (" & ToNumericList(tempUserSelection.SubgroupDeleted) & ")"
             End If
 
         End If
@@ -175,16 +175,16 @@ Partial Public Class QueryBase_Web
             End If
             If userSelectionObj.SourceDeleted.Length > 0 Then
                 If Not userSelectionObj.FilterBySource Then
-                    this_query = this_query & " AND " & DI5_DB.DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", userSelectionObj.ServerType) & " NOT IN (" & userSelectionObj.SourceDeleted & ")"
+                    this_query = this_query & " AND " & DI5_DB.DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", userSelectionObj.ServerType) & " NOT IN (" & ToQuotedList(userSelectionObj.SourceDeleted) & ")"
                 Else
-                    this_query = this_query & " AND D.Source_Nid NOT IN (" & userSelectionObj.SourceDeleted & ")"
+                    this_query = this_query & " AND D.Source_Nid NOT IN (" & ToNumericList(userSelectionObj.SourceDeleted) & ")"
                 End If
             End If
             If userSelectionObj.SubgroupDeleted.Length > 0 Then
                 If Not userSelectionObj.FilterBySubgroup Then
-                    this_query = this_query & " AND " & DI5_DB.DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", userSelectionObj.ServerType) & " NOT IN (" & userSelectionObj.SubgroupDeleted & ")"
+                    this_query = this_query & " AND " & DI5_DB.DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", userSelectionObj.ServerType) & " NOT IN (" & ToQuotedList(userSelectionObj.SubgroupDeleted) & ")"
                 Else
-                    this_query = this_query & " AND IUS.Subgroup_Val_NId NOT IN (" & userSelectionObj.SubgroupDeleted & ")"
+                    this_query = this_query & " AND IUS.Subgroup_Val_NId NOT IN (" & ToNumericList(userSelectionObj.SubgroupDeleted) & ")"
                 End If
 
             End If

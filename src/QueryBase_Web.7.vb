@@ -170,16 +170,16 @@ Partial Public Class QueryBase_Web
         End If
         If m_userSelection.SourceDeleted.Length > 0 Then
             If m_userSelection.FilterBySource = True Then
-                sSQL.Append(" AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")")
+                sSQL.Append(" AND D.Source_Nid NOT IN (" & ToNumericList(m_userSelection.SourceDeleted) & ")")
             Else
-                sSQL.Append(" AND " & DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")")
+                sSQL.Append(" AND " & DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")")
             End If
         End If
         If m_userSelection.SubgroupDeleted.Length > 0 Then
             If m_userSelection.FilterBySubgroup = True Then
-                sSQL.Append(" AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")")
+                sSQL.Append(" AND IUS.Subgroup_Val_NId NOT IN (" & ToNumericList(m_userSelection.SubgroupDeleted) & ")")
             Else
-                sSQL.Append(" AND " & DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")")
+                sSQL.Append(" AND " & DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")")
             End If
         End If
         If m_userSelection.UnitDeleted.Length > 0 Then
@@ -262,16 +262,16 @@ Partial Public Class QueryBase_Web
         End If
         If m_userSelection.SourceDeleted.Length > 0 Then
             If m_userSelection.FilterBySource = True Then
-                sbSQL.Append(" AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")")
+                sbSQL.Append(" AND D.Source_Nid NOT IN (" & ToNumericList(m_userSelection.SourceDeleted) & ")")
             Else
-                sbSQL.Append(" AND " & DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")")
+                sbSQL.Append(" AND " & DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")")
             End If
         End If
         If m_userSelection.SubgroupDeleted.Length > 0 Then
             If m_userSelection.FilterBySubgroup = True Then
-                sbSQL.Append(" AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")")
+                sbSQL.Append(" AND IUS.Subgroup_Val_NId NOT IN (" & ToNumericList(m_userSelection.SubgroupDeleted) & ")")
             Else
-                sbSQL.Append(" AND " & DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")")
+                sbSQL.Append(" AND " & DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")")
             End If
         End If
         If m_userSelection.UnitDeleted.Length > 0 Then

@@ -151,16 +151,16 @@ Partial Public Class QueryBase_Web
             If m_userSelection.NormalDeleted.Length > 0 Then sql &= " AND D.Data_Nid NOT IN (" & m_userSelection.NormalDeleted & ")"
             If m_userSelection.SourceDeleted.Length > 0 Then
                 If m_userSelection.FilterBySource Then
-                    sql &= " AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")"
+                    sql &= " AND D.Source_Nid NOT IN (" & ToNumericList(m_userSelection.SourceDeleted) & ")"
                 Else
-                    sql &= " AND " & DI5_DB.DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")"
+                    sql &= " AND " & DI5_DB.DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
                 End If
             End If
             If m_userSelection.SubgroupDeleted.Length > 0 Then
                 If m_userSelection.FilterBySubgroup Then
-                    sql &= " AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                    sql &= " AND IUS.Subgroup_Val_NId NOT IN (" & ToNumericList(m_userSelection.SubgroupDeleted) & ")"
                 Else
-                    sql &= " AND " & DI5_DB.DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                    sql &= " AND " & DI5_DB.DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
                 End If
             End If
             If m_userSelection.UnitDeleted.Length > 0 Then
