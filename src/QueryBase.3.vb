@@ -395,7 +395,9 @@ Partial Public Class QueryBase
         Next
 
         ' The list is built with a leading comma that Mid removes. For example, rows 4 and 9
-        ' give ",4,9", which becomes "4,9".
+        ' give ",4,9", which becomes "4,9". No rows give ",0", an id that no row has, so the
+        ' statistics come back without rows.
+        If strData_nIDs.Length = 0 Then strData_nIDs = ",0"
         If strData_nIDs.Length > 0 Then
             strData_nIDs = Mid(strData_nIDs, 2)
             ' Grouping is by indicator, unit and subgroup names, so the global flags are

@@ -305,6 +305,17 @@ Public Class Jobs07To11Tests
         Assert.Equal(p_Literacy, String.Join("|", l_Row("DV_COUNTS"), l_Row("MINIMUM"), l_Row("MAXIMUM"), l_Row("AVERAGE")))
     End Sub
 
+    ' A selection without data rows has statistics without rows
+    <Fact>
+    Public Sub Statistics_OfASelectionWithoutDataIsEmpty()
+        SeedData()
+        Dim l_Selection As UserSelections = Sel()
+        l_Selection.Time = "9"
+        Using l_Query As New QueryBase(l_Selection)
+            Assert.Equal(0, l_Query.Data_GetStatistics().Count)
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Job 11: display-table columns"
