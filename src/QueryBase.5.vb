@@ -277,6 +277,9 @@ Partial Public Class QueryBase
         If sArea_Nids.Length > 0 Then
             sSql = sSql & " AND D.Area_NId in (" & sArea_Nids & ")"
         End If
+        If sStartTimePeriod.Length > 0 And sEndTimePeriod.Length > 0 Then
+            sSql = sSql & " AND T.TimePeriod between '" & sStartTimePeriod.Replace("'", "''") & "' and '" & sEndTimePeriod.Replace("'", "''") & "'"
+        End If
         sSql = sSql & " Order by T.TimePeriod Desc"
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing

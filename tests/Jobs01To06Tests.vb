@@ -268,6 +268,7 @@ Public Class Jobs01To06Tests
             Assert.Equal("2005,2002,2001", Csv(l_Web.GetTimeList("2001", "2005"), "TimePeriod"))
             Assert.Equal("1,3", Csv(l_Query.DPP_GetTimeNids("'2000','2002'"), "TimePeriod_Nid"))
             Assert.Equal(2, l_Web.Time_GetSelectionsCount("2,4"))
+            Assert.Equal("2002,2001", Csv(l_Query.GetTimePeriodRange("2001", "2002"), "TimePeriod"))
             l_Query.DB_InsertUpdate_Time("2010", 0)
             Assert.Equal("5", Csv(l_Web.Time_GetByPeriod("2010"), "TimePeriod_NID"))
             Assert.Equal("2010,2005", Csv(l_Query.Time_Between("2005", "2010"), "TimePeriod"))
