@@ -433,7 +433,7 @@ Partial Public Class QueryBase
 
         'The following has been done to quote in View form in place of Table form
         'Most Recent Data.
-        If m_userSelection.Sort.IndexOf("Data_Value") <> -1 Then
+        If Not IsNothing(m_userSelection.Sort) AndAlso m_userSelection.Sort.IndexOf("Data_Value") <> -1 Then
             'there is a sort implemented on Data_Value so an auto-increment column keeps the current order
             dcolAdded = New DataColumn("AutoIncrementCol")
             dcolAdded.DataType = GetType(Integer)

@@ -174,6 +174,21 @@ Public Class Jobs07To11Tests
         End Using
     End Sub
 
+    ' A selection without a sort, or with a comma after the last indicator, gives the same rows
+    <Theory>
+    <InlineData(False, Nothing, "1,2,3")>
+    <InlineData(True, Nothing, "1,2,3")>
+    Public Sub MostRecent_TakesASelectionWithoutSortOrWithATrailingComma(ByVal p_Web As Boolean, ByVal p_Sort As String, ByVal p_Indicators As String)
+        SeedData()
+        Dim l_Selection As UserSelections = Sel()
+        l_Selection.Sort = p_Sort
+        l_Selection.Indicators = p_Indicators
+        Using l_Open As IDisposable = Open(p_Web, l_Selection)
+            Dim l_Query As Object = l_Open
+            Assert.Equal("11,3,4,6,8,9", Ids(l_Query.Data_GetMostRecent(), "Data_NId", True))
+        End Using
+    End Sub
+
     <Theory>
     <InlineData(False, "1,2,3", False, "10,12,4,6,7,9")>
     <InlineData(False, "1,2,3,4", True, "10,3,4,5,8,9")>
