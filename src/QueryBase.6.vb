@@ -298,9 +298,9 @@ Partial Public Class QueryBase
                 strQuery = "SELECT DISTINCT S.Subgroup_Val_Age FROM " & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup " & _
                            "IUS WHERE IUS.Subgroup_Val_NId=S.Subgroup_Val_NId AND S.Subgroup_Val_Age IS NOT NULL "
                 If m_userSelection.ShowIUS Then
-                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators & ")"
+                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators.TrimEnd(",") & ")"
                 Else
-                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators & ") "
+                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators.TrimEnd(",") & ") "
                 End If
 
                 dsAge = .ExecuteDataset(strQuery)
@@ -322,9 +322,9 @@ Partial Public Class QueryBase
                                 m_UserSelection.DataPrefix + "Indicator_Unit_Subgroup" & _
                                 " IUS WHERE IUS.Subgroup_Val_NId=S.Subgroup_Val_NId AND S.Subgroup_Val_Sex IS NOT NULL "
                 If m_userSelection.ShowIUS = True Then
-                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators & ")"
+                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators.TrimEnd(",") & ")"
                 Else
-                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators & ") "
+                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators.TrimEnd(",") & ") "
                 End If
 
                 dsSex = .ExecuteDataset(strQuery)
@@ -346,9 +346,9 @@ Partial Public Class QueryBase
                                 m_UserSelection.DataPrefix + "Indicator_Unit_Subgroup" & _
                                 " IUS WHERE IUS.Subgroup_Val_NId=S.Subgroup_Val_NId AND S.Subgroup_Val_Location IS NOT NULL "
                 If m_userSelection.ShowIUS = True Then
-                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators & ")"
+                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators.TrimEnd(",") & ")"
                 Else
-                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators & ") "
+                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators.TrimEnd(",") & ") "
                 End If
 
                 dsLoc = .ExecuteDataset(strQuery)
@@ -370,9 +370,9 @@ Partial Public Class QueryBase
                                 m_UserSelection.DataPrefix + "Indicator_Unit_Subgroup" & _
                                 " IUS WHERE IUS.Subgroup_Val_NId=S.Subgroup_Val_NId AND S.Subgroup_Val_Others IS NOT NULL "
                 If m_userSelection.ShowIUS = True Then
-                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators & ")"
+                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators.TrimEnd(",") & ")"
                 Else
-                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators & ") "
+                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators.TrimEnd(",") & ") "
                 End If
 
                 dsOthers = .ExecuteDataset(strQuery)

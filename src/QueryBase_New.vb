@@ -165,9 +165,9 @@ Partial Public Class QueryBase
             If m_userSelection.Indicators.Length > 0 Then
                 'If not Showing IUS then make sure to use the Indicator_Nid only in the filter
                 If m_userSelection.ShowIUS = False Then
-                    strQuery = strQuery & " AND IUS.Indicator_Nid in (" & m_userSelection.Indicators & ") "
+                    strQuery = strQuery & " AND IUS.Indicator_Nid in (" & m_userSelection.Indicators.TrimEnd(",") & ") "
                 Else
-                    strQuery = strQuery & " AND D.IUSNID in (" & m_userSelection.Indicators & ")"
+                    strQuery = strQuery & " AND D.IUSNID in (" & m_userSelection.Indicators.TrimEnd(",") & ")"
                 End If
 
             End If

@@ -178,6 +178,7 @@ Public Class Jobs07To11Tests
     <Theory>
     <InlineData(False, Nothing, "1,2,3")>
     <InlineData(True, Nothing, "1,2,3")>
+    <InlineData(False, "TimePeriod DESC,Data_NId", "1,2,3,")>
     Public Sub MostRecent_TakesASelectionWithoutSortOrWithATrailingComma(ByVal p_Web As Boolean, ByVal p_Sort As String, ByVal p_Indicators As String)
         SeedData()
         Dim l_Selection As UserSelections = Sel()
