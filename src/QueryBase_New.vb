@@ -117,7 +117,7 @@ Partial Public Class QueryBase
 
                 vSplit = Split(m_userSelection.Sort, ",")
                 For iPointer = 0 To UBound(vSplit) Step 1
-                    strSplit = Split(vSplit(iPointer), " ")
+                    strSplit = Split(Trim(vSplit(iPointer)), " ")
                     Select Case strSplit(0).ToLower
                         Case "TimePeriod".ToLower
                             strSortTable = strSortTable & ", " & m_userSelection.DataPrefix & "TimePeriod T"
@@ -262,7 +262,7 @@ Partial Public Class QueryBase
 
                 vSplit = Split(m_userSelection.Sort, ",")
                 For iPointer = 0 To UBound(vSplit) Step 1
-                    strSplit = Split(vSplit(iPointer), " ")
+                    strSplit = Split(Trim(vSplit(iPointer)), " ")
                     Select Case strSplit(0).ToLower
                         Case "TimePeriod".ToLower
                             strSortTable = strSortTable & ", " & m_userSelection.DataPrefix & "TimePeriod T"
