@@ -291,6 +291,15 @@ Partial Public Class QueryBase
                     End Select
 
                 Next iPointer
+                'The classification type filter and the year exclusion below need IC and T
+                If IC_Type.Length > 0 AndAlso InStr(strSortCriteria, "IC.IC_Nid") = 0 Then
+                    strSortTable = strSortTable & ", " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC"
+                    strSortCriteria = strSortCriteria & " AND D.Source_Nid=IC.IC_Nid "
+                End If
+                If bExcludeYear2015 = True AndAlso InStr(strSortCriteria, "T.TimePeriod_NId") = 0 Then
+                    strSortTable = strSortTable & ", " & m_userSelection.DataPrefix & "TimePeriod T"
+                    strSortCriteria = strSortCriteria & " AND T.TimePeriod_NId = D.TimePeriod_NId "
+                End If
 
                 strQuery = "SELECT " & sNIDFields & "FROM " & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS," & m_userSelection.DataPrefix & "Data D " & strSortTable & " WHERE IUS.IUSNId = D.IUSNID " & strSortCriteria
             End If
