@@ -428,7 +428,7 @@ Partial Public Class QueryBase
     Public Function Data_GetDataNID_Fast() As DataView
         Dim dsActual As DataSet
         Dim dvHack As DataView
-        ' Any exception is swallowed, and the caller receives an empty DataView.
+        ' Any exception is passed on to the caller.
         Dim dv As New DataView
         Try
 
@@ -440,7 +440,7 @@ Partial Public Class QueryBase
             dv = dvHack
 
         Catch ex As Exception
-
+            Throw
         End Try
 
 
