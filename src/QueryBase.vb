@@ -175,6 +175,7 @@ Partial Public Class QueryBase
 
         Dim vwInfo As DataView
         vwInfo = ExtractDataView(SQLString)
+        If vwInfo.Count = 0 Then Return Nothing
         Return vwInfo.Item(0)
     End Function
 #End Region
