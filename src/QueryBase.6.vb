@@ -298,9 +298,9 @@ Partial Public Class QueryBase
                 strQuery = "SELECT DISTINCT S.Subgroup_Val_Age FROM " & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup " & _
                            "IUS WHERE IUS.Subgroup_Val_NId=S.Subgroup_Val_NId AND S.Subgroup_Val_Age IS NOT NULL "
                 If m_userSelection.ShowIUS Then
-                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators & ")"
+                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators.TrimEnd(",") & ")"
                 Else
-                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators & ") "
+                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators.TrimEnd(",") & ") "
                 End If
 
                 dsAge = .ExecuteDataset(strQuery)
@@ -322,9 +322,9 @@ Partial Public Class QueryBase
                                 m_UserSelection.DataPrefix + "Indicator_Unit_Subgroup" & _
                                 " IUS WHERE IUS.Subgroup_Val_NId=S.Subgroup_Val_NId AND S.Subgroup_Val_Sex IS NOT NULL "
                 If m_userSelection.ShowIUS = True Then
-                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators & ")"
+                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators.TrimEnd(",") & ")"
                 Else
-                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators & ") "
+                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators.TrimEnd(",") & ") "
                 End If
 
                 dsSex = .ExecuteDataset(strQuery)
@@ -346,9 +346,9 @@ Partial Public Class QueryBase
                                 m_UserSelection.DataPrefix + "Indicator_Unit_Subgroup" & _
                                 " IUS WHERE IUS.Subgroup_Val_NId=S.Subgroup_Val_NId AND S.Subgroup_Val_Location IS NOT NULL "
                 If m_userSelection.ShowIUS = True Then
-                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators & ")"
+                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators.TrimEnd(",") & ")"
                 Else
-                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators & ") "
+                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators.TrimEnd(",") & ") "
                 End If
 
                 dsLoc = .ExecuteDataset(strQuery)
@@ -370,9 +370,9 @@ Partial Public Class QueryBase
                                 m_UserSelection.DataPrefix + "Indicator_Unit_Subgroup" & _
                                 " IUS WHERE IUS.Subgroup_Val_NId=S.Subgroup_Val_NId AND S.Subgroup_Val_Others IS NOT NULL "
                 If m_userSelection.ShowIUS = True Then
-                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators & ")"
+                    strQuery = strQuery & "AND IUS.IUSNId IN (" & m_userSelection.Indicators.TrimEnd(",") & ")"
                 Else
-                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators & ") "
+                    strQuery = strQuery & "AND IUS.Indicator_NId IN (" & m_userSelection.Indicators.TrimEnd(",") & ") "
                 End If
 
                 dsOthers = .ExecuteDataset(strQuery)
@@ -433,7 +433,7 @@ Partial Public Class QueryBase
 
         'The following has been done to quote in View form in place of Table form
         'Most Recent Data.
-        If m_userSelection.Sort.IndexOf("Data_Value") <> -1 Then
+        If Not IsNothing(m_userSelection.Sort) AndAlso m_userSelection.Sort.IndexOf("Data_Value") <> -1 Then
             'there is a sort implemented on Data_Value so an auto-increment column keeps the current order
             dcolAdded = New DataColumn("AutoIncrementCol")
             dcolAdded.DataType = GetType(Integer)

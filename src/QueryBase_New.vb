@@ -117,7 +117,7 @@ Partial Public Class QueryBase
 
                 vSplit = Split(m_userSelection.Sort, ",")
                 For iPointer = 0 To UBound(vSplit) Step 1
-                    strSplit = Split(vSplit(iPointer), " ")
+                    strSplit = Split(Trim(vSplit(iPointer)), " ")
                     Select Case strSplit(0).ToLower
                         Case "TimePeriod".ToLower
                             strSortTable = strSortTable & ", " & m_userSelection.DataPrefix & "TimePeriod T"
@@ -165,9 +165,9 @@ Partial Public Class QueryBase
             If m_userSelection.Indicators.Length > 0 Then
                 'If not Showing IUS then make sure to use the Indicator_Nid only in the filter
                 If m_userSelection.ShowIUS = False Then
-                    strQuery = strQuery & " AND IUS.Indicator_Nid in (" & m_userSelection.Indicators & ") "
+                    strQuery = strQuery & " AND IUS.Indicator_Nid in (" & m_userSelection.Indicators.TrimEnd(",") & ") "
                 Else
-                    strQuery = strQuery & " AND D.IUSNID in (" & m_userSelection.Indicators & ")"
+                    strQuery = strQuery & " AND D.IUSNID in (" & m_userSelection.Indicators.TrimEnd(",") & ")"
                 End If
 
             End If
@@ -262,7 +262,7 @@ Partial Public Class QueryBase
 
                 vSplit = Split(m_userSelection.Sort, ",")
                 For iPointer = 0 To UBound(vSplit) Step 1
-                    strSplit = Split(vSplit(iPointer), " ")
+                    strSplit = Split(Trim(vSplit(iPointer)), " ")
                     Select Case strSplit(0).ToLower
                         Case "TimePeriod".ToLower
                             strSortTable = strSortTable & ", " & m_userSelection.DataPrefix & "TimePeriod T"
@@ -291,6 +291,15 @@ Partial Public Class QueryBase
                     End Select
 
                 Next iPointer
+                'The classification type filter and the year exclusion below need IC and T
+                If IC_Type.Length > 0 AndAlso InStr(strSortCriteria, "IC.IC_Nid") = 0 Then
+                    strSortTable = strSortTable & ", " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC"
+                    strSortCriteria = strSortCriteria & " AND D.Source_Nid=IC.IC_Nid "
+                End If
+                If bExcludeYear2015 = True AndAlso InStr(strSortCriteria, "T.TimePeriod_NId") = 0 Then
+                    strSortTable = strSortTable & ", " & m_userSelection.DataPrefix & "TimePeriod T"
+                    strSortCriteria = strSortCriteria & " AND T.TimePeriod_NId = D.TimePeriod_NId "
+                End If
 
                 strQuery = "SELECT " & sNIDFields & "FROM " & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS," & m_userSelection.DataPrefix & "Data D " & strSortTable & " WHERE IUS.IUSNId = D.IUSNID " & strSortCriteria
             End If

@@ -113,6 +113,7 @@ Public Class Jobs07To11Tests
     <InlineData(True, "Data_Value DESC", True, "", "8,7,9,4,3,12,2,1,5,10")>
     <InlineData(False, "TimePeriod DESC,Data_NId", False, "D.Data_Value > 1000", "8,9,7")>
     <InlineData(True, "TimePeriod DESC,Data_NId", False, "D.Data_Value > 1000", "8,9,7")>
+    <InlineData(False, "TimePeriod DESC, Area_Name, Data_NId", False, "", "11,3,8,4,6,9,12,10,2,5,1,7")>
     Public Sub DataView_SortsFiltersAndKeepsNumericValues(ByVal p_Web As Boolean, ByVal p_Sort As String, ByVal p_NumericOnly As Boolean, ByVal p_Filter As String, ByVal p_Ids As String)
         SeedData()
         Dim l_Selection As UserSelections = Sel()
@@ -171,6 +172,22 @@ Public Class Jobs07To11Tests
             Using l_Db As New DI5_DB.DataBase(DI5_DB.DBServerType.MY_SQL, Name, Password, Host, User)
                 Assert.Equal("11,3,4,6,8,9", Ids(l_Db.ExtractDataView(l_Query.MDG_MRDQuery(l_Selection)), "Data_NId", True))
             End Using
+        End Using
+    End Sub
+
+    ' A selection without a sort, or with a comma after the last indicator, gives the same rows
+    <Theory>
+    <InlineData(False, Nothing, "1,2,3")>
+    <InlineData(True, Nothing, "1,2,3")>
+    <InlineData(False, "TimePeriod DESC,Data_NId", "1,2,3,")>
+    Public Sub MostRecent_TakesASelectionWithoutSortOrWithATrailingComma(ByVal p_Web As Boolean, ByVal p_Sort As String, ByVal p_Indicators As String)
+        SeedData()
+        Dim l_Selection As UserSelections = Sel()
+        l_Selection.Sort = p_Sort
+        l_Selection.Indicators = p_Indicators
+        Using l_Open As IDisposable = Open(p_Web, l_Selection)
+            Dim l_Query As Object = l_Open
+            Assert.Equal("11,3,4,6,8,9", Ids(l_Query.Data_GetMostRecent(), "Data_NId", True))
         End Using
     End Sub
 
@@ -303,6 +320,17 @@ Public Class Jobs07To11Tests
         Assert.Equal(p_Rows, l_Table.Rows.Count)
         Dim l_Row As DataRow = l_Table.Select("Indicator_Name='Literacy rate' AND Subgroup_Val='Total'")(0)
         Assert.Equal(p_Literacy, String.Join("|", l_Row("DV_COUNTS"), l_Row("MINIMUM"), l_Row("MAXIMUM"), l_Row("AVERAGE")))
+    End Sub
+
+    ' A selection without data rows has statistics without rows
+    <Fact>
+    Public Sub Statistics_OfASelectionWithoutDataIsEmpty()
+        SeedData()
+        Dim l_Selection As UserSelections = Sel()
+        l_Selection.Time = "9"
+        Using l_Query As New QueryBase(l_Selection)
+            Assert.Equal(0, l_Query.Data_GetStatistics().Count)
+        End Using
     End Sub
 
 #End Region
