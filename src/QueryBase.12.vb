@@ -365,9 +365,9 @@ Partial Public Class QueryBase
             ' Exclude global source
             If (m_userSelection.SourceDeleted.Length > 0) Then
                 If (m_userSelection.FilterBySource = True) Then
-                    dquery.Append(" AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")")
+                    dquery.Append(" AND D.Source_Nid NOT IN (" & ToNIdList(m_userSelection.SourceDeleted) & ")")
                 Else
-                    dquery.Append(" AND " & DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")")
+                    dquery.Append(" AND " & DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")")
                 End If
             End If
 
@@ -375,9 +375,9 @@ Partial Public Class QueryBase
             'Selected Excluded Subgroups
             If (m_userSelection.SubgroupDeleted.Length > 0) Then
                 If (m_userSelection.FilterBySubgroup = True) Then
-                    dquery.Append(" AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")")
+                    dquery.Append(" AND IUS.Subgroup_Val_NId NOT IN (" & ToNIdList(m_userSelection.SubgroupDeleted) & ")")
                 Else
-                    dquery.Append(" AND " & DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")")
+                    dquery.Append(" AND " & DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")")
                 End If
             End If
 
@@ -448,9 +448,9 @@ Partial Public Class QueryBase
         ' Exclude global source
         If (m_userSelection.SourceDeleted.Length > 0) Then
             If (m_userSelection.FilterBySource = True) Then
-                dquery.Append(" AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")")
+                dquery.Append(" AND D.Source_Nid NOT IN (" & ToNIdList(m_userSelection.SourceDeleted) & ")")
             Else
-                dquery.Append(" AND " & DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")")
+                dquery.Append(" AND " & DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")")
             End If
         End If
 
@@ -458,9 +458,9 @@ Partial Public Class QueryBase
         'Selected Excluded Subgroups
         If (m_userSelection.SubgroupDeleted.Length > 0) Then
             If (m_userSelection.FilterBySubgroup = True) Then
-                dquery.Append(" AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")")
+                dquery.Append(" AND IUS.Subgroup_Val_NId NOT IN (" & ToNIdList(m_userSelection.SubgroupDeleted) & ")")
             Else
-                dquery.Append(" AND " & DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")")
+                dquery.Append(" AND " & DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")")
 
             End If
         End If

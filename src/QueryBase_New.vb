@@ -188,19 +188,19 @@ Partial Public Class QueryBase
 
             If m_userSelection.SourceDeleted.Length > 0 Then
                 If m_userSelection.FilterBySource Then
-                    strQuery = strQuery & " AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")"
+                    strQuery = strQuery & " AND D.Source_Nid NOT IN (" & ToNIdList(m_userSelection.SourceDeleted) & ")"
                 Else
                     'ON IUSS
-                    strQuery = strQuery & " AND " & GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")"
+                    strQuery = strQuery & " AND " & GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
                 End If
             End If
 
             If m_userSelection.SubgroupDeleted.Length > 0 Then
                 If m_userSelection.FilterBySubgroup Then
-                    strQuery = strQuery & " AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                    strQuery = strQuery & " AND IUS.Subgroup_Val_NId NOT IN (" & ToNIdList(m_userSelection.SubgroupDeleted) & ")"
                 Else
                     'ON ISG
-                    strQuery = strQuery & " AND " & GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                    strQuery = strQuery & " AND " & GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
                 End If
             End If
 
@@ -349,19 +349,19 @@ Partial Public Class QueryBase
 
             If m_userSelection.SourceDeleted.Length > 0 Then
                 If m_userSelection.FilterBySource Then
-                    strQuery = strQuery & " AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")"
+                    strQuery = strQuery & " AND D.Source_Nid NOT IN (" & ToNIdList(m_userSelection.SourceDeleted) & ")"
                 Else
                     'ON IUSS
-                    strQuery = strQuery & " AND " & GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")"
+                    strQuery = strQuery & " AND " & GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
                 End If
             End If
 
             If m_userSelection.SubgroupDeleted.Length > 0 Then
                 If m_userSelection.FilterBySubgroup Then
-                    strQuery = strQuery & " AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                    strQuery = strQuery & " AND IUS.Subgroup_Val_NId NOT IN (" & ToNIdList(m_userSelection.SubgroupDeleted) & ")"
                 Else
                     'ON ISG
-                    strQuery = strQuery & " AND " & GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                    strQuery = strQuery & " AND " & GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
                 End If
             End If
 

@@ -102,7 +102,7 @@ Partial Public Class QueryBase_Web
                 Dim condi As String = ""
                 Dim bAreaAdded As Boolean = False
                 For iCnt As Integer = 0 To UBound(sorts)
-                    Dim parts() As String = Split(sorts(iCnt), " ")
+                    Dim parts() As String = Split(Trim(sorts(iCnt)), " ")
                     Select Case parts(0).ToLower
                         Case "TimePeriod".ToLower
                             colsNeeded = colsNeeded & ", " & m_userSelection.DataPrefix & "TimePeriod T"
@@ -140,9 +140,9 @@ Partial Public Class QueryBase_Web
             'If sDataNIds NOT SPECIFIED, then Construct Queries CONSIDERING VARIOUS CRITERIA
             If m_userSelection.Indicators.Length > 0 Then
                 If Not m_userSelection.ShowIUS Then
-                    sql &= " AND IUS.Indicator_Nid in (" & m_userSelection.Indicators & ") "
+                    sql &= " AND IUS.Indicator_Nid in (" & m_userSelection.Indicators.TrimEnd(",") & ") "
                 Else
-                    sql &= " AND D.IUSNID in (" & m_userSelection.Indicators & ")"
+                    sql &= " AND D.IUSNID in (" & m_userSelection.Indicators.TrimEnd(",") & ")"
                 End If
             End If
             If m_userSelection.Areas.Length > 0 Then sql &= " AND D.Area_NId in (" & m_userSelection.Areas & ")"

@@ -114,6 +114,7 @@ Public Class Jobs07To11Tests
     <InlineData(False, "TimePeriod DESC,Data_NId", False, "D.Data_Value > 1000", "8,9,7")>
     <InlineData(True, "TimePeriod DESC,Data_NId", False, "D.Data_Value > 1000", "8,9,7")>
     <InlineData(False, "TimePeriod DESC, Area_Name, Data_NId", False, "", "11,3,8,4,6,9,12,10,2,5,1,7")>
+    <InlineData(True, "TimePeriod DESC, Area_Name, Data_NId", False, "", "11,3,8,4,6,9,12,10,2,5,1,7")>
     Public Sub DataView_SortsFiltersAndKeepsNumericValues(ByVal p_Web As Boolean, ByVal p_Sort As String, ByVal p_NumericOnly As Boolean, ByVal p_Filter As String, ByVal p_Ids As String)
         SeedData()
         Dim l_Selection As UserSelections = Sel()
@@ -180,6 +181,7 @@ Public Class Jobs07To11Tests
     <InlineData(False, Nothing, "1,2,3")>
     <InlineData(True, Nothing, "1,2,3")>
     <InlineData(False, "TimePeriod DESC,Data_NId", "1,2,3,")>
+    <InlineData(True, "TimePeriod DESC,Data_NId", "1,2,3,")>
     Public Sub MostRecent_TakesASelectionWithoutSortOrWithATrailingComma(ByVal p_Web As Boolean, ByVal p_Sort As String, ByVal p_Indicators As String)
         SeedData()
         Dim l_Selection As UserSelections = Sel()
