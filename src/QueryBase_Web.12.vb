@@ -26,7 +26,7 @@ Partial Public Class QueryBase_Web
             Dim bAreaTableFlag As Boolean = False
             Dim i As Integer
             For i = 0 To UBound(Sort_Wise_Split_Array)
-                Sort_Split_Array = Microsoft.VisualBasic.Split(Sort_Wise_Split_Array(i), " ")
+                Sort_Split_Array = Microsoft.VisualBasic.Split(Sort_Wise_Split_Array(i).Trim(), " ")
                 Select Case Sort_Split_Array(0).ToLower
                     Case "TimePeriod".ToLower
                         strSortTables = strSortTables & ", " & tempUserSelection.DataPrefix & "TimePeriod T"

@@ -62,6 +62,9 @@ Public Class Jobs16To19Tests
             Dim l_Data As DataView = l_Web.MainQueryWithRecommendedSource(Selection("1", "2", "1"), "Source_Nid").Tables(0).DefaultView
             Assert.Equal({"10", "11"}, Column(l_Data, "Source_Nid"))
             Assert.Equal({"True", "False"}, Column(l_Data, "RecommendedSource"))
+            Dim l_Sorted As UserSelections = Selection("1", "2", "1")
+            l_Sorted.Sort = "TimePeriod DESC, Area_Name"
+            Assert.Equal(Column(l_Data, "Data_NId"), Column(l_Web.MainQueryWithRecommendedSource(l_Sorted, l_Sorted.Sort, "", True).Tables(0).DefaultView, "Data_NId"))
         End Using
     End Sub
 
