@@ -432,8 +432,10 @@ Public Class UserSettings
             Catch ex As Exception
 
             Finally
-                l_BinReader.Close()
-                l_BinReader.Dispose()
+                If Not IsNothing(l_BinReader) Then
+                    l_BinReader.Close()
+                    l_BinReader.Dispose()
+                End If
             End Try
         End If
 

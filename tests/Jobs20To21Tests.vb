@@ -224,6 +224,17 @@ Public Class Jobs20To21Tests
         Assert.Equal(0, UserSettings.Load(m_Folder, "user").UserSelections.Count)
     End Sub
 
+    ' A settings file that exists but cannot be opened (held by another writer) gives the defaults
+    <Fact>
+    Public Sub UserSettings_LoadOfALockedFile_GivesTheDefaults()
+        IO.Directory.CreateDirectory(m_Folder)
+        Dim l_Settings As New UserSettings
+        l_Settings.Save(m_Folder, "locked")
+        Using l_Lock As New IO.FileStream(IO.Path.Combine(m_Folder, "locked.pref"), IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+            Assert.Equal(0, UserSettings.Load(m_Folder, "locked").UserSelections.Count)
+        End Using
+    End Sub
+
     ' ResetData clears the view's filters, deletions and sort but keeps what was selected
     <Fact>
     Public Sub ResetData_KeepsTheSelection()
