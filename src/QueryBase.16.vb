@@ -17,7 +17,7 @@ Partial Public Class QueryBase
     ''' master table with only the records that data refers to. Data rows are staged in _Data
     ''' first so each master step can read its distinct ids from the new file. The Data table is
     ''' written only after all masters, and _Data is dropped last. Exceptions end the export
-    ''' without reaching the caller.
+    ''' and reach the caller.
     ''' </summary>
     Public Sub ExportDB_MDB(ByVal p_NewSettings As UserSelections)
 
@@ -608,6 +608,7 @@ Partial Public Class QueryBase
             l_NewDB.ExecuteNonQuery("Drop Table _Data")
 
         Catch ex As Exception
+            Throw
         Finally
             If Not IsNothing(l_DataView) Then
                 l_DataView.Dispose()

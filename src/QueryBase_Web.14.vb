@@ -521,6 +521,7 @@ Partial Public Class QueryBase_Web
 
         Catch ex As Exception
             Dim strError As String = ex.Message
+            Throw
         Finally
             ' Clean up
             If Not IsNothing(ldvData) Then
