@@ -297,9 +297,9 @@ Partial Public Class QueryBase
 
             ' Walks the classification tree upward one generation per pass. Each pass fetches
             ' and inserts the ids in l_NIds_Text, then queues in l_temp every parent id that
-            ' is neither in this pass nor already queued. The loop ends on the first pass that
-            ' queues nothing. Ids are kept as ",a,b," so that InStr on ",12," matches whole
-            ' ids only and never the tail of ",112,".
+            ' is neither in this or an earlier pass (l_ICNodeIds) nor already queued. The loop
+            ' ends on the first pass that queues nothing. Ids are kept as ",a,b," so that InStr
+            ' on ",12," matches whole ids only and never the tail of ",112,".
             If l_NIds_Text.Length > 0 Then
 
                 ' Adds the closing delimiter so the list has the ",a,b," form that the parent
@@ -329,7 +329,7 @@ Partial Public Class QueryBase
                             RemoveQuotes(l_dRowView("IC_Type").ToString) & "')"
 
                         If InStr(1, l_temp, "," & l_ParentIdValue.ToString & ",") = 0 And _
-                            InStr(1, l_NIds_Text, "," & l_ParentIdValue.ToString & ",") = 0 Then
+                            InStr(1, l_ICNodeIds & ",", "," & l_ParentIdValue.ToString & ",") = 0 Then
                             If l_temp.Length = 0 Then
                                 l_temp = "," & l_ParentIdValue.ToString & ","
                             Else
@@ -377,10 +377,10 @@ Partial Public Class QueryBase
                         RemoveQuotes(IIf(IsDBNull(l_dRowView("Area_Block")), "", (l_dRowView("Area_Block"))).ToString) & "', " & _
                         l_dRowView("Area_Global").ToString & ")"
 
-                    ' Queues the parent only when it is not in this pass and not already
-                    ' queued, as for classifications.
+                    ' Queues the parent only when it is not in this or an earlier pass
+                    ' (l_AreaNodeIds) and not already queued, as for classifications.
                     If InStr(1, l_temp, "," & l_ParentIdValue.ToString & ",") = 0 And _
-                        InStr(1, l_NIds_Text, "," & l_ParentIdValue.ToString & ",") = 0 Then
+                        InStr(1, l_AreaNodeIds & ",", "," & l_ParentIdValue.ToString & ",") = 0 Then
                         If l_temp.Length = 0 Then
                             l_temp = "," & l_ParentIdValue.ToString & ","
                         Else

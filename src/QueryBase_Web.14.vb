@@ -266,7 +266,7 @@ Partial Public Class QueryBase_Web
                             & ", '" & RemoveQuotes(lDRV("IC_Info").ToString()) _
                         & "', '" & RemoveQuotes(lDRV("IC_Type").ToString()) _
                         & "')"
-                        If InStr(1, lIC_NIds_ToAdd, "," & lTempNId.ToString & ",") = 0 And InStr(1, lIndicatorNIds, "," & lTempNId.ToString & ",") = 0 Then
+                        If InStr(1, lIC_NIds_ToAdd, "," & lTempNId.ToString & ",") = 0 And InStr(1, lClassifications & ",", "," & lTempNId.ToString & ",") = 0 Then
                             If lIC_NIds_ToAdd.Length = 0 Then
                                 lIC_NIds_ToAdd = "," & lTempNId.ToString & ","
                             Else
@@ -312,7 +312,7 @@ Partial Public Class QueryBase_Web
                     & "', " & lDRV("Area_Global").ToString _
                     & ")"
 
-                    If InStr(1, lAreaNIds_ToAdd, "," & lTempNId.ToString & ",") = 0 And InStr(1, lIndicatorNIds, "," & lTempNId.ToString & ",") = 0 Then
+                    If InStr(1, lAreaNIds_ToAdd, "," & lTempNId.ToString & ",") = 0 And InStr(1, lAreas & ",", "," & lTempNId.ToString & ",") = 0 Then
                         If lAreaNIds_ToAdd.Length = 0 Then
                             lAreaNIds_ToAdd = "," & lTempNId.ToString & ","
                         Else
