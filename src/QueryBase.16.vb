@@ -130,7 +130,7 @@ Partial Public Class QueryBase
 
                 ' Text values go in quoted after RemoveQuotes. Nullable columns write the bare
                 ' word NULL, which is why IIf yields the string "NULL" instead of a quoted
-                ' value.
+                ' value. Dates go in as Access date literals, #yyyy-MM-dd#.
                 l_Query = "INSERT INTO _Data (Data_NId, IUSNId, TimePeriod_NId, Area_NId, Data_Value, " & _
                                                  " Start_Date, End_Date, Data_Denominator, FootNote_NId, Source_NId, " & _
                                                  " Indicator_NId, Unit_NId, Subgroup_Val_NId) " & _
@@ -140,8 +140,8 @@ Partial Public Class QueryBase
                                                  l_dRowView("TimePeriod_NId").ToString & ", " & _
                                                  l_dRowView("Area_NId").ToString & ", '" & _
                                                  RemoveQuotes(l_dRowView("Data_Value").ToString) & "', " & _
-                                                 IIf(IsDBNull(l_dRowView("Start_Date")), "NULL", (l_dRowView("Start_Date"))).ToString & ", " & _
-                                                 IIf(IsDBNull(l_dRowView("End_Date")), "NULL", (l_dRowView("End_Date"))).ToString & ", " & _
+                                                 IIf(IsDBNull(l_dRowView("Start_Date")), "NULL", String.Format(Globalization.CultureInfo.InvariantCulture, "#{0:yyyy-MM-dd}#", l_dRowView("Start_Date"))).ToString & ", " & _
+                                                 IIf(IsDBNull(l_dRowView("End_Date")), "NULL", String.Format(Globalization.CultureInfo.InvariantCulture, "#{0:yyyy-MM-dd}#", l_dRowView("End_Date"))).ToString & ", " & _
                                                  IIf(IsDBNull(l_dRowView("Data_Denominator")), "NULL", (l_dRowView("Data_Denominator"))).ToString & ", " & _
                                                  IIf(IsDBNull(l_dRowView("FootNote_NId")), "NULL", (l_dRowView("FootNote_NId"))).ToString & ", " & _
                                                  l_dRowView("Source_NId").ToString & ", " & _

@@ -87,8 +87,8 @@ Partial Public Class QueryBase_Web
                   & lDRV("TimePeriod_NId").ToString _
                   & ", " & lDRV("Area_NId").ToString _
                   & ", '" & RemoveQuotes(lDRV("Data_Value").ToString) _
-                  & "', " & IIf(IsDBNull(lDRV("Start_Date")), "NULL", lDRV("Start_Date")).ToString _
-                  & ", " & IIf(IsDBNull(lDRV("End_Date")), "NULL", lDRV("End_Date")).ToString _
+                  & "', " & IIf(IsDBNull(lDRV("Start_Date")), "NULL", String.Format(Globalization.CultureInfo.InvariantCulture, "#{0:yyyy-MM-dd}#", lDRV("Start_Date"))).ToString _
+                  & ", " & IIf(IsDBNull(lDRV("End_Date")), "NULL", String.Format(Globalization.CultureInfo.InvariantCulture, "#{0:yyyy-MM-dd}#", lDRV("End_Date"))).ToString _
                   & ", " & IIf(IsDBNull(lDRV("Data_Denominator")), "NULL", lDRV("Data_Denominator")).ToString _
                   & ", " & IIf(IsDBNull(lDRV("FootNote_NId")), "NULL", lDRV("FootNote_NId")).ToString _
                   & ", " & lDRV("Source_NId").ToString _
