@@ -144,6 +144,7 @@ Partial Public Class QueryBase_Web
                     End If
                 Catch ex As Exception
                     l_Error = ex.Message
+                    Throw
                 End Try
             Next
             Return
