@@ -135,7 +135,7 @@ Partial Public Class QueryBase
         Using localDB As New DataBase(DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "")
 
             For Each row As DataRow In p_Data.Rows
-                localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," + row("timenid").ToString() + "," + row("AreaNID").ToString() + ",'" + FormatNumber(Val(row("Final")), p_Decimals).ToString() + "'," + row("footnote").ToString() + "," + row("SourceNid").ToString() + ")")
+                localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," + row("timenid").ToString() + "," + row("AreaNID").ToString() + ",'" + FormatNumber(Val(row("Final")), p_Decimals, , , TriState.False).ToString() + "'," + row("footnote").ToString() + "," + row("SourceNid").ToString() + ")")
             Next
 
         End Using

@@ -140,7 +140,7 @@ Partial Public Class QueryBase_Web
             For Each l_Row In p_Data.Rows
                 Try
                     If Not IsDBNull(l_Row.Item("Final")) Then
-                        l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," & l_Row.Item("timenid").ToString & "," & l_Row.Item("AreaNID").ToString & ",'" & FormatNumber(Val(l_Row.Item("Final")), p_Decimals).ToString & "'," & l_Row.Item("footnote").ToString & "," & l_Row.Item("SourceNid").ToString & ")")
+                        l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," & l_Row.Item("timenid").ToString & "," & l_Row.Item("AreaNID").ToString & ",'" & FormatNumber(Val(l_Row.Item("Final")), p_Decimals, , , TriState.False).ToString & "'," & l_Row.Item("footnote").ToString & "," & l_Row.Item("SourceNid").ToString & ")")
                     End If
                 Catch ex As Exception
                     l_Error = ex.Message
