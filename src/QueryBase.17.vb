@@ -119,8 +119,10 @@ Partial Public Class QueryBase
                         classDataView = Nothing
                     End If
 
-                    'insert class mapping
-                    localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Indicator_Classifications_IUS(IC_NID,IUSNID) values(" + p_ClassNId.ToString() + "," & p_IUSNId & ")")
+                    'insert class mapping, unless an earlier mapping of the IUS already added it
+                    If IsNothing(localDB.ExecuteScalar("SELECT IC_IUSNId FROM " + p_NewSettings.DataPrefix + "Indicator_Classifications_IUS WHERE IC_NId=" & p_ClassNId & " AND IUSNId=" & p_IUSNId)) Then
+                        localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Indicator_Classifications_IUS(IC_NID,IUSNID) values(" + p_ClassNId.ToString() + "," & p_IUSNId & ")")
+                    End If
                 Loop Until (CInt(localParentId) = -1)  ' -1 is when the root class is reached 
             End If
 

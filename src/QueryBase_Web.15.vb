@@ -116,7 +116,10 @@ Partial Public Class QueryBase_Web
                                 d = Nothing
                             End If
                         End If
-                        l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Indicator_Classifications_IUS" & "(IC_NID,IUSNID) values(" & p_ClassNId.ToString & "," & CInt(p_IUSNId) & ")")
+                        l_strSQL = "SELECT IC_IUSNId FROM " & l_Prefix & "Indicator_Classifications_IUS" & " WHERE IC_NId=" & CInt(p_ClassNId) & " AND IUSNId=" & CInt(p_IUSNId)
+                        If IsNothing(l_SourceDB.ExecuteScalar(l_strSQL)) Then
+                            l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Indicator_Classifications_IUS" & "(IC_NID,IUSNID) values(" & p_ClassNId.ToString & "," & CInt(p_IUSNId) & ")")
+                        End If
 
                     Loop Until CInt(l_ParentId) = -1
                 End If
