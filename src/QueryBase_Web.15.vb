@@ -25,13 +25,13 @@ Partial Public Class QueryBase_Web
         Dim l_SourceDB As New DI5_DB.DataBase(DI5_DB.DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "")
 
         Dim l_Prefix As String
-        l_Prefix = l_SourceDB.ExecuteScalar("SELECT Avldb_Prefix FROM db_Available_Databases WHERE AvlDb_Default=true") & "_"
 
         Dim l_strSQL As String
         Dim l_In_Nid, l_ius_nId, l_su_nId, l_st_nid As Object
         Dim l_ret As Integer
 
         Try
+            l_Prefix = l_SourceDB.ExecuteScalar("SELECT Avldb_Prefix FROM db_Available_Databases WHERE AvlDb_Default=true") & "_"
             l_strSQL = "SELECT Indicator_NId FROM " & l_Prefix & "Indicator" & p_NewSettings.DefaultLanguage & " WHERE Indicator_GId='" & Replace(p_IndicatorGID, "'", "''") & "'"
             l_In_Nid = l_SourceDB.ExecuteScalar(l_strSQL)
 
@@ -88,9 +88,8 @@ Partial Public Class QueryBase_Web
         Dim l_ParentId As Object
         Dim l_Prefix As String
 
-        l_Prefix = l_SourceDB.ExecuteScalar("SELECT Avldb_Prefix FROM db_Available_Databases WHERE AvlDb_Default=true") & "_"
-
         Try
+            l_Prefix = l_SourceDB.ExecuteScalar("SELECT Avldb_Prefix FROM db_Available_Databases WHERE AvlDb_Default=true") & "_"
 
             ' Checking the existence of IUS_NID
 
@@ -134,12 +133,12 @@ Partial Public Class QueryBase_Web
         Dim l_SourceDB As New DI5_DB.DataBase(DI5_DB.DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "")
 
         Dim l_Prefix As String
-        l_Prefix = l_SourceDB.ExecuteScalar("SELECT Avldb_Prefix FROM db_Available_Databases WHERE AvlDb_Default=true") & "_"
 
         Dim l_Row As DataRow
         Dim l_Error As String
 
         Try
+            l_Prefix = l_SourceDB.ExecuteScalar("SELECT Avldb_Prefix FROM db_Available_Databases WHERE AvlDb_Default=true") & "_"
             For Each l_Row In p_Data.Rows
                 Try
                     If Not IsDBNull(l_Row.Item("Final")) Then
