@@ -137,7 +137,9 @@ Partial Public Class QueryBase
         Using localDB As New DataBase(DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "")
 
             For Each row As DataRow In p_Data.Rows
-                localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," + row("timenid").ToString() + "," + row("AreaNID").ToString() + ",'" + FormatNumber(Val(row("Final")), p_Decimals, , , TriState.False).ToString() + "'," + row("footnote").ToString() + "," + row("SourceNid").ToString() + ")")
+                If Not IsDBNull(row("Final")) Then
+                    localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," + row("timenid").ToString() + "," + row("AreaNID").ToString() + ",'" + FormatNumber(Val(row("Final")), p_Decimals, , , TriState.False).ToString() + "'," + row("footnote").ToString() + "," + row("SourceNid").ToString() + ")")
+                End If
             Next
 
         End Using
