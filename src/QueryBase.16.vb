@@ -17,7 +17,7 @@ Partial Public Class QueryBase
     ''' master table with only the records that data refers to. Data rows are staged in _Data
     ''' first so each master step can read its distinct ids from the new file. The Data table is
     ''' written only after all masters, and _Data is dropped last. Exceptions end the export
-    ''' without reaching the caller.
+    ''' and reach the caller.
     ''' </summary>
     Public Sub ExportDB_MDB(ByVal p_NewSettings As UserSelections)
 
@@ -130,7 +130,7 @@ Partial Public Class QueryBase
 
                 ' Text values go in quoted after RemoveQuotes. Nullable columns write the bare
                 ' word NULL, which is why IIf yields the string "NULL" instead of a quoted
-                ' value.
+                ' value. Dates go in as Access date literals, #yyyy-MM-dd#.
                 l_Query = "INSERT INTO _Data (Data_NId, IUSNId, TimePeriod_NId, Area_NId, Data_Value, " & _
                                                  " Start_Date, End_Date, Data_Denominator, FootNote_NId, Source_NId, " & _
                                                  " Indicator_NId, Unit_NId, Subgroup_Val_NId) " & _
@@ -140,8 +140,8 @@ Partial Public Class QueryBase
                                                  l_dRowView("TimePeriod_NId").ToString & ", " & _
                                                  l_dRowView("Area_NId").ToString & ", '" & _
                                                  RemoveQuotes(l_dRowView("Data_Value").ToString) & "', " & _
-                                                 IIf(IsDBNull(l_dRowView("Start_Date")), "NULL", (l_dRowView("Start_Date"))).ToString & ", " & _
-                                                 IIf(IsDBNull(l_dRowView("End_Date")), "NULL", (l_dRowView("End_Date"))).ToString & ", " & _
+                                                 IIf(IsDBNull(l_dRowView("Start_Date")), "NULL", String.Format(Globalization.CultureInfo.InvariantCulture, "#{0:yyyy-MM-dd}#", l_dRowView("Start_Date"))).ToString & ", " & _
+                                                 IIf(IsDBNull(l_dRowView("End_Date")), "NULL", String.Format(Globalization.CultureInfo.InvariantCulture, "#{0:yyyy-MM-dd}#", l_dRowView("End_Date"))).ToString & ", " & _
                                                  IIf(IsDBNull(l_dRowView("Data_Denominator")), "NULL", (l_dRowView("Data_Denominator"))).ToString & ", " & _
                                                  IIf(IsDBNull(l_dRowView("FootNote_NId")), "NULL", (l_dRowView("FootNote_NId"))).ToString & ", " & _
                                                  l_dRowView("Source_NId").ToString & ", " & _
@@ -297,9 +297,9 @@ Partial Public Class QueryBase
 
             ' Walks the classification tree upward one generation per pass. Each pass fetches
             ' and inserts the ids in l_NIds_Text, then queues in l_temp every parent id that
-            ' is neither in this pass nor already queued. The loop ends on the first pass that
-            ' queues nothing. Ids are kept as ",a,b," so that InStr on ",12," matches whole
-            ' ids only and never the tail of ",112,".
+            ' is neither in this or an earlier pass (l_ICNodeIds) nor already queued. The loop
+            ' ends on the first pass that queues nothing. Ids are kept as ",a,b," so that InStr
+            ' on ",12," matches whole ids only and never the tail of ",112,".
             If l_NIds_Text.Length > 0 Then
 
                 ' Adds the closing delimiter so the list has the ",a,b," form that the parent
@@ -329,7 +329,7 @@ Partial Public Class QueryBase
                             RemoveQuotes(l_dRowView("IC_Type").ToString) & "')"
 
                         If InStr(1, l_temp, "," & l_ParentIdValue.ToString & ",") = 0 And _
-                            InStr(1, l_NIds_Text, "," & l_ParentIdValue.ToString & ",") = 0 Then
+                            InStr(1, l_ICNodeIds & ",", "," & l_ParentIdValue.ToString & ",") = 0 Then
                             If l_temp.Length = 0 Then
                                 l_temp = "," & l_ParentIdValue.ToString & ","
                             Else
@@ -377,10 +377,10 @@ Partial Public Class QueryBase
                         RemoveQuotes(IIf(IsDBNull(l_dRowView("Area_Block")), "", (l_dRowView("Area_Block"))).ToString) & "', " & _
                         l_dRowView("Area_Global").ToString & ")"
 
-                    ' Queues the parent only when it is not in this pass and not already
-                    ' queued, as for classifications.
+                    ' Queues the parent only when it is not in this or an earlier pass
+                    ' (l_AreaNodeIds) and not already queued, as for classifications.
                     If InStr(1, l_temp, "," & l_ParentIdValue.ToString & ",") = 0 And _
-                        InStr(1, l_NIds_Text, "," & l_ParentIdValue.ToString & ",") = 0 Then
+                        InStr(1, l_AreaNodeIds & ",", "," & l_ParentIdValue.ToString & ",") = 0 Then
                         If l_temp.Length = 0 Then
                             l_temp = "," & l_ParentIdValue.ToString & ","
                         Else
@@ -608,6 +608,7 @@ Partial Public Class QueryBase
             l_NewDB.ExecuteNonQuery("Drop Table _Data")
 
         Catch ex As Exception
+            Throw
         Finally
             If Not IsNothing(l_DataView) Then
                 l_DataView.Dispose()

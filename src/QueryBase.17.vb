@@ -119,8 +119,10 @@ Partial Public Class QueryBase
                         classDataView = Nothing
                     End If
 
-                    'insert class mapping
-                    localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Indicator_Classifications_IUS(IC_NID,IUSNID) values(" + p_ClassNId.ToString() + "," & p_IUSNId & ")")
+                    'insert class mapping, unless an earlier mapping of the IUS already added it
+                    If IsNothing(localDB.ExecuteScalar("SELECT IC_IUSNId FROM " + p_NewSettings.DataPrefix + "Indicator_Classifications_IUS WHERE IC_NId=" & p_ClassNId & " AND IUSNId=" & p_IUSNId)) Then
+                        localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Indicator_Classifications_IUS(IC_NID,IUSNID) values(" + p_ClassNId.ToString() + "," & p_IUSNId & ")")
+                    End If
                 Loop Until (CInt(localParentId) = -1)  ' -1 is when the root class is reached 
             End If
 
@@ -135,7 +137,9 @@ Partial Public Class QueryBase
         Using localDB As New DataBase(DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "")
 
             For Each row As DataRow In p_Data.Rows
-                localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," + row("timenid").ToString() + "," + row("AreaNID").ToString() + ",'" + FormatNumber(Val(row("Final")), p_Decimals).ToString() + "'," + row("footnote").ToString() + "," + row("SourceNid").ToString() + ")")
+                If Not IsDBNull(row("Final")) Then
+                    localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," + row("timenid").ToString() + "," + row("AreaNID").ToString() + ",'" + FormatNumber(Val(row("Final")), p_Decimals, , , TriState.False).ToString() + "'," + row("footnote").ToString() + "," + row("SourceNid").ToString() + ")")
+                End If
             Next
 
         End Using

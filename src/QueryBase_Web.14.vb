@@ -87,8 +87,8 @@ Partial Public Class QueryBase_Web
                   & lDRV("TimePeriod_NId").ToString _
                   & ", " & lDRV("Area_NId").ToString _
                   & ", '" & RemoveQuotes(lDRV("Data_Value").ToString) _
-                  & "', " & IIf(IsDBNull(lDRV("Start_Date")), "NULL", lDRV("Start_Date")).ToString _
-                  & ", " & IIf(IsDBNull(lDRV("End_Date")), "NULL", lDRV("End_Date")).ToString _
+                  & "', " & IIf(IsDBNull(lDRV("Start_Date")), "NULL", String.Format(Globalization.CultureInfo.InvariantCulture, "#{0:yyyy-MM-dd}#", lDRV("Start_Date"))).ToString _
+                  & ", " & IIf(IsDBNull(lDRV("End_Date")), "NULL", String.Format(Globalization.CultureInfo.InvariantCulture, "#{0:yyyy-MM-dd}#", lDRV("End_Date"))).ToString _
                   & ", " & IIf(IsDBNull(lDRV("Data_Denominator")), "NULL", lDRV("Data_Denominator")).ToString _
                   & ", " & IIf(IsDBNull(lDRV("FootNote_NId")), "NULL", lDRV("FootNote_NId")).ToString _
                   & ", " & lDRV("Source_NId").ToString _
@@ -266,7 +266,7 @@ Partial Public Class QueryBase_Web
                             & ", '" & RemoveQuotes(lDRV("IC_Info").ToString()) _
                         & "', '" & RemoveQuotes(lDRV("IC_Type").ToString()) _
                         & "')"
-                        If InStr(1, lIC_NIds_ToAdd, "," & lTempNId.ToString & ",") = 0 And InStr(1, lIndicatorNIds, "," & lTempNId.ToString & ",") = 0 Then
+                        If InStr(1, lIC_NIds_ToAdd, "," & lTempNId.ToString & ",") = 0 And InStr(1, lClassifications & ",", "," & lTempNId.ToString & ",") = 0 Then
                             If lIC_NIds_ToAdd.Length = 0 Then
                                 lIC_NIds_ToAdd = "," & lTempNId.ToString & ","
                             Else
@@ -312,7 +312,7 @@ Partial Public Class QueryBase_Web
                     & "', " & lDRV("Area_Global").ToString _
                     & ")"
 
-                    If InStr(1, lAreaNIds_ToAdd, "," & lTempNId.ToString & ",") = 0 And InStr(1, lIndicatorNIds, "," & lTempNId.ToString & ",") = 0 Then
+                    If InStr(1, lAreaNIds_ToAdd, "," & lTempNId.ToString & ",") = 0 And InStr(1, lAreas & ",", "," & lTempNId.ToString & ",") = 0 Then
                         If lAreaNIds_ToAdd.Length = 0 Then
                             lAreaNIds_ToAdd = "," & lTempNId.ToString & ","
                         Else
@@ -521,6 +521,7 @@ Partial Public Class QueryBase_Web
 
         Catch ex As Exception
             Dim strError As String = ex.Message
+            Throw
         Finally
             ' Clean up
             If Not IsNothing(ldvData) Then

@@ -25,13 +25,13 @@ Partial Public Class QueryBase_Web
         Dim l_SourceDB As New DI5_DB.DataBase(DI5_DB.DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "")
 
         Dim l_Prefix As String
-        l_Prefix = l_SourceDB.ExecuteScalar("SELECT Avldb_Prefix FROM db_Available_Databases WHERE AvlDb_Default=true") & "_"
 
         Dim l_strSQL As String
         Dim l_In_Nid, l_ius_nId, l_su_nId, l_st_nid As Object
         Dim l_ret As Integer
 
         Try
+            l_Prefix = l_SourceDB.ExecuteScalar("SELECT Avldb_Prefix FROM db_Available_Databases WHERE AvlDb_Default=true") & "_"
             l_strSQL = "SELECT Indicator_NId FROM " & l_Prefix & "Indicator" & p_NewSettings.DefaultLanguage & " WHERE Indicator_GId='" & Replace(p_IndicatorGID, "'", "''") & "'"
             l_In_Nid = l_SourceDB.ExecuteScalar(l_strSQL)
 
@@ -88,9 +88,8 @@ Partial Public Class QueryBase_Web
         Dim l_ParentId As Object
         Dim l_Prefix As String
 
-        l_Prefix = l_SourceDB.ExecuteScalar("SELECT Avldb_Prefix FROM db_Available_Databases WHERE AvlDb_Default=true") & "_"
-
         Try
+            l_Prefix = l_SourceDB.ExecuteScalar("SELECT Avldb_Prefix FROM db_Available_Databases WHERE AvlDb_Default=true") & "_"
 
             ' Checking the existence of IUS_NID
 
@@ -116,7 +115,10 @@ Partial Public Class QueryBase_Web
                                 d = Nothing
                             End If
                         End If
-                        l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Indicator_Classifications_IUS" & "(IC_NID,IUSNID) values(" & p_ClassNId.ToString & "," & CInt(p_IUSNId) & ")")
+                        l_strSQL = "SELECT IC_IUSNId FROM " & l_Prefix & "Indicator_Classifications_IUS" & " WHERE IC_NId=" & CInt(p_ClassNId) & " AND IUSNId=" & CInt(p_IUSNId)
+                        If IsNothing(l_SourceDB.ExecuteScalar(l_strSQL)) Then
+                            l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Indicator_Classifications_IUS" & "(IC_NID,IUSNID) values(" & p_ClassNId.ToString & "," & CInt(p_IUSNId) & ")")
+                        End If
 
                     Loop Until CInt(l_ParentId) = -1
                 End If
@@ -131,19 +133,20 @@ Partial Public Class QueryBase_Web
         Dim l_SourceDB As New DI5_DB.DataBase(DI5_DB.DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "")
 
         Dim l_Prefix As String
-        l_Prefix = l_SourceDB.ExecuteScalar("SELECT Avldb_Prefix FROM db_Available_Databases WHERE AvlDb_Default=true") & "_"
 
         Dim l_Row As DataRow
         Dim l_Error As String
 
         Try
+            l_Prefix = l_SourceDB.ExecuteScalar("SELECT Avldb_Prefix FROM db_Available_Databases WHERE AvlDb_Default=true") & "_"
             For Each l_Row In p_Data.Rows
                 Try
                     If Not IsDBNull(l_Row.Item("Final")) Then
-                        l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," & l_Row.Item("timenid").ToString & "," & l_Row.Item("AreaNID").ToString & ",'" & FormatNumber(Val(l_Row.Item("Final")), p_Decimals).ToString & "'," & l_Row.Item("footnote").ToString & "," & l_Row.Item("SourceNid").ToString & ")")
+                        l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," & l_Row.Item("timenid").ToString & "," & l_Row.Item("AreaNID").ToString & ",'" & FormatNumber(Val(l_Row.Item("Final")), p_Decimals, , , TriState.False).ToString & "'," & l_Row.Item("footnote").ToString & "," & l_Row.Item("SourceNid").ToString & ")")
                     End If
                 Catch ex As Exception
                     l_Error = ex.Message
+                    Throw
                 End Try
             Next
             Return
@@ -432,8 +435,10 @@ Public Class UserSettings
             Catch ex As Exception
 
             Finally
-                l_BinReader.Close()
-                l_BinReader.Dispose()
+                If Not IsNothing(l_BinReader) Then
+                    l_BinReader.Close()
+                    l_BinReader.Dispose()
+                End If
             End Try
         End If
 
