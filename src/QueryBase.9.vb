@@ -49,6 +49,7 @@ Partial Public Class QueryBase
         For Each drvData In dvData
             strDataNIds &= "," & drvData("Data_NId").ToString()
         Next
+        If strDataNIds.Length = 0 Then strDataNIds = ",0"
 
         If strDataNIds.Length > 0 Then
             strDataNIds = Mid(strDataNIds, 2)

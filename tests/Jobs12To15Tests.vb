@@ -133,6 +133,16 @@ Public Class Jobs12To15Tests
         End Using
     End Sub
 
+    ' A selection without data rows has no values: a count of 0 and no minimum or maximum
+    <Fact>
+    Public Sub Job12_MinMaxOfASelectionWithoutData()
+        Using q As New QueryBase(Selection("3"))
+            Dim l_MinMax As DataView = q.MAP_IUS_MinMax()
+            Assert.Equal(0, CInt(l_MinMax(0)("DV_COUNTS")))
+            Assert.True(IsDBNull(l_MinMax(0)("MINIMUM")))
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Job 13: footnotes, sources, metadata"
