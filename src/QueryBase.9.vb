@@ -140,7 +140,7 @@ Partial Public Class QueryBase
         End If
 
         If dvData.RowFilter.Length > 0 Then
-            strFilter = dvData.RowFilter & " AND " & strFilter
+            strFilter = dvData.RowFilter & If(strFilter.Length > 0, " AND " & strFilter, "")
         End If
         dvData.RowFilter = strFilter
         m_NumericDataOnly = False
@@ -211,7 +211,7 @@ Partial Public Class QueryBase
         End If
 
         If dvData.RowFilter.Length > 0 Then
-            strFilter = dvData.RowFilter & " AND " & strFilter
+            strFilter = dvData.RowFilter & If(strFilter.Length > 0, " AND " & strFilter, "")
         End If
         dvData.RowFilter = strFilter
         m_NumericDataOnly = False
