@@ -317,11 +317,11 @@ Partial Public Class QueryBase
             strSQL += " AND T.TimePeriod_NId in (" & m_userSelection.Time & ") "
         End If
 
-        If m_userSelection.Unit_Exp.Length > 0 Then
+        If Not IsNothing(m_userSelection.Unit_Exp) AndAlso m_userSelection.Unit_Exp.Length > 0 Then
             strSQL += " AND U.Unit_NId in (" & m_userSelection.Unit_Exp & ") "
         End If
 
-        If m_userSelection.SG_Exp.Length > 0 Then
+        If Not IsNothing(m_userSelection.SG_Exp) AndAlso m_userSelection.SG_Exp.Length > 0 Then
             strSQL += " AND S.Subgroup_Val_NId in (" & m_userSelection.SG_Exp & ") "
         End If
 
@@ -333,7 +333,7 @@ Partial Public Class QueryBase
             End If
         End If
 
-        If m_userSelection.Source.Length > 0 Then
+        If Not IsNothing(m_userSelection.Source) AndAlso m_userSelection.Source.Length > 0 Then
             strSQL += " AND IC.IC_NId in (" & m_userSelection.Source & ") "
         End If
 

@@ -146,6 +146,22 @@ Public Class Jobs16To19Tests
         End Using
     End Sub
 
+    ' A unit or subgroup expression or a source list left unset narrows nothing, as in Data_GetAutoSelect_Exp
+    <Theory>
+    <InlineData(True, False, False)>
+    <InlineData(False, True, False)>
+    <InlineData(False, False, True)>
+    Public Sub Job18_BlankGridWithSelectionsUnset(ByVal p_NoUnit As Boolean, ByVal p_NoSubgroup As Boolean, ByVal p_NoSource As Boolean)
+        SeedJobs16To19()
+        Dim l_Selection As UserSelections = Selection("1", "1,2", "1,2")
+        If p_NoUnit Then l_Selection.Unit_Exp = Nothing
+        If p_NoSubgroup Then l_Selection.SG_Exp = Nothing
+        If p_NoSource Then l_Selection.Source = Nothing
+        Using l_Query As New QueryBase(l_Selection)
+            Assert.Equal(16, l_Query.Data_GetBlankDSE_Exp().Count)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Job19_AssistantEBookTopicsAndIcons()
         SeedJobs16To19()
