@@ -251,9 +251,9 @@ Partial Public Class QueryBase
 
             Case "DISTINCT_NOTES"
                 sSql = "select distinct a.Notes_NId "
-                sSql = sSql & " FROM " & m_userSelection.DataPrefix & "Notes" & m_userSelection.DefaultLanguage & " a," & m_userSelection.DataPrefix & "Notes_Data b "
+                sSql = sSql & " FROM " & m_userSelection.DataPrefix & "Notes" & m_userSelection.DefaultLanguage & " a," & m_userSelection.DataPrefix & "Notes_Data b WHERE a.Notes_NId= b.Notes_NId"
                 If (p_NIDs.Length > 0) Then
-                    sSql = sSql & " WHERE a.Notes_NId= b.Notes_NId AND Data_NId in (" & p_NIDs & ")"
+                    sSql = sSql & " AND Data_NId in (" & p_NIDs & ")"
                 End If
             Case "DISTINCT_PROFILES"
                 sSql = "select distinct Profile_NId "
