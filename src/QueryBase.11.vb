@@ -133,6 +133,7 @@ Partial Public Class QueryBase
             l_dvData = m_ActiveConnection.ExtractDataView(l_strSQL)
             Return l_dvData
         Catch ex As Exception
+            Throw
         End Try
         Return Nothing
 
@@ -194,6 +195,7 @@ Partial Public Class QueryBase
             l_dvData = m_ActiveConnection.ExtractDataView(l_strSQL)
             Return l_dvData
         Catch ex As Exception
+            Throw
         End Try
         Return Nothing
 
