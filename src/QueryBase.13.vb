@@ -278,6 +278,7 @@ Partial Public Class QueryBase
             Return dv
 
         Catch ex As Exception
+            Throw
         Finally
         End Try
     End Function
@@ -294,7 +295,7 @@ Partial Public Class QueryBase
             dists = m_ActiveConnection.ExtractDataView(sSql)
             Return dists
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Function
