@@ -29,6 +29,7 @@ Partial Public Class QueryBase
             l_dvExportDataN_Ids = m_ActiveConnection.ExecuteDataset(Me.MainQuery()).Tables(0).DefaultView
             l_sNIds = Me.MRDQuery_New(l_dvExportDataN_Ids)
             l_dvExportDataN_Ids.Dispose()
+            If l_sNIds.Length = 0 Then l_sNIds = "0"
 
             l_sSelect = "SELECT DISTINCT D.Data_NId, D.IUSNID, D.TimePeriod_NId, D.Area_NId, D.Data_Value, " & _
                         " D.Start_Date, D.End_Date, D.Data_Denominator, D.FootNote_Nid, D.Source_Nid, " & _

@@ -106,6 +106,8 @@ Public Class Jobs20To21Tests
         l_Selection.Indicators = "1,2"
         l_Selection.FilterType = CurrentFilterType.MRD
         Assert.Equal("2,3,4,5", Column(ExportRows(False, l_Selection), "Data_NId"))
+        l_Selection.Indicators = "3"
+        Assert.Equal("", Column(ExportRows(False, l_Selection), "Data_NId"))
     End Sub
 
     ' Every master list that the export and its neighbours read, by the ids given ("" for all)
