@@ -382,7 +382,7 @@ Partial Public Class QueryBase
     Public Function Import_Prefix() As DataView
         Dim SQL As String
         SQL = "SELECT DB_Available_Databases.AvlDB_Prefix  " & _
-              " FROM DB_Available_Databases Where DB_Available_Databases.AvlDB_Default=-1 "
+              " FROM DB_Available_Databases Where DB_Available_Databases.AvlDB_Default<>0 "
         Dim v As DataView = m_ActiveConnection.ExtractDataView(SQL)
         Return v
     End Function

@@ -67,6 +67,7 @@ Public Class Jobs01To06Tests
         Using l_Query As New QueryBase(l_Selection)
             Assert.Equal("English", Csv(l_Query.GetLanguageName(True), "Language_Name"))
             Assert.Equal("English,French", Csv(l_Query.GetLanguageName(False), "Language_Name"))
+            Assert.Equal("UT", Csv(l_Query.Import_Prefix(), "AvlDB_Prefix"))
         End Using
         Dim l_Web As New QueryBase_Web(l_Selection)
         Assert.Equal("en", Csv(l_Web.GetLanguageName(True), "Language_Code"))
