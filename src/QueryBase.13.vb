@@ -278,6 +278,7 @@ Partial Public Class QueryBase
             Return dv
 
         Catch ex As Exception
+            Throw
         Finally
         End Try
     End Function
@@ -294,7 +295,7 @@ Partial Public Class QueryBase
             dists = m_ActiveConnection.ExtractDataView(sSql)
             Return dists
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Function
@@ -381,7 +382,7 @@ Partial Public Class QueryBase
     Public Function Import_Prefix() As DataView
         Dim SQL As String
         SQL = "SELECT DB_Available_Databases.AvlDB_Prefix  " & _
-              " FROM DB_Available_Databases Where DB_Available_Databases.AvlDB_Default=-1 "
+              " FROM DB_Available_Databases Where DB_Available_Databases.AvlDB_Default<>0 "
         Dim v As DataView = m_ActiveConnection.ExtractDataView(SQL)
         Return v
     End Function

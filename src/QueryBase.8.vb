@@ -29,6 +29,7 @@ Partial Public Class QueryBase
             l_dvExportDataN_Ids = m_ActiveConnection.ExecuteDataset(Me.MainQuery()).Tables(0).DefaultView
             l_sNIds = Me.MRDQuery_New(l_dvExportDataN_Ids)
             l_dvExportDataN_Ids.Dispose()
+            If l_sNIds.Length = 0 Then l_sNIds = "0"
 
             l_sSelect = "SELECT DISTINCT D.Data_NId, D.IUSNID, D.TimePeriod_NId, D.Area_NId, D.Data_Value, " & _
                         " D.Start_Date, D.End_Date, D.Data_Denominator, D.FootNote_Nid, D.Source_Nid, " & _
@@ -251,9 +252,9 @@ Partial Public Class QueryBase
 
             Case "DISTINCT_NOTES"
                 sSql = "select distinct a.Notes_NId "
-                sSql = sSql & " FROM " & m_userSelection.DataPrefix & "Notes" & m_userSelection.DefaultLanguage & " a," & m_userSelection.DataPrefix & "Notes_Data b "
+                sSql = sSql & " FROM " & m_userSelection.DataPrefix & "Notes" & m_userSelection.DefaultLanguage & " a," & m_userSelection.DataPrefix & "Notes_Data b WHERE a.Notes_NId= b.Notes_NId"
                 If (p_NIDs.Length > 0) Then
-                    sSql = sSql & " WHERE a.Notes_NId= b.Notes_NId AND Data_NId in (" & p_NIDs & ")"
+                    sSql = sSql & " AND Data_NId in (" & p_NIDs & ")"
                 End If
             Case "DISTINCT_PROFILES"
                 sSql = "select distinct Profile_NId "

@@ -49,6 +49,7 @@ Partial Public Class QueryBase
         For Each drvData In dvData
             strDataNIds &= "," & drvData("Data_NId").ToString()
         Next
+        If strDataNIds.Length = 0 Then strDataNIds = ",0"
 
         If strDataNIds.Length > 0 Then
             strDataNIds = Mid(strDataNIds, 2)
@@ -139,7 +140,7 @@ Partial Public Class QueryBase
         End If
 
         If dvData.RowFilter.Length > 0 Then
-            strFilter = dvData.RowFilter & " AND " & strFilter
+            strFilter = dvData.RowFilter & If(strFilter.Length > 0, " AND " & strFilter, "")
         End If
         dvData.RowFilter = strFilter
         m_NumericDataOnly = False
@@ -210,7 +211,7 @@ Partial Public Class QueryBase
         End If
 
         If dvData.RowFilter.Length > 0 Then
-            strFilter = dvData.RowFilter & " AND " & strFilter
+            strFilter = dvData.RowFilter & If(strFilter.Length > 0, " AND " & strFilter, "")
         End If
         dvData.RowFilter = strFilter
         m_NumericDataOnly = False

@@ -129,7 +129,19 @@ Public Class Jobs12To15Tests
             If Not p_Web Then
                 Assert.Equal(2, CInt(q.MAP_IUS_MinMax("1", "", "", True)(0)("DV_COUNTS")))
                 Assert.Equal(3, CInt(q.MAP_IUS_MinMax("1")(0)("DV_COUNTS")))
+                Assert.Equal("2,3", Column(q.Map_GetData(""), "Data_NId", "Data_NId"))
+                Assert.Equal("2,3", Column(q.Map_GetData(0), "Data_NId", "Data_NId"))
             End If
+        End Using
+    End Sub
+
+    ' A selection without data rows has no values: a count of 0 and no minimum or maximum
+    <Fact>
+    Public Sub Job12_MinMaxOfASelectionWithoutData()
+        Using q As New QueryBase(Selection("3"))
+            Dim l_MinMax As DataView = q.MAP_IUS_MinMax()
+            Assert.Equal(0, CInt(l_MinMax(0)("DV_COUNTS")))
+            Assert.True(IsDBNull(l_MinMax(0)("MINIMUM")))
         End Using
     End Sub
 
