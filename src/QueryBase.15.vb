@@ -239,9 +239,9 @@ Partial Public Class QueryBase
             Else
                 If m_userSelection.SubgroupDeleted.Length > 0 Then
                     If m_userSelection.FilterBySubgroup Then
-                        strSQL += " AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                        strSQL += " AND IUS.Subgroup_Val_NId NOT IN (" & ToNIdList(m_userSelection.SubgroupDeleted) & ")"
                     Else
-                        strSQL += " AND " & DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                        strSQL += " AND " & DataBase.GetConcatenatedValues("IUS.Indicator_NId,IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
                     End If
                 End If
             End If
@@ -263,9 +263,9 @@ Partial Public Class QueryBase
             Else
                 If m_userSelection.SourceDeleted.Length > 0 Then
                     If m_userSelection.FilterBySource Then
-                        strSQL += " AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")"
+                        strSQL += " AND D.Source_Nid NOT IN (" & ToNIdList(m_userSelection.SourceDeleted) & ")"
                     Else
-                        strSQL += " AND " & DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")"
+                        strSQL += " AND " & DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
                     End If
                 End If
             End If

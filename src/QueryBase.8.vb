@@ -74,10 +74,10 @@ Partial Public Class QueryBase
 
             If m_userSelection.SourceDeleted.Length > 0 Then
                 If m_userSelection.FilterBySource = True Then
-                    l_sWhere = l_sWhere & " AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")"
+                    l_sWhere = l_sWhere & " AND D.Source_Nid NOT IN (" & ToNIdList(m_userSelection.SourceDeleted) & ")"
                 Else
                     l_sWhere = l_sWhere & " AND " & DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & "+ '_' + " & DataBase.TypeCastToString("D.Source_Nid", m_userSelection.ServerType) & _
-                                              " NOT IN (" & m_userSelection.SourceDeleted & ")"
+                                              " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
                 End If
             End If
 
@@ -86,10 +86,10 @@ Partial Public Class QueryBase
                 blnIUS_SGValNId = True
 
                 If m_userSelection.FilterBySubgroup = True Then
-                    l_sWhere = l_sWhere & " AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                    l_sWhere = l_sWhere & " AND IUS.Subgroup_Val_NId NOT IN (" & ToNIdList(m_userSelection.SubgroupDeleted) & ")"
                 Else
                     l_sWhere = l_sWhere & " AND " & DataBase.TypeCastToString("IUS.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DataBase.TypeCastToString("IUS.Subgroup_Val_NId", m_userSelection.ServerType) & _
-                                           " NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                                           " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
                 End If
             End If
 
@@ -374,20 +374,20 @@ Partial Public Class QueryBase
 
         If m_userSelection.SourceDeleted.Length > 0 Then
             If m_userSelection.FilterBySource = True Then
-                sSql = sSql & " AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")"
+                sSql = sSql & " AND D.Source_Nid NOT IN (" & ToNIdList(m_userSelection.SourceDeleted) & ")"
             Else
                 sSql = sSql & " AND " & DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & "+ '_' + " & DataBase.TypeCastToString("D.Source_Nid", m_userSelection.ServerType) & _
-                                          " NOT IN (" & m_userSelection.SourceDeleted & ")"
+                                          " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
             End If
         End If
 
         If m_userSelection.SubgroupDeleted.Length > 0 Then
             If m_userSelection.FilterBySubgroup = True Then
-                sSql = sSql & " AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                sSql = sSql & " AND IUS.Subgroup_Val_NId NOT IN (" & ToNIdList(m_userSelection.SubgroupDeleted) & ")"
             Else
                 sSql = sSql & " AND " & DataBase.TypeCastToString("IUS.Indicator_NId", m_userSelection.ServerType) & " + '_' + " _
                                 & DataBase.TypeCastToString("IUS.Subgroup_Val_NId", m_userSelection.ServerType) & _
-                                " NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                                " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
             End If
         End If
 
