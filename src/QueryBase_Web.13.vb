@@ -200,7 +200,7 @@ Partial Public Class QueryBase_Web
             Else
                 WhereClause = WhereClause & " AND " & DI5.DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) _
                                & " NOT IN (" _
-                               & m_userSelection.SourceDeleted & ")"
+                               & ToQuotedList(m_userSelection.SourceDeleted) & ")"
             End If
 
         End If

@@ -180,6 +180,20 @@ Public Class Jobs12To15Tests
         End Using
     End Sub
 
+    ' With the source filter off the deleted sources are IUSNId_SourceNId keys, quoted or not
+    <Theory>
+    <InlineData("1_10", "Census 2000")>
+    <InlineData("1_10, 2_10", "")>
+    <InlineData("'1_10','2_10'", "")>
+    Public Sub Job13_WebUniqueSourceListLeavesOutDeletedSources(ByVal p_Deleted As String, ByVal p_Sources As String)
+        Dim l_Selection As UserSelections = Selection("1,2")
+        l_Selection.ShowIUS = True
+        l_Selection.SourceDeleted = p_Deleted
+        Using l_Query As New QueryBase_Web(l_Selection)
+            Assert.Equal(p_Sources, Column(l_Query.GetUniqueSourceList(), "IC_Name", "IC_Name"))
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Job 14: notes"
