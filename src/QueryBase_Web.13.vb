@@ -195,10 +195,11 @@ Partial Public Class QueryBase_Web
             WhereClause = WhereClause & " D.Data_NId NOT IN (" & NIdList(m_userSelection.NormalDeleted) & ")"
         End If
         If (m_userSelection.SourceDeleted.Length > 0) Then
+            If (WhereClause.Length > 0) Then WhereClause = WhereClause & " AND "
             If (m_userSelection.FilterBySource = True) Then
-                WhereClause = WhereClause & " AND D.Source_Nid NOT IN (" & NIdList(m_userSelection.SourceDeleted) & ")"
+                WhereClause = WhereClause & " D.Source_Nid NOT IN (" & NIdList(m_userSelection.SourceDeleted) & ")"
             Else
-                WhereClause = WhereClause & " AND " & DI5.DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) _
+                WhereClause = WhereClause & " " & DI5.DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) _
                                & " NOT IN (" _
                                & ToQuotedList(m_userSelection.SourceDeleted) & ")"
             End If
