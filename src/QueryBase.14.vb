@@ -391,6 +391,7 @@ Partial Public Class QueryBase
         Next
 
         m_Pages = Math.Ceiling(p_Data.Count / m_userSelection.PageSize)
+        If m_Pages = 0 Then Return tblInfo.DefaultView
         If m_userSelection.PageNumber = -99 Then
             m_userSelection.PageNumber = m_Pages
         End If

@@ -291,6 +291,7 @@ Partial Public Class QueryBase_Web
 
             'Calculate number of pages
             m_Pages = CInt(Math.Ceiling(p_Data.Count / m_userSelection.PageSize))
+            If m_Pages = 0 Then Return oDatatable.DefaultView
             If m_userSelection.PageNumber = -99 Then
                 'set the page to the last one
                 m_userSelection.PageNumber = m_Pages
