@@ -67,6 +67,7 @@ Partial Public Class QueryBase_Web
         Try
             oDataview = m_ActiveConnection.ExtractDataView(sSQL)
         Catch ex As Exception
+            Throw
         End Try
 
         Return oDataview
