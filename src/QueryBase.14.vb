@@ -36,6 +36,7 @@ Partial Public Class QueryBase
                     End If
                 End If
             Next
+            If IsNothing(termsString) Then Return Nothing
             searchTerms = Nothing
             ReDim searchTerms(termsString.Length - 1)
             termsString.CopyTo(searchTerms, 0)

@@ -50,6 +50,7 @@ Partial Public Class QueryBase_Web
                     End If
                 End If
             Next
+            If IsNothing(sWords) Then Return False
             sSearchWords = Nothing
             ReDim sSearchWords(sWords.Length - 1)
             sWords.CopyTo(sSearchWords, 0)

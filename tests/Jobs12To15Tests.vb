@@ -291,6 +291,9 @@ Public Class Jobs12To15Tests
     <InlineData("""Literacy rate"" 2001", "1,2|2|")>
     <InlineData("""Literacy rate", "1,2||")>
     <InlineData("female ""2001""", "2|2|")>
+    <InlineData("", Nothing)>
+    <InlineData("   ", Nothing)>
+    <InlineData(""" """, Nothing)>
     Public Sub Job15_TextSearchSplitsWordsAndPhrases(ByVal p_Pattern As String, ByVal p_Found As String)
         Using l_Query As New QueryBase(Selection(""))
             Dim l_Result As DataView = l_Query.Data_TextSearch(p_Pattern)
