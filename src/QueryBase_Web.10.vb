@@ -5,7 +5,8 @@ Partial Public Class QueryBase_Web
 
     ''' <summary>
     ''' Loads the data rows linked to a note, stores their indicators, time periods, areas and
-    ''' Data_Nid filter in the user selection, saves it, and then runs Data_Notes_Filter.
+    ''' Data_Nid filter in the user selection, saves it, and then runs Data_Notes_Filter. A note
+    ''' without data rows gives Nothing and leaves the selection as it was.
     ''' </summary>
     Public Function Data_Notes_RecordsOnly(ByVal p_NotesNid As String)
         Dim l_DataNids() As String
@@ -70,6 +71,7 @@ Partial Public Class QueryBase_Web
             data_reader = Nothing
         Catch ex As Exception
         End Try
+        If IsNothing(l_IUSNids) Then Return Nothing
         ' When IUS display is off, the IUS ids are swapped for their distinct Indicator_Nids.
         ' Indicators then holds indicator ids, which CAP_GetDataView filters on IUS.Indicator_Nid.
         If Not m_userSelection.ShowIUS Then

@@ -265,6 +265,22 @@ Public Class Jobs12To15Tests
                      {Sorted(l_Saved.Indicators), Sorted(l_Saved.Time), Sorted(l_Saved.Areas), Sorted(l_Saved.Filters.Replace("Data_Nid IN (", "").TrimEnd(")"c))})
     End Sub
 
+    ' The rows of one note become the saved selection; a note without rows gives Nothing and
+    ' saves nothing
+    <Theory>
+    <InlineData("3", "1,2|1|1,2|1,4")>
+    <InlineData("4", Nothing)>
+    Public Sub Job14_WebNotesRecordsOnlySavesTheNotesRows(ByVal p_Note As String, ByVal p_Saved As String)
+        Dim l_Selection As UserSelections = Selection("1")
+        Using l_Query As New QueryBase_Web(l_Selection)
+            Assert.Equal(p_Saved IsNot Nothing, l_Query.Data_Notes_RecordsOnly(p_Note) IsNot Nothing)
+        End Using
+        Assert.Equal(p_Saved IsNot Nothing, IO.File.Exists(l_Selection.StoragePath))
+        If p_Saved Is Nothing Then Return
+        Dim l_Saved As UserSelections = UserSelections.Load(l_Selection.StoragePath)
+        Assert.Equal(p_Saved, String.Join("|", Sorted(l_Saved.Indicators), Sorted(l_Saved.Time), Sorted(l_Saved.Areas), Sorted(l_Saved.Filters.Replace("Data_Nid IN (", "").TrimEnd(")"c))))
+    End Sub
+
 #End Region
 
 #Region "Job 15: free-text search"
