@@ -70,6 +70,7 @@ Partial Public Class QueryBase_Web
             data_reader.close()
             data_reader = Nothing
         Catch ex As Exception
+            Throw
         End Try
         If IsNothing(l_IUSNids) Then Return Nothing
         ' When IUS display is off, the IUS ids are swapped for their distinct Indicator_Nids.
