@@ -219,6 +219,7 @@ Partial Public Class QueryBase_Web
                     objReaderC.close()
                     objReaderC = Nothing
                 Catch ex1
+                    Throw
                 End Try
 
                 ' When ShowIUS is off, the selection holds indicator NIds rather than IUS
@@ -365,6 +366,7 @@ Partial Public Class QueryBase_Web
                     objReaderC.close()
                     objReaderC = Nothing
                 Catch ex
+                    Throw
                 End Try
 
                 If Not (m_userSelection.ShowIUS) Then
