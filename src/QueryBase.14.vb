@@ -36,6 +36,7 @@ Partial Public Class QueryBase
                     End If
                 End If
             Next
+            If IsNothing(termsString) Then Return Nothing
             searchTerms = Nothing
             ReDim searchTerms(termsString.Length - 1)
             termsString.CopyTo(searchTerms, 0)
@@ -391,6 +392,7 @@ Partial Public Class QueryBase
         Next
 
         m_Pages = Math.Ceiling(p_Data.Count / m_userSelection.PageSize)
+        If m_Pages = 0 Then Return tblInfo.DefaultView
         If m_userSelection.PageNumber = -99 Then
             m_userSelection.PageNumber = m_Pages
         End If

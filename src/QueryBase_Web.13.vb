@@ -67,6 +67,7 @@ Partial Public Class QueryBase_Web
         Try
             oDataview = m_ActiveConnection.ExtractDataView(sSQL)
         Catch ex As Exception
+            Throw
         End Try
 
         Return oDataview
@@ -195,12 +196,13 @@ Partial Public Class QueryBase_Web
             WhereClause = WhereClause & " D.Data_NId NOT IN (" & NIdList(m_userSelection.NormalDeleted) & ")"
         End If
         If (m_userSelection.SourceDeleted.Length > 0) Then
+            If (WhereClause.Length > 0) Then WhereClause = WhereClause & " AND "
             If (m_userSelection.FilterBySource = True) Then
-                WhereClause = WhereClause & " AND D.Source_Nid NOT IN (" & NIdList(m_userSelection.SourceDeleted) & ")"
+                WhereClause = WhereClause & " D.Source_Nid NOT IN (" & NIdList(m_userSelection.SourceDeleted) & ")"
             Else
-                WhereClause = WhereClause & " AND " & DI5.DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) _
+                WhereClause = WhereClause & " " & DI5.DataBase.GetConcatenatedValues("D.IUSNID,D.Source_Nid", m_userSelection.ServerType) _
                                & " NOT IN (" _
-                               & m_userSelection.SourceDeleted & ")"
+                               & ToQuotedList(m_userSelection.SourceDeleted) & ")"
             End If
 
         End If
@@ -290,6 +292,7 @@ Partial Public Class QueryBase_Web
 
             'Calculate number of pages
             m_Pages = CInt(Math.Ceiling(p_Data.Count / m_userSelection.PageSize))
+            If m_Pages = 0 Then Return oDatatable.DefaultView
             If m_userSelection.PageNumber = -99 Then
                 'set the page to the last one
                 m_userSelection.PageNumber = m_Pages

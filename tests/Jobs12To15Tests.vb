@@ -192,6 +192,20 @@ Public Class Jobs12To15Tests
         End Using
     End Sub
 
+    ' With the source filter off the deleted sources are IUSNId_SourceNId keys, quoted or not
+    <Theory>
+    <InlineData("1_10", "Census 2000")>
+    <InlineData("1_10, 2_10", "")>
+    <InlineData("'1_10','2_10'", "")>
+    Public Sub Job13_WebUniqueSourceListLeavesOutDeletedSources(ByVal p_Deleted As String, ByVal p_Sources As String)
+        Dim l_Selection As UserSelections = Selection("1,2")
+        l_Selection.ShowIUS = True
+        l_Selection.SourceDeleted = p_Deleted
+        Using l_Query As New QueryBase_Web(l_Selection)
+            Assert.Equal(p_Sources, Column(l_Query.GetUniqueSourceList(), "IC_Name", "IC_Name"))
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Job 14: notes"
@@ -263,6 +277,22 @@ Public Class Jobs12To15Tests
                      {Sorted(l_Saved.Indicators), Sorted(l_Saved.Time), Sorted(l_Saved.Areas), Sorted(l_Saved.Filters.Replace("Data_Nid IN (", "").TrimEnd(")"c))})
     End Sub
 
+    ' The rows of one note become the saved selection; a note without rows gives Nothing and
+    ' saves nothing
+    <Theory>
+    <InlineData("3", "1,2|1|1,2|1,4")>
+    <InlineData("4", Nothing)>
+    Public Sub Job14_WebNotesRecordsOnlySavesTheNotesRows(ByVal p_Note As String, ByVal p_Saved As String)
+        Dim l_Selection As UserSelections = Selection("1")
+        Using l_Query As New QueryBase_Web(l_Selection)
+            Assert.Equal(p_Saved IsNot Nothing, l_Query.Data_Notes_RecordsOnly(p_Note) IsNot Nothing)
+        End Using
+        Assert.Equal(p_Saved IsNot Nothing, IO.File.Exists(l_Selection.StoragePath))
+        If p_Saved Is Nothing Then Return
+        Dim l_Saved As UserSelections = UserSelections.Load(l_Selection.StoragePath)
+        Assert.Equal(p_Saved, String.Join("|", Sorted(l_Saved.Indicators), Sorted(l_Saved.Time), Sorted(l_Saved.Areas), Sorted(l_Saved.Filters.Replace("Data_Nid IN (", "").TrimEnd(")"c))))
+    End Sub
+
 #End Region
 
 #Region "Job 15: free-text search"
@@ -289,6 +319,9 @@ Public Class Jobs12To15Tests
     <InlineData("""Literacy rate"" 2001", "1,2|2|")>
     <InlineData("""Literacy rate", "1,2||")>
     <InlineData("female ""2001""", "2|2|")>
+    <InlineData("", Nothing)>
+    <InlineData("   ", Nothing)>
+    <InlineData(""" """, Nothing)>
     Public Sub Job15_TextSearchSplitsWordsAndPhrases(ByVal p_Pattern As String, ByVal p_Found As String)
         Using l_Query As New QueryBase(Selection(""))
             Dim l_Result As DataView = l_Query.Data_TextSearch(p_Pattern)
