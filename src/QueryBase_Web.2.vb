@@ -350,7 +350,7 @@ Partial Public Class QueryBase_Web
                     sSQL = sSQL & " AND IUS.Subgroup_Val_NId NOT IN (" & ToNIdList(m_userSelection.SubgroupDeleted) & ")"
                 Else
                     sSQL = sSQL & " AND " & DI5_DB.DataBase.TypeCastToString("IUS.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DI5_DB.DataBase.TypeCastToString("IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN ("
-                    sSQL = sSQL & m_userSelection.SubgroupDeleted & ")"
+                    sSQL = sSQL & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
                 End If
             End If
         Else

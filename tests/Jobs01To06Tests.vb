@@ -146,6 +146,21 @@ Public Class Jobs01To06Tests
         End Using
     End Sub
 
+    ' Deleted indicator_subgroup keys, with the subgroup filter off, are read as quoted keys,
+    ' given bare or quoted
+    <Fact>
+    Public Sub DeletedSubgroupKeys_AreQuotedWithTheSubgroupFilterOff()
+        Dim l_Selection As UserSelections = Seeded("1")
+        l_Selection.FilterBySubgroup = False
+        l_Selection.SubgroupDeleted = "'1_2'"
+        Using l_Quoted As New QueryBase_Web(l_Selection)
+            l_Selection.SubgroupDeleted = "1_2"
+            Using l_Bare As New QueryBase_Web(l_Selection)
+                Assert.Equal(SortedCsv(l_Quoted.Indicator_Subgroup_Selected(), "Subgroup_Val"), SortedCsv(l_Bare.Indicator_Subgroup_Selected(), "Subgroup_Val"))
+            End Using
+        End Using
+    End Sub
+
     ' Each classification type selects the classifications of its own code
     <Theory>
     <InlineData(ClassificationType.Sector, "SC")>
