@@ -162,6 +162,8 @@ Partial Public Class QueryBase_Web
                 dvNId = Me.ExtractDataView( _
               Me.MainQuery("", True, ""))
         End Select
+        ' No most-recent rows (or another filter type) give no ids, and so no statistics
+        If dvNId Is Nothing Then dvNId = New DataView(New DataTable)
         'taking out DN_NIDs in variable
         Dim drvDNIds As DataRowView
         Dim strDNIDs As String = ""
@@ -169,7 +171,8 @@ Partial Public Class QueryBase_Web
             ' Builds ",5,9", and Mid(..., 2) below drops the leading comma to give "5,9".
             strDNIDs = strDNIDs & "," & drvDNIds("Data_NId").ToString
         Next
-        'Formation of the final Sql statement
+        'Formation of the final Sql statement; without ids Data_NId 0 gives the empty statistics
+        If strDNIDs.Length = 0 Then strDNIDs = ",0"
         If strDNIDs.Length > 0 Then
             strDNIDs = Mid(strDNIDs, 2)
             ' GetNumericValues keeps only rows whose Data_Value is numeric, so text values

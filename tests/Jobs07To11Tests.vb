@@ -305,6 +305,21 @@ Public Class Jobs07To11Tests
         Assert.Equal(p_Literacy, String.Join("|", l_Row("DV_COUNTS"), l_Row("MINIMUM"), l_Row("MAXIMUM"), l_Row("AVERAGE")))
     End Sub
 
+    ' A selection without data gives statistics without rows, in the whole view and the most recent
+    <Theory>
+    <InlineData(True, False)>
+    <InlineData(True, True)>
+    Public Sub Statistics_OfASelectionWithoutDataHaveNoRows(ByVal p_Web As Boolean, ByVal p_MRD As Boolean)
+        SeedData()
+        Dim l_Selection As UserSelections = Sel()
+        l_Selection.Indicators = "9"
+        If p_MRD Then l_Selection.FilterType = CurrentFilterType.MRD
+        Using l_Open As IDisposable = Open(p_Web, l_Selection)
+            Dim l_Query As Object = l_Open
+            Assert.Equal(0, Rows(l_Query.Data_GetStatistics()).Rows.Count)
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Job 11: display-table columns"
