@@ -348,7 +348,7 @@ Partial Public Class QueryBase_Web
         End If
         'Filter by Extra filter
         If m_userSelection.Filters.Length > 0 Then
-            sSql = sSql & "AND " & m_userSelection.Filters
+            sSql = sSql & " AND " & m_userSelection.Filters
         End If
 
         'Remove deleted DataNIds

@@ -74,6 +74,16 @@ Public Class Jobs12To15Tests
         End Using
     End Sub
 
+    ' The extra filter alone, without indicators, areas or time, narrows the map's IUS
+    <Theory, InlineData(False), InlineData(True)>
+    Public Sub Job12_MapIUSWithOnlyTheExtraFilter(ByVal p_Web As Boolean)
+        Dim l_Selection As UserSelections = Selection("")
+        l_Selection.Filters = "D.Data_Value > 1000"
+        Using l_Query As IDisposable = Open(p_Web, l_Selection)
+            Assert.Equal("Population", Column(CObj(l_Query).Map_IUS(), "Indicator_Name"))
+        End Using
+    End Sub
+
     ' Areas chosen: their layers; else the layers of the areas that hold data of the indicators and time
     <Theory>
     <InlineData(False, "", "1", "", "WorldLayer")>
