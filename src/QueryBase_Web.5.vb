@@ -264,7 +264,7 @@ Partial Public Class QueryBase_Web
             Return idatareader
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Function
