@@ -417,7 +417,7 @@ Partial Public Class QueryBase_Web
             rOldFilter = Nothing
         End If
 
-        If dvMain.Count = 0 Then Return dvMain
+        If dvMain Is Nothing OrElse dvMain.Count = 0 Then Return dvMain
 
         If p_IndicatorNId.Length > 0 Then
             If strSel.Length > 0 Then
@@ -474,7 +474,7 @@ Partial Public Class QueryBase_Web
             rOldFilter = Nothing
         End If
 
-        If dvMain.Count = 0 Then Return dvMain
+        If dvMain Is Nothing OrElse dvMain.Count = 0 Then Return dvMain
 
         If p_IndicatorNId = -1 AndAlso p_Unit_Nid = -1 AndAlso p_SubgroupNID = -1 Then
             strSel = strSel & " IUSNID=" & dvMain(0)("IUSNID").ToString

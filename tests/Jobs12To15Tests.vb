@@ -84,6 +84,17 @@ Public Class Jobs12To15Tests
         End Using
     End Sub
 
+    ' A most-recent map of a selection without data has no rows, by either overload
+    <Theory, InlineData(False), InlineData(True)>
+    Public Sub Job12_MostRecentMapWithoutData(ByVal p_Web As Boolean)
+        Using l_Query As IDisposable = Open(p_Web, Selection("3"))
+            Dim q As Object = l_Query
+            For Each l_View As DataView In {q.Map_GetData("3"), q.Map_GetData(3, 2, 1)}
+                Assert.True(l_View Is Nothing OrElse l_View.Count = 0)
+            Next
+        End Using
+    End Sub
+
     ' Areas chosen: their layers; else the layers of the areas that hold data of the indicators and time
     <Theory>
     <InlineData(False, "", "1", "", "WorldLayer")>
