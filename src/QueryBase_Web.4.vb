@@ -252,15 +252,16 @@ Partial Public Class QueryBase_Web
         ' 4.6, hence 5 pages.
         m_Pages = Math.Ceiling(intCount / m_userSelection.PageSize)
 
-        ' If Page Number set to -99 then change to last page number
-        If m_userSelection.PageNumber = -99 Then
+        ' If Page Number set to -99 then change to last page number. A suppressed call on a
+        ' selection without rows has no pages and leaves the page asked for as it is.
+        If m_userSelection.PageNumber = -99 AndAlso m_Pages > 0 Then
             m_userSelection.PageNumber = m_Pages
         End If
 
         ' If Page Number greater than number of pages set this to number of pages.
         ' This deals with the situation where the page reduction has happened via
         ' changes to selections rather than just pressing prev or next
-        If m_userSelection.PageNumber > m_Pages Then
+        If m_userSelection.PageNumber > m_Pages AndAlso m_Pages > 0 Then
             m_userSelection.PageNumber = m_Pages
         End If
 

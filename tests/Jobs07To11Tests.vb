@@ -139,6 +139,22 @@ Public Class Jobs07To11Tests
         End Using
     End Sub
 
+    ' A suppressed call on a selection without data also leaves the page asked for
+    <Fact>
+    Public Sub DataViewWeb_SuppressedCallWithoutDataKeepsThePage()
+        SeedData()
+        Dim l_Selection As UserSelections = Sel(5, 5)
+        l_Selection.PageNumber = 2
+        l_Selection.Indicators = "9"
+        Using l_Query As New QueryBase_Web(l_Selection)
+            Assert.Empty(Ids(l_Query.Data_GetDataView_Web(True)))
+            Dim l_Next As UserSelections = l_Query.UserSelections
+            l_Next.Indicators = "1,2,3"
+            l_Query.UserSelections = l_Next
+            Assert.Equal("9,12,2,5,10", Ids(l_Query.Data_GetDataView_Web(False)))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub DataView_CountsAndDataNIds()
         SeedData()
