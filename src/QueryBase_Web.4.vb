@@ -162,6 +162,8 @@ Partial Public Class QueryBase_Web
                 dvNId = Me.ExtractDataView( _
               Me.MainQuery("", True, ""))
         End Select
+        ' No most-recent rows (or another filter type) give no ids, and so no statistics
+        If dvNId Is Nothing Then dvNId = New DataView(New DataTable)
         'taking out DN_NIDs in variable
         Dim drvDNIds As DataRowView
         Dim strDNIDs As String = ""
@@ -169,7 +171,8 @@ Partial Public Class QueryBase_Web
             ' Builds ",5,9", and Mid(..., 2) below drops the leading comma to give "5,9".
             strDNIDs = strDNIDs & "," & drvDNIds("Data_NId").ToString
         Next
-        'Formation of the final Sql statement
+        'Formation of the final Sql statement; without ids Data_NId 0 gives the empty statistics
+        If strDNIDs.Length = 0 Then strDNIDs = ",0"
         If strDNIDs.Length > 0 Then
             strDNIDs = Mid(strDNIDs, 2)
             ' GetNumericValues keeps only rows whose Data_Value is numeric, so text values
@@ -249,15 +252,16 @@ Partial Public Class QueryBase_Web
         ' 4.6, hence 5 pages.
         m_Pages = Math.Ceiling(intCount / m_userSelection.PageSize)
 
-        ' If Page Number set to -99 then change to last page number
-        If m_userSelection.PageNumber = -99 Then
+        ' If Page Number set to -99 then change to last page number. A suppressed call on a
+        ' selection without rows has no pages and leaves the page asked for as it is.
+        If m_userSelection.PageNumber = -99 AndAlso m_Pages > 0 Then
             m_userSelection.PageNumber = m_Pages
         End If
 
         ' If Page Number greater than number of pages set this to number of pages.
         ' This deals with the situation where the page reduction has happened via
         ' changes to selections rather than just pressing prev or next
-        If m_userSelection.PageNumber > m_Pages Then
+        If m_userSelection.PageNumber > m_Pages AndAlso m_Pages > 0 Then
             m_userSelection.PageNumber = m_Pages
         End If
 

@@ -141,6 +141,22 @@ Public Class Jobs07To11Tests
         End Using
     End Sub
 
+    ' A suppressed call on a selection without data also leaves the page asked for
+    <Fact>
+    Public Sub DataViewWeb_SuppressedCallWithoutDataKeepsThePage()
+        SeedData()
+        Dim l_Selection As UserSelections = Sel(5, 5)
+        l_Selection.PageNumber = 2
+        l_Selection.Indicators = "9"
+        Using l_Query As New QueryBase_Web(l_Selection)
+            Assert.Empty(Ids(l_Query.Data_GetDataView_Web(True)))
+            Dim l_Next As UserSelections = l_Query.UserSelections
+            l_Next.Indicators = "1,2,3"
+            l_Query.UserSelections = l_Next
+            Assert.Equal("9,12,2,5,10", Ids(l_Query.Data_GetDataView_Web(False)))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub DataView_CountsAndDataNIds()
         SeedData()
@@ -324,14 +340,20 @@ Public Class Jobs07To11Tests
         Assert.Equal(p_Literacy, String.Join("|", l_Row("DV_COUNTS"), l_Row("MINIMUM"), l_Row("MAXIMUM"), l_Row("AVERAGE")))
     End Sub
 
-    ' A selection without data rows has statistics without rows
-    <Fact>
-    Public Sub Statistics_OfASelectionWithoutDataIsEmpty()
+    ' A selection without data gives statistics without rows, in the whole view and the most recent
+    <Theory>
+    <InlineData(False, False)>
+    <InlineData(False, True)>
+    <InlineData(True, False)>
+    <InlineData(True, True)>
+    Public Sub Statistics_OfASelectionWithoutDataHaveNoRows(ByVal p_Web As Boolean, ByVal p_MRD As Boolean)
         SeedData()
         Dim l_Selection As UserSelections = Sel()
-        l_Selection.Time = "9"
-        Using l_Query As New QueryBase(l_Selection)
-            Assert.Equal(0, l_Query.Data_GetStatistics().Count)
+        l_Selection.Indicators = "9"
+        If p_MRD Then l_Selection.FilterType = CurrentFilterType.MRD
+        Using l_Open As IDisposable = Open(p_Web, l_Selection)
+            Dim l_Query As Object = l_Open
+            Assert.Equal(0, Rows(l_Query.Data_GetStatistics()).Rows.Count)
         End Using
     End Sub
 
