@@ -75,11 +75,11 @@ Partial Public Class QueryBase_Web
         'Remove deleted source
         If m_userSelection.SourceDeleted.Length > 0 Then
             If m_userSelection.FilterBySource = True Then
-                strWhere = strWhere & " AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")"
+                strWhere = strWhere & " AND D.Source_Nid NOT IN (" & ToNumericList(m_userSelection.SourceDeleted) & ")"
             Else
                 'If Filetype is MRD then 
                 strWhere = strWhere & " AND " & _
-                            DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & "+ '_' + " & DataBase.TypeCastToString("D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")"
+                            DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & "+ '_' + " & DataBase.TypeCastToString("D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
             End If
         End If
 
@@ -87,10 +87,10 @@ Partial Public Class QueryBase_Web
         If m_userSelection.SubgroupDeleted.Length > 0 Then
             includeIUS = True
             If m_userSelection.FilterBySubgroup = True Then
-                strWhere = strWhere & " AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                strWhere = strWhere & " AND IUS.Subgroup_Val_NId NOT IN (" & ToNumericList(m_userSelection.SubgroupDeleted) & ")"
             Else
                 strWhere = strWhere & " AND " & _
-                            DataBase.TypeCastToString("IUS.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DataBase.TypeCastToString("IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                            DataBase.TypeCastToString("IUS.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DataBase.TypeCastToString("IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
             End If
         End If
 
@@ -359,20 +359,20 @@ Partial Public Class QueryBase_Web
         'Remove deleted source
         If m_userSelection.SourceDeleted.Length > 0 Then
             If m_userSelection.FilterBySource Then
-                sSql = sSql & " AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")"
+                sSql = sSql & " AND D.Source_Nid NOT IN (" & ToNumericList(m_userSelection.SourceDeleted) & ")"
             Else
                 sSql = sSql & " AND " & _
-                    DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & "+ '_' + " & DataBase.TypeCastToString("D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")"
+                    DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & "+ '_' + " & DataBase.TypeCastToString("D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
             End If
         End If
 
         If m_userSelection.SubgroupDeleted.Length > 0 Then
             If m_userSelection.FilterBySubgroup = True Then
                 sSql = sSql & " AND IUS.Subgroup_Val_NId NOT IN (" & _
-                        m_userSelection.SubgroupDeleted & ")"
+                        ToNumericList(m_userSelection.SubgroupDeleted) & ")"
             Else
                 sSql = sSql & " AND " & _
-                DataBase.TypeCastToString("IUS.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DataBase.TypeCastToString("IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                DataBase.TypeCastToString("IUS.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DataBase.TypeCastToString("IUS.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
             End If
         End If
 

@@ -309,17 +309,17 @@ Partial Public Class QueryBase_Web
         If Not m_userSelection.SourceDeleted Is Nothing AndAlso m_userSelection.SourceDeleted.Length > 0 Then
             'Checking for Sources deleted
             If m_userSelection.FilterBySource Then
-                sSqlString += " AND D.Source_Nid NOT IN (" & m_userSelection.SourceDeleted & ")"
+                sSqlString += " AND D.Source_Nid NOT IN (" & ToNumericList(m_userSelection.SourceDeleted) & ")"
             Else
-                sSqlString += " AND " & DI5_DB.DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & "+ '_' + " & DI5_DB.DataBase.TypeCastToString("D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SourceDeleted & ")"
+                sSqlString += " AND " & DI5_DB.DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & "+ '_' + " & DI5_DB.DataBase.TypeCastToString("D.Source_Nid", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
             End If
         End If
         If Not m_userSelection.SubgroupDeleted Is Nothing AndAlso m_userSelection.SubgroupDeleted.Length > 0 Then
             'Checking for SubgroupVals deleted
             If m_userSelection.FilterBySubgroup Then
-                sSqlString += " AND IUS.Subgroup_Val_NId NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                sSqlString += " AND IUS.Subgroup_Val_NId NOT IN (" & ToNumericList(m_userSelection.SubgroupDeleted) & ")"
             Else
-                sSqlString += " AND " & DI5_DB.DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DI5_DB.DataBase.TypeCastToString("S.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & m_userSelection.SubgroupDeleted & ")"
+                sSqlString += " AND " & DI5_DB.DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DI5_DB.DataBase.TypeCastToString("S.Subgroup_Val_NId", m_userSelection.ServerType) & " NOT IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
             End If
         End If
         If Not m_userSelection.UnitDeleted Is Nothing AndAlso m_userSelection.UnitDeleted.Length > 0 Then

@@ -150,9 +150,9 @@ Public Class Jobs12To15Tests
             If Not p_Web Then
                 Assert.Equal(2, CInt(q.MAP_IUS_MinMax("1", "", "", True)(0)("DV_COUNTS")))
                 Assert.Equal(3, CInt(q.MAP_IUS_MinMax("1")(0)("DV_COUNTS")))
-                Assert.Equal("2,3", Column(q.Map_GetData(""), "Data_NId", "Data_NId"))
                 Assert.Equal("2,3", Column(q.Map_GetData(0), "Data_NId", "Data_NId"))
             End If
+            Assert.Equal("2,3", Column(q.Map_GetData(""), "Data_NId", "Data_NId"))
         End Using
     End Sub
 
