@@ -488,7 +488,7 @@ Partial Public Class QueryBase
     Public Function Report_GetIUSGIds(ByVal p_IUSNIDs As String) As DataView
         Dim l_strSQL As String
         l_strSQL = "SELECT DISTINCT IUS.IUSNId, I.Indicator_GId,U.Unit_GId,S.Subgroup_Val_GId FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I, " & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage & " U, " & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S, " & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS WHERE IUS.Indicator_NId=I.Indicator_NId AND IUS.Unit_NId=U.Unit_NId AND IUS.Subgroup_Val_NId=S.Subgroup_Val_NId AND "
-        l_strSQL = l_strSQL & "IUS.IUSNId IN (" & p_IUSNIDs & ") "
+        l_strSQL = l_strSQL & "IUS.IUSNId IN (" & ToNIdList(p_IUSNIDs) & ") "
         Return ExtractDataView(l_strSQL)
 
     End Function

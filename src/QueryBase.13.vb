@@ -67,27 +67,27 @@ Partial Public Class QueryBase
                     SQL = "SELECT I.Indicator_Info "
                     SQL &= " FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I, "
                     SQL &= m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS "
-                    SQL &= " WHERE  I.Indicator_NId = IUS.Indicator_NId AND IUS.IUSNId=" & ElementNId
+                    SQL &= " WHERE  I.Indicator_NId = IUS.Indicator_NId AND IUS.IUSNId=" & ToNIdList(ElementNId)
                 Else
 
                     SQL = "SELECT I.Indicator_Info "
                     SQL &= " FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I "
-                    SQL &= " WHERE  I.Indicator_NId=" & ElementNId
+                    SQL &= " WHERE  I.Indicator_NId=" & ToNIdList(ElementNId)
                 End If
 
             Case "A"
                 SQL = "SELECT AMM.Metadata_Text "
                 SQL &= " FROM " & m_userSelection.DataPrefix & "Area_Map_Metadata" & m_userSelection.DefaultLanguage & " AMM, "
                 SQL &= m_userSelection.DataPrefix & "Area_Map AM "
-                SQL &= " WHERE AMM.Layer_NId = AM.Layer_NId AND AM.Area_NId = " & ElementNId
+                SQL &= " WHERE AMM.Layer_NId = AM.Layer_NId AND AM.Area_NId = " & ToNIdList(ElementNId)
             Case "S"
                 SQL = "SELECT IC.IC_Info "
                 SQL &= " FROM " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC "
-                SQL &= " WHERE IC.IC_TYPE='SR' AND IC.IC_NId=" & ElementNId
+                SQL &= " WHERE IC.IC_TYPE='SR' AND IC.IC_NId=" & ToNIdList(ElementNId)
             Case "IC"
                 SQL = "SELECT IC.IC_Info,IC.IC_Name "
                 SQL &= " FROM " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC "
-                SQL &= " WHERE IC.IC_NId=" & ElementNId
+                SQL &= " WHERE IC.IC_NId=" & ToNIdList(ElementNId)
         End Select
 
         Return ExtractDataView(SQL)
@@ -101,11 +101,11 @@ Partial Public Class QueryBase
             SQL &= "FROM " & m_userSelection.DataPrefix & "Element_XSLT EX, " & m_userSelection.DataPrefix & "XSLT X, "
             SQL &= m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS, "
             SQL &= m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I "
-            SQL &= " WHERE EX.XSLT_NId = X.XSLT_NId AND  EX.Element_NId = I.Indicator_NId AND I.Indicator_NId = IUS.Indicator_NId AND IUS.IUSNId = " & ElementNId & " AND EX.Element_Type='" & Replace(ElementType, "'", "''") & "'"
+            SQL &= " WHERE EX.XSLT_NId = X.XSLT_NId AND  EX.Element_NId = I.Indicator_NId AND I.Indicator_NId = IUS.Indicator_NId AND IUS.IUSNId = " & ToNIdList(ElementNId) & " AND EX.Element_Type='" & Replace(ElementType, "'", "''") & "'"
         Else
             SQL = "SELECT X.XSLT_NId, X.XSLT_Text, X.XSLT_File  "
             SQL &= "FROM " & m_userSelection.DataPrefix & "Element_XSLT EX, " & m_userSelection.DataPrefix & "XSLT X"
-            SQL &= " WHERE EX.XSLT_NId = X.XSLT_NId AND  EX.Element_NId=" & ElementNId & " AND EX.Element_Type='" & Replace(ElementType, "'", "''") & "'"
+            SQL &= " WHERE EX.XSLT_NId = X.XSLT_NId AND  EX.Element_NId=" & ToNIdList(ElementNId) & " AND EX.Element_Type='" & Replace(ElementType, "'", "''") & "'"
 
         End If
 
