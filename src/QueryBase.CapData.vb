@@ -122,19 +122,19 @@ Partial Public Class QueryBase
         End If
         sSQL = sSQL & " AND IC.IC_TYPE='"
         Select Case p_Classification
-            Case 0
+            Case ClassificationType.Sector
                 sSQL = sSQL & "SC"
-            Case 2
+            Case ClassificationType.CF
                 sSQL = sSQL & "CF"
-            Case 6
+            Case ClassificationType.Convention
                 sSQL = sSQL & "CN"
-            Case 1
+            Case ClassificationType.Goal
                 sSQL = sSQL & "GL"
-            Case 5
+            Case ClassificationType.Institution
                 sSQL = sSQL & "IT"
-            Case 4
+            Case ClassificationType.Source
                 sSQL = sSQL & "SR"
-            Case 3
+            Case ClassificationType.Theme
                 sSQL = sSQL & "TH"
 
         End Select

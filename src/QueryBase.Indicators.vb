@@ -181,19 +181,19 @@ Partial Public Class QueryBase
 
         Dim strIC_Type As String, Sql As String
         Select Case iIC_Type
-            Case 0
+            Case ClassificationType.Sector
                 strIC_Type += "SC"
-            Case 1
+            Case ClassificationType.Goal
                 strIC_Type += "GL"
-            Case 2
+            Case ClassificationType.CF
                 strIC_Type += "CF"
-            Case 3
+            Case ClassificationType.Theme
                 strIC_Type += "TH"
-            Case 4
+            Case ClassificationType.Source
                 strIC_Type += "SR"
-            Case 5
+            Case ClassificationType.Institution
                 strIC_Type += "IT"
-            Case 6
+            Case ClassificationType.Convention
                 strIC_Type += "CN"
 
         End Select
@@ -275,19 +275,19 @@ Partial Public Class QueryBase
         Sql = "SELECT A.IC_NID,A.IC_Name,A.IC_GLOBAL ,A.IC_GId FROM " & _
                 m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " A WHERE A.IC_Parent_NID=" & p_ParentNId & "  AND A.IC_Type='"
         Select Case p_Classification
-            Case 0
+            Case ClassificationType.Sector
                 Sql += "SC"
-            Case 2
+            Case ClassificationType.CF
                 Sql += "CF"
-            Case 6
+            Case ClassificationType.Convention
                 Sql += "CN"
-            Case 1
+            Case ClassificationType.Goal
                 Sql += "GL"
-            Case 5
+            Case ClassificationType.Institution
                 Sql += "IT"
-            Case 4
+            Case ClassificationType.Source
                 Sql += "SR"
-            Case 3
+            Case ClassificationType.Theme
                 Sql += "TH"
         End Select
 
@@ -310,19 +310,19 @@ Partial Public Class QueryBase
         Dim m_Datatable As DataTable
 
         Select Case p_ClassificationType
-            Case 2
+            Case ClassificationType.CF
                 Sql = "CF"
-            Case 6
+            Case ClassificationType.Convention
                 Sql = "CN"
-            Case 1
+            Case ClassificationType.Goal
                 Sql = "GL"
-            Case 5
+            Case ClassificationType.Institution
                 Sql = "IT"
-            Case 0
+            Case ClassificationType.Sector
                 Sql = "SC"
-            Case 4
+            Case ClassificationType.Source
                 Sql = "SR"
-            Case 3
+            Case ClassificationType.Theme
                 Sql = "TH"
         End Select
 
@@ -404,19 +404,19 @@ Partial Public Class QueryBase
         Dim strIC_Type As String, strSQL As String
 
         Select Case p_ClassificationType
-            Case 2
+            Case ClassificationType.CF
                 strIC_Type = "CF"
-            Case 6
+            Case ClassificationType.Convention
                 strIC_Type = "CN"
-            Case 1
+            Case ClassificationType.Goal
                 strIC_Type = "GL"
-            Case 5
+            Case ClassificationType.Institution
                 strIC_Type = "IT"
-            Case 0
+            Case ClassificationType.Sector
                 strIC_Type = "SC"
-            Case 4
+            Case ClassificationType.Source
                 strIC_Type = "SR"
-            Case 3
+            Case ClassificationType.Theme
                 strIC_Type = "TH"
         End Select
 
@@ -435,19 +435,19 @@ Partial Public Class QueryBase
         Dim l_TypeOfClassification As String = ""
 
         Select Case p_ClassificationType
-            Case 0
+            Case ClassificationType.Sector
                 l_TypeOfClassification += "SC"
-            Case 1
+            Case ClassificationType.Goal
                 l_TypeOfClassification += "GL"
-            Case 2
+            Case ClassificationType.CF
                 l_TypeOfClassification += "CF"
-            Case 3
+            Case ClassificationType.Theme
                 l_TypeOfClassification += "TH"
-            Case 4
+            Case ClassificationType.Source
                 l_TypeOfClassification += "SR"
-            Case 5
+            Case ClassificationType.Institution
                 l_TypeOfClassification += "IT"
-            Case 6
+            Case ClassificationType.Convention
                 l_TypeOfClassification += "CN"
 
         End Select
