@@ -478,50 +478,50 @@ Partial Public Class QueryBase
         '            iSearchElement  : what elemet to search like IUS,Area,Indicator...
         Dim Sql As String = ""
         Select Case iSearchElement
-            Case 4
+            Case SelectionType.Indicator
                 'Indicators...   Added Global column
                 Sql = "SELECT Indicator_NId, Indicator_Name, Indicator_GId, Indicator_Global FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage
 
                 Select Case iSearchType
-                    Case 0
+                    Case SearchType.GUID
                         'Search with GId
                         Sql = Sql & " WHERE Indicator_GId='" & SqlText(sSearchValue) & "'"
-                    Case 1
+                    Case SearchType.NId
                         'Search with NId 
                         Sql = Sql & " WHERE Indicator_NId=" & SqlNumber(sSearchValue) & ""
-                    Case 2
+                    Case SearchType.Name
                         'Seach with Indicator Name
                         Sql = Sql & " WHERE Indicator_Name='" & SqlText(sSearchValue) & "'"
                 End Select
 
-            Case 3
+            Case SelectionType.Subgroup
                 'Subgroups...
                 Sql = "SELECT Subgroup_Val_NId, Subgroup_Val, Subgroup_Val_GId, Subgroup_Val_Global FROM " & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage
 
                 Select Case iSearchType
-                    Case 0
+                    Case SearchType.GUID
                         'Search with GId
                         Sql = Sql & " WHERE Subgroup_Val_GId='" & SqlText(sSearchValue) & "'"
-                    Case 1
+                    Case SearchType.NId
                         'Search with NId 
                         Sql = Sql & " WHERE Subgroup_Val_NId=" & SqlNumber(sSearchValue) & ""
-                    Case 2
+                    Case SearchType.Name
                         'Seach with Subgroup Value
                         Sql = Sql & " WHERE Subgroup_Val='" & SqlText(sSearchValue) & "'"
                 End Select
 
-            Case 2
+            Case SelectionType.Units
                 'Units...
                 Sql = "SELECT Unit_NId, Unit_Name, Unit_GId, Unit_Global FROM " & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage
 
                 Select Case iSearchType
-                    Case 0
+                    Case SearchType.GUID
                         'Search with GId
                         Sql = Sql & " WHERE Unit_GId='" & SqlText(sSearchValue) & "'"
-                    Case 1
+                    Case SearchType.NId
                         'Search with NId 
                         Sql = Sql & " WHERE Unit_NId=" & SqlNumber(sSearchValue) & ""
-                    Case 2
+                    Case SearchType.Name
                         'Seach with Unit Name
                         Sql = Sql & " WHERE Unit_Name='" & SqlText(sSearchValue) & "'"
                 End Select
