@@ -306,24 +306,24 @@ Partial Public Class QueryBase
     ''' --------------------------------------------------------------------------------------
     Public Function Indicator_GetTreeView(ByVal p_ClassificationType As Int32) As DataView
 
-        Dim Sql As String
+        Dim strIC_Type As String
         Dim m_Datatable As DataTable
 
         Select Case p_ClassificationType
             Case ClassificationType.CF
-                Sql = "CF"
+                strIC_Type = "CF"
             Case ClassificationType.Convention
-                Sql = "CN"
+                strIC_Type = "CN"
             Case ClassificationType.Goal
-                Sql = "GL"
+                strIC_Type = "GL"
             Case ClassificationType.Institution
-                Sql = "IT"
+                strIC_Type = "IT"
             Case ClassificationType.Sector
-                Sql = "SC"
+                strIC_Type = "SC"
             Case ClassificationType.Source
-                Sql = "SR"
+                strIC_Type = "SR"
             Case ClassificationType.Theme
-                Sql = "TH"
+                strIC_Type = "TH"
         End Select
 
 
@@ -347,7 +347,7 @@ Partial Public Class QueryBase
         Dim dataReader As Object
         iPos = 0
 
-        dataReader = m_ActiveConnection.ExecuteReader("SELECT IC_Nid,IC_Parent_NID,IC_Name From " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " WHERE Ic_Type='" & Sql & "' ORDER BY IC_Parent_nid,IC_NAME", CommandBehavior.Default)
+        dataReader = m_ActiveConnection.ExecuteReader("SELECT IC_Nid,IC_Parent_NID,IC_Name From " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " WHERE Ic_Type='" & strIC_Type & "' ORDER BY IC_Parent_nid,IC_NAME", CommandBehavior.Default)
         'First we make the datatable
         While (dataReader.Read)
             m_NewNode = m_Datatable.NewRow
