@@ -173,7 +173,7 @@ Partial Public Class QueryBase
         Dim dvwResultantView As DataView = Nothing
         Dim bUniqueSourceChecked As Boolean
         Select Case p_selectedType
-            Case 1
+            Case SelectionType.Source
                 bUniqueSourceChecked = Not m_userSelection.FilterBySource
                 If m_userSelection.SourceDeleted.Length > 0 Then
 
@@ -227,7 +227,7 @@ Partial Public Class QueryBase
                                 & " IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
                     End If
                 End If
-            Case 3
+            Case SelectionType.Subgroup
                 bUniqueSourceChecked = Not m_userSelection.FilterBySubgroup
                 If m_userSelection.SubgroupDeleted.Length > 0 Then
 
@@ -280,7 +280,7 @@ Partial Public Class QueryBase
                                 & " IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
                     End If
                 End If
-            Case 2
+            Case SelectionType.Units
                 bUniqueSourceChecked = Not m_userSelection.FilterByUnit
                 If m_userSelection.UnitDeleted.Length > 0 Then
 
@@ -385,7 +385,7 @@ Partial Public Class QueryBase
         End If
 
         Select Case p_Selectedtype
-            Case 1
+            Case SelectionType.Source
                 Data_GetSelected_Fast = dsMain.Tables(1).DefaultView()
                 If m_userSelection.FilterBySource Then
                     Data_GetSelected_Fast.RowFilter = "count(child.IC_NId)>0"
@@ -393,7 +393,7 @@ Partial Public Class QueryBase
                     Data_GetSelected_Fast.RowFilter = "count(child.IUSS)>0"
                 End If
 
-            Case 3
+            Case SelectionType.Subgroup
                 Data_GetSelected_Fast = dsMain.Tables(3).DefaultView()
                 If m_userSelection.FilterBySubgroup Then
                     Data_GetSelected_Fast.RowFilter = "count(child.Subgroup_Val_NId)>0"
@@ -401,7 +401,7 @@ Partial Public Class QueryBase
                     Data_GetSelected_Fast.RowFilter = "count(child.ISG)>0"
                 End If
 
-            Case 2
+            Case SelectionType.Units
                 Data_GetSelected_Fast = dsMain.Tables(2).DefaultView()
                 If m_userSelection.FilterByUnit Then
                     Data_GetSelected_Fast.RowFilter = "count(child.Unit_NId)>0"
@@ -491,7 +491,7 @@ Partial Public Class QueryBase
         End If
 
         Select Case p_Selectedtype
-            Case 1
+            Case SelectionType.Source
                 Data_GetSelected = dsMain.Tables(1).DefaultView()
                 If m_userSelection.FilterBySource Then
                     Data_GetSelected.RowFilter = "count(child.IC_NId)>0"
@@ -499,7 +499,7 @@ Partial Public Class QueryBase
                     Data_GetSelected.RowFilter = "count(child.IUSS)>0"
                 End If
 
-            Case 3
+            Case SelectionType.Subgroup
                 Data_GetSelected = dsMain.Tables(3).DefaultView()
                 If m_userSelection.FilterBySubgroup Then
                     Data_GetSelected.RowFilter = "count(child.Subgroup_Val_NId)>0"
@@ -507,7 +507,7 @@ Partial Public Class QueryBase
                     Data_GetSelected.RowFilter = "count(child.ISG)>0"
                 End If
 
-            Case 2
+            Case SelectionType.Units
                 Data_GetSelected = dsMain.Tables(2).DefaultView()
                 If m_userSelection.FilterByUnit Then
                     Data_GetSelected.RowFilter = "count(child.Unit_NId)>0"
@@ -548,11 +548,11 @@ Partial Public Class QueryBase
                     End If
                 Next
                 strArray = Nothing
-            Case 1
+            Case SelectionType.Source
                 m_userSelection.SourceDeleted = value
-            Case 3
+            Case SelectionType.Subgroup
                 m_userSelection.SubgroupDeleted = value
-            Case 2
+            Case SelectionType.Units
                 m_userSelection.UnitDeleted = value
         End Select
 
@@ -563,13 +563,13 @@ Partial Public Class QueryBase
 
         Select Case Type
             Case 0
-            Case 1
+            Case SelectionType.Source
                 strQuery = SourceQuery
-            Case 3
+            Case SelectionType.Subgroup
                 strQuery = SubgroupQuery
-            Case 2
+            Case SelectionType.Units
                 strQuery = UnitQuery
-            Case 4
+            Case SelectionType.Indicator
                 strQuery = IndicatorQuery
         End Select
 
