@@ -149,7 +149,6 @@ Partial Public Class QueryBase
     Public Overloads Function Data_CAPGetFilteredDataView_Fast(Optional ByVal all As Boolean = False) As DataView
 
         Dim l_Query As String
-        Dim l_dataview As New DataView
         If all = True Then
             l_Query = "SELECT D.Data_NId,D.IUSNID,IC.IC_NID,I.Indicator_NId,I.Indicator_Name,T.TimePeriod_NId,T.TimePeriod,A.Area_NId,A.Area_ID,A.Area_Name,A.Area_Level,D.Data_Value,D.FootNote_Nid, A.Area_Parent_NId,S.Subgroup_val ,U.Unit_Name,IC.IC_Nid" & _
                             " FROM " & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage & " U," & _
@@ -191,17 +190,13 @@ Partial Public Class QueryBase
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
 
-        Dim type As DBServerType = m_userSelection.ServerType
-        m_ActiveConnection = New DataBase(type, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-        l_dataview = m_ActiveConnection.ExtractDataView(l_Query)
-
-        Return l_dataview
+        m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
+        Return m_ActiveConnection.ExtractDataView(l_Query)
     End Function
 
     Public Function Data_CAPGetFilteredDataView_Fast_NEW(Optional ByVal all As Boolean = False) As DataView
 
         Dim l_Query As String
-        Dim l_dataview As New DataView
         l_Query = "SELECT I.Indicator_NId,I.Indicator_Name,T.TimePeriod,D.Data_Value,D.FootNote_Nid,S.Subgroup_val ,U.Unit_Name,IC.IC_Nid,IC.IC_NAME,D.IUSNID, ICB.IC_Name AS 'GOAL',ICA.IC_Name AS 'TARGET',ICIUS.RecommendedSource,T.TimePeriod_Nid,D.Source_Nid,A.Area_Name " & _
                          " FROM " & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage & " U," & _
                          m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS," & _
@@ -235,17 +230,13 @@ Partial Public Class QueryBase
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
 
-        Dim type As DBServerType = m_userSelection.ServerType
-        m_ActiveConnection = New DataBase(type, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
+        m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
 
-        l_dataview = m_ActiveConnection.ExtractDataView(l_Query)
-
-        Return l_dataview
+        Return m_ActiveConnection.ExtractDataView(l_Query)
     End Function
 
     Public Function CAP_GetRecommendSource(ByVal sAreaNids As String, Optional ByVal sTimeperiodNids As String = "") As DataView
         Dim l_Query As String
-        Dim l_dataview As New DataView
 
         l_Query = "SELECT  D.TimePeriod_NId, D.IUSNID,D.Source_NId" & _
                          " FROM " & m_userSelection.DataPrefix & "Indicator_Classifications_IUS ICIUS," & m_userSelection.DataPrefix & "Data D " & _
@@ -264,17 +255,13 @@ Partial Public Class QueryBase
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
 
-        Dim type As DBServerType = m_userSelection.ServerType
-        m_ActiveConnection = New DataBase(type, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
+        m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
 
-        l_dataview = m_ActiveConnection.ExtractDataView(l_Query)
-
-        Return l_dataview
+        Return m_ActiveConnection.ExtractDataView(l_Query)
     End Function
 
     Public Function CAP_GetDataView(ByVal sAreaNid As String, Optional ByVal sIUSNIDs As String = "", Optional ByVal sTimePeriods As String = "", Optional ByVal OrderbyIUS As Boolean = False, Optional ByVal GetGIDs As Boolean = False) As DataView
         Dim l_Query As String
-        Dim l_dataview As New DataView
 
         If GetGIDs = True Then
             l_Query = "SELECT I.Indicator_NId,I.Indicator_Name,T.TimePeriod,D.Data_Value,D.FootNote_Nid,S.Subgroup_val ,U.Unit_Name,IC.IC_Nid,IC.IC_NAME,D.IUSNID, ICB.IC_Name AS 'GOAL',ICA.IC_Name AS 'TARGET',T.TimePeriod_Nid,ICIUS.RecommendedSource,D.Source_Nid,A.Area_Name,I.Indicator_GID,U.Unit_GID,S.Subgroup_Val_GID,A.Area_Gid" & _
@@ -335,17 +322,13 @@ Partial Public Class QueryBase
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
 
-        Dim type As DBServerType = m_userSelection.ServerType
-        m_ActiveConnection = New DataBase(type, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
+        m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
 
-        l_dataview = m_ActiveConnection.ExtractDataView(l_Query)
-
-        Return l_dataview
+        Return m_ActiveConnection.ExtractDataView(l_Query)
     End Function
 
     Public Function DPP_GetData(ByVal sIUSNIDS As String, Optional ByVal sTimeperiodNids As String = "", Optional ByVal sAreaIds As String = "", Optional ByVal sTime1 As String = "", Optional ByVal sTime2 As String = "", Optional ByVal bOrderByTimePeriodDesc As Boolean = True) As DataView
         Dim l_Query As String
-        Dim l_dataview As New DataView
         l_Query = "SELECT  D.Data_Value,D.IUSNID,I.Indicator_Name,D.TimePeriod_NId,T.TimePeriod,D.Area_Nid,A.Area_Name,IC.IC_Name,S.Subgroup_val,U.Unit_Name,A.Area_Id " & _
                         " FROM " & m_userSelection.DataPrefix & "Data D," & m_userSelection.DataPrefix & "Area" & m_userSelection.DefaultLanguage & " A, " & _
                         m_userSelection.DataPrefix & "TimePeriod T," & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC," & _
@@ -376,17 +359,13 @@ Partial Public Class QueryBase
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
 
-        Dim type As DBServerType = m_userSelection.ServerType
-        m_ActiveConnection = New DataBase(type, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
+        m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
 
-        l_dataview = m_ActiveConnection.ExtractDataView(l_Query)
-
-        Return l_dataview
+        Return m_ActiveConnection.ExtractDataView(l_Query)
     End Function
 
     Public Function DPP_GetTimeNids(ByVal sTimePeriods As String) As DataView
         Dim l_Query As String
-        Dim l_dataview As New DataView
         l_Query = "SELECT  T.TimePeriod_Nid,T.TimePeriod" & _
                         " FROM " & m_userSelection.DataPrefix & "TimePeriod T" & _
                         " WHERE  T.TimePeriod IN (" & sTimePeriods & ")"
@@ -394,12 +373,9 @@ Partial Public Class QueryBase
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
 
-        Dim type As DBServerType = m_userSelection.ServerType
-        m_ActiveConnection = New DataBase(type, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
+        m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
 
-        l_dataview = m_ActiveConnection.ExtractDataView(l_Query)
-
-        Return l_dataview
+        Return m_ActiveConnection.ExtractDataView(l_Query)
     End Function
 
 #End Region
