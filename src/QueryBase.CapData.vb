@@ -5,7 +5,6 @@ Partial Public Class QueryBase
 #End Region
     Public Function GetDistinctFootnote_NIDs() As DataView
         Dim sSQL As String
-        Dim data As New DataView
         sSQL = "SELECT DISTINCT D.FootNote_Nid,F.Footnote FROM " & _
                 m_userSelection.DataPrefix & "FootNote" & _
                 m_userSelection.DefaultLanguage & " F," & _
@@ -44,13 +43,11 @@ Partial Public Class QueryBase
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
         m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-        data = m_ActiveConnection.ExtractDataView(sSQL)
-        Return data
+        Return m_ActiveConnection.ExtractDataView(sSQL)
 
     End Function
     Public Function Data_CAPGetLatestAsPerYear(ByVal Indicator_Nids As String, ByVal Area_Nids As String, Optional ByVal TimePeriod_Nids As String = "", Optional ByVal IUSNid As String = "", Optional ByVal bExcludeYear2015 As Boolean = False) As DataView
         Dim sSQL As String
-        Dim data As New DataView
         sSQL = "SELECT I.Indicator_NId,I.Indicator_Name,T.TimePeriod,D.Data_Value,D.FootNote_Nid,S.Subgroup_val ,U.Unit_Name,D.IUSNID,IC.IC_Name FROM " & _
                 m_userSelection.DataPrefix & "Subgroup_Vals" & _
                 m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Unit" & _
@@ -81,12 +78,10 @@ Partial Public Class QueryBase
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
         m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-        data = m_ActiveConnection.ExtractDataView(sSQL)
-        Return data
+        Return m_ActiveConnection.ExtractDataView(sSQL)
     End Function
     Public Function MAXDataValue_Between_Two_Years(ByVal iusNID As String, ByVal areaNid As String, ByVal timeperiod1 As String, ByVal timeperiod2 As String, Optional ByVal orderByDesc As Boolean = True) As DataView
         Dim sSQL As String
-        Dim data As New DataView
         sSQL = "SELECT D.Data_Value FROM " & _
                 m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS," & _
                 m_userSelection.DataPrefix & "TimePeriod T," & _
@@ -109,8 +104,7 @@ Partial Public Class QueryBase
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
         m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-        data = m_ActiveConnection.ExtractDataView(sSQL)
-        Return data
+        Return m_ActiveConnection.ExtractDataView(sSQL)
     End Function
     Public Function CAP_Indicator_GetAvailable(ByVal p_NID As Integer, ByVal p_SupressPaging As Boolean, ByVal p_Classification As Integer) As DataView
         Dim data As DataView
@@ -262,7 +256,6 @@ Partial Public Class QueryBase
     End Function
     Public Function GetTimePeriodRange(ByVal sStartTimePeriod As String, ByVal sEndTimePeriod As String, Optional ByVal sIndicator_Nids As String = "", Optional ByVal sArea_Nids As String = "") As DataView
         Dim sSql As String
-        Dim results As New DataView
         sSql = "SELECT Distinct T.TimePeriod FROM " & _
                     m_userSelection.DataPrefix & "Indicator" & _
                     m_userSelection.DefaultLanguage & " I," & _
@@ -284,12 +277,10 @@ Partial Public Class QueryBase
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
         m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-        results = m_ActiveConnection.ExtractDataView(sSql)
-        Return results
+        Return m_ActiveConnection.ExtractDataView(sSql)
     End Function
     Public Function Data_TimePeriodLike(ByVal Indicator_Nids As String, ByVal Area_Nids As String, Optional ByVal TimePeriodLike As String = "", Optional ByVal IUSNid As String = "") As DataView
         Dim sSQL As String
-        Dim data As New DataView
         sSQL = "SELECT I.Indicator_NId,I.Indicator_Name,T.TimePeriod,D.Data_Value,D.FootNote_Nid,S.Subgroup_val ,U.Unit_Name FROM " & _
                 m_userSelection.DataPrefix & "Subgroup_Vals" & _
                 m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Unit" & _
@@ -316,12 +307,10 @@ Partial Public Class QueryBase
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
         m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-        data = m_ActiveConnection.ExtractDataView(sSQL)
-        Return data
+        Return m_ActiveConnection.ExtractDataView(sSQL)
     End Function
     Public Function MDG_DataValueAgainstIUS(ByVal Area_Nids As String, Optional ByVal TimePeriod As String = "", Optional ByVal IUSNid As String = "") As DataView
         Dim sSQL As String
-        Dim data As New DataView
         sSQL = "SELECT I.Indicator_NId,I.Indicator_Name,T.TimePeriod,D.Data_Value FROM " & _
                 m_userSelection.DataPrefix & "Subgroup_Vals" & _
                 m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Unit" & _
@@ -349,8 +338,7 @@ Partial Public Class QueryBase
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
         m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-        data = m_ActiveConnection.ExtractDataView(sSQL)
-        Return data
+        Return m_ActiveConnection.ExtractDataView(sSQL)
     End Function
 
 End Class
