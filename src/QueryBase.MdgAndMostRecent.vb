@@ -11,8 +11,6 @@ Partial Public Class QueryBase
 #Region "Master Data Model"
     Public Function MDG_GetLatestAsPerYear(ByVal Area_Nids As String, Optional ByVal TimePeriod_Nids As String = "", Optional ByVal IUSNid As String = "") As DataView
         Dim strQuery As String
-        Dim dvReportData As New DataView
-        Dim connType As DI5_DB.DBServerType
 
         strQuery = "SELECT I.Indicator_NId,I.Indicator_Name,T.TimePeriod,D.Data_Value,ICIUS.RecommendedSource,A.Area_Nid,D.IUSNID,IC.IC_Name,D.Source_NId,F.Footnote,F.Footnote_nid   " & _
             "FROM " & _
@@ -45,11 +43,9 @@ Partial Public Class QueryBase
         Me.m_ActiveConnection.Dispose()
         Me.m_ActiveConnection = Nothing
 
-        connType = m_userSelection.ServerType
-        Me.m_ActiveConnection = New DI5_DB.DataBase(connType, m_UserSelection.DbName, m_UserSelection.Password, m_UserSelection.DBSource, m_UserSelection.UserName)
+        Me.m_ActiveConnection = New DI5_DB.DataBase(m_userSelection.ServerType, m_UserSelection.DbName, m_UserSelection.Password, m_UserSelection.DBSource, m_UserSelection.UserName)
 
-        dvReportData = Me.m_ActiveConnection.ExtractDataView(strQuery)
-        Return dvReportData
+        Return Me.m_ActiveConnection.ExtractDataView(strQuery)
     End Function
 
     'Purpose: To retrieve data for the passed areas
@@ -57,8 +53,6 @@ Partial Public Class QueryBase
     '         (optionally filter by passed timeperiods)
     Public Function MDG_GetDataForSelectedIUS(ByVal Area_Nids As String, Optional ByVal TimePeriod_Nids As String = "", Optional ByVal IUSNid As String = "", Optional ByVal GetGids As Boolean = False, Optional ByVal sTimeperiods As String = "") As DataView
         Dim strQuery As String
-        Dim dvReportData As New DataView
-        Dim connType As DI5_DB.DBServerType
 
         If GetGids Then
             strQuery = "SELECT D.IUSNID,IC.IC_Name,A.Area_NID,I.Indicator_NId,I.Indicator_Name" & _
@@ -123,11 +117,9 @@ Partial Public Class QueryBase
         Me.m_ActiveConnection.Dispose()
         Me.m_ActiveConnection = Nothing
 
-        connType = m_userSelection.ServerType
-        Me.m_ActiveConnection = New DI5_DB.DataBase(connType, m_UserSelection.DbName, m_UserSelection.Password, m_UserSelection.DBSource, m_UserSelection.UserName)
+        Me.m_ActiveConnection = New DI5_DB.DataBase(m_userSelection.ServerType, m_UserSelection.DbName, m_UserSelection.Password, m_UserSelection.DBSource, m_UserSelection.UserName)
 
-        dvReportData = Me.m_ActiveConnection.ExtractDataView(strQuery)
-        Return dvReportData
+        Return Me.m_ActiveConnection.ExtractDataView(strQuery)
     End Function
 
     Public Function MDG_GetDistinctIndicatorWGid() As DataView
@@ -157,7 +149,6 @@ Partial Public Class QueryBase
     Public Function MDG_Get_IUS_GIds(Optional ByVal sGID As String = "", Optional ByVal sUnitGID As String = "", _
                                      Optional ByVal sSubgroupGID As String = "", Optional ByVal sItmSortOrder As String = "") As DataView
         Dim strQuery As String = ""
-        Dim dvReportData As New DataView
         strQuery = "SELECT IUS.IUSNId, I.Indicator_Name, I.Indicator_NID, I.Indicator_Global, U.Unit_Name, U.Unit_Global" & _
                    ", SG.Subgroup_Val, SG.Subgroup_Val_Global "
 
@@ -165,7 +156,6 @@ Partial Public Class QueryBase
 
         strQuery = strQuery & " , U.Unit_NId, SG.Subgroup_Val_NId "
 
-        Dim connType As DI5_DB.DBServerType
 
         strQuery = strQuery & _
                    " FROM " & _
@@ -194,16 +184,13 @@ Partial Public Class QueryBase
         Me.m_ActiveConnection.Dispose()
         Me.m_ActiveConnection = Nothing
 
-        connType = m_userSelection.ServerType
-        Me.m_ActiveConnection = New DI5_DB.DataBase(connType, m_UserSelection.DbName, m_UserSelection.Password, m_UserSelection.DBSource, m_UserSelection.UserName)
+        Me.m_ActiveConnection = New DI5_DB.DataBase(m_userSelection.ServerType, m_UserSelection.DbName, m_UserSelection.Password, m_UserSelection.DBSource, m_UserSelection.UserName)
 
-        dvReportData = Me.m_ActiveConnection.ExtractDataView(strQuery)
-        Return dvReportData
+        Return Me.m_ActiveConnection.ExtractDataView(strQuery)
     End Function
 
     Public Function MDG_GetGIdsAgainstIUSNID(ByVal iusNid As String) As DataView
         Dim strQuery As String = ""
-        Dim dvReportData As New DataView
 
         strQuery = "SELECT IUS.IUSNId, I.Indicator_Name, I.Indicator_NID, I.Indicator_Global, U.Unit_Name, U.Unit_Global" & _
                    ", SG.Subgroup_Val, SG.Subgroup_Val_Global "
@@ -212,7 +199,6 @@ Partial Public Class QueryBase
 
         strQuery = strQuery & " , U.Unit_NId, SG.Subgroup_Val_NId "
 
-        Dim connType As DI5_DB.DBServerType
 
         strQuery = strQuery & _
                    " FROM " & _
@@ -233,11 +219,9 @@ Partial Public Class QueryBase
         Me.m_ActiveConnection.Dispose()
         Me.m_ActiveConnection = Nothing
 
-        connType = m_userSelection.ServerType
-        Me.m_ActiveConnection = New DI5_DB.DataBase(connType, m_UserSelection.DbName, m_UserSelection.Password, m_UserSelection.DBSource, m_UserSelection.UserName)
+        Me.m_ActiveConnection = New DI5_DB.DataBase(m_userSelection.ServerType, m_UserSelection.DbName, m_UserSelection.Password, m_UserSelection.DBSource, m_UserSelection.UserName)
 
-        dvReportData = Me.m_ActiveConnection.ExtractDataView(strQuery)
-        Return dvReportData
+        Return Me.m_ActiveConnection.ExtractDataView(strQuery)
     End Function
 
     '**************************************************************************************
