@@ -443,8 +443,8 @@ Partial Public Class QueryBase
             sSortTemp = Me.m_userSelection.Sort
             If m_userSelection.Sort.IndexOf("Data_Value") <> -1 Then
                 ''sort by data value is being requested, so sort by autoincrementcol to emulate in view form
-                sSortTemp = Me.m_userSelection.Sort.ToString.Replace("Data_Value DESC", "AutoIncrementCol Asc")
-                sSortTemp = sSortTemp.ToString.Replace("Data_Value ASC", "AutoIncrementCol Asc")
+                sSortTemp = Me.m_userSelection.Sort.Replace("Data_Value DESC", "AutoIncrementCol Asc")
+                sSortTemp = sSortTemp.Replace("Data_Value ASC", "AutoIncrementCol Asc")
             End If
             dvMRD.Sort = sSortTemp
         End If
