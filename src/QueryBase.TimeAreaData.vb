@@ -420,9 +420,7 @@ Partial Public Class QueryBase
                 & " Group BY I.Indicator_Name, U.Unit_Name, S.Subgroup_val"
         End If
 
-        Dim dvResult As DataView = m_ActiveConnection.ExecuteDataset(strSQl).Tables(0).DefaultView
-
-        Return dvResult
+        Return m_ActiveConnection.ExecuteDataset(strSQl).Tables(0).DefaultView
     End Function
 
     Public Function Data_GetDataNID_Fast() As DataView
