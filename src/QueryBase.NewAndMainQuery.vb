@@ -23,11 +23,8 @@ Partial Public Class QueryBase
             m_userSelection.PageNumber = 1
         End If
 
-        Dim p_Server As DBServerType
-        p_Server = m_userSelection.ServerType
-
         If IsNothing(m_ActiveConnection) Then
-            m_ActiveConnection = New DataBase(p_Server, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
+            m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
         End If
 
     End Sub
