@@ -22,7 +22,7 @@ Partial Public Class QueryBase
 
         Dim l_strICCodeClDSQL As String, l_strTableSQL As String
         Dim l_strTableCode As String
-        Dim l_LookUp_885 As String = ""
+        Dim l_strFromSQL As String = ""
 
         l_strICCodeClDSQL = ""
         l_strTableSQL = ""
@@ -33,35 +33,35 @@ Partial Public Class QueryBase
             l_strICCodeClDSQL &= l_strTableCode & ".IC_Nid as " & l_strTableCode & "IC_Nid,"
             If l_strTableSQL.Length > 0 Then l_strTableSQL &= ", "
             l_strTableSQL &= l_strTableCode & ".IC_Name as " & l_strTableCode & "IC_Name "
-            If l_LookUp_885.Length > 0 Then l_LookUp_885 &= ", "
-            l_LookUp_885 &= m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " " & l_strTableCode
+            If l_strFromSQL.Length > 0 Then l_strFromSQL &= ", "
+            l_strFromSQL &= m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " " & l_strTableCode
         Next
 
-        Dim l_LookUp_885sql As String = "SELECT " & l_strICCodeClDSQL & l_strTableSQL & " FROM " & l_LookUp_885
-        l_LookUp_885sql &= " WHERE A.IC_Type = '"
+        Dim l_strSQL As String = "SELECT " & l_strICCodeClDSQL & l_strTableSQL & " FROM " & l_strFromSQL
+        l_strSQL &= " WHERE A.IC_Type = '"
 
         Select Case p_Classification
             Case ClassificationType.Sector.ToString
-                l_LookUp_885sql &= "SC"
+                l_strSQL &= "SC"
             Case ClassificationType.CF.ToString
-                l_LookUp_885sql &= "CF"
+                l_strSQL &= "CF"
             Case ClassificationType.Convention.ToString
-                l_LookUp_885sql &= "CN"
+                l_strSQL &= "CN"
             Case ClassificationType.Goal.ToString
-                l_LookUp_885sql &= "GL"
+                l_strSQL &= "GL"
             Case ClassificationType.Institution.ToString
-                l_LookUp_885sql &= "IT"
+                l_strSQL &= "IT"
             Case ClassificationType.Source.ToString
-                l_LookUp_885sql &= "SR"
+                l_strSQL &= "SR"
             Case ClassificationType.Theme.ToString
-                l_LookUp_885sql &= "TH"
+                l_strSQL &= "TH"
         End Select
-        l_LookUp_885sql &= "' And A.IC_Parent_Nid=-1 "
+        l_strSQL &= "' And A.IC_Parent_Nid=-1 "
         For l_lngLevelCnt = 1 To p_Levels - 1
-            l_LookUp_885sql &= "And " & Convert.ToChar(64 + l_lngLevelCnt) & ".IC_Nid=" & Convert.ToChar(65 + l_lngLevelCnt) & ".IC_Parent_Nid "
+            l_strSQL &= "And " & Convert.ToChar(64 + l_lngLevelCnt) & ".IC_Nid=" & Convert.ToChar(65 + l_lngLevelCnt) & ".IC_Parent_Nid "
         Next
-        l_LookUp_885sql &= "ORDER BY " & Convert.ToChar(64 + l_lngLevelCnt) & ".IC_Name"
-        Return m_ActiveConnection.ExtractDataView(l_LookUp_885sql)
+        l_strSQL &= "ORDER BY " & Convert.ToChar(64 + l_lngLevelCnt) & ".IC_Name"
+        Return m_ActiveConnection.ExtractDataView(l_strSQL)
     End Function
 #End Region
 
