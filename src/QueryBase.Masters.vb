@@ -408,11 +408,11 @@ Partial Public Class QueryBase
         sSql = sSql & " ORDER BY IUS.Indicator_Nid,IUS.Unit_Nid,IUS.Subgroup_Val_Nid"
 
         With m_ActiveConnection
-            Dim expr As DataSet = .ExecuteDataset(sSql)
+            Dim dsTemp As DataSet = .ExecuteDataset(sSql)
 
-            dvMIUS = expr.Tables(0).Copy.DefaultView
-            expr.Dispose()
-            expr = Nothing
+            dvMIUS = dsTemp.Tables(0).Copy.DefaultView
+            dsTemp.Dispose()
+            dsTemp = Nothing
 
         End With
 
