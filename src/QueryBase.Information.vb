@@ -180,11 +180,11 @@ Partial Public Class QueryBase
         Dim dsResult As DataSet
         Dim pkCols(), pkChildCols() As DataColumn
         Dim dv As DataView
-        Dim strSQL, [structure] As String
+        Dim strSQL, strSelect As String
         Dim mrdQuery As String = ""
 
-        [structure] = "SELECT DISTINCT D.Data_Nid, I.Indicator_GId, I.Indicator_NId, I.Indicator_Name , U.Unit_GId, U.Unit_NId, U.Unit_Name, T.TimePeriod, A.Area_ID, A.Area_Name, D.Data_Value , S.Subgroup_Val, S.Subgroup_Val_GId, IC.IC_Name, Footnote_NId, D.Data_Denominator, IUS.IUSNId "
-        strSQL = [structure] & " FROM " & m_userSelection.DataPrefix & "Data D , " & m_userSelection.DataPrefix & "Indicator_Unit_SubGroup IUS , " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I , " & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage & " U , " & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S , " & m_userSelection.DataPrefix & "Area" & m_userSelection.DefaultLanguage & " A , " & m_userSelection.DataPrefix & "TimePeriod T , " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC "
+        strSelect = "SELECT DISTINCT D.Data_Nid, I.Indicator_GId, I.Indicator_NId, I.Indicator_Name , U.Unit_GId, U.Unit_NId, U.Unit_Name, T.TimePeriod, A.Area_ID, A.Area_Name, D.Data_Value , S.Subgroup_Val, S.Subgroup_Val_GId, IC.IC_Name, Footnote_NId, D.Data_Denominator, IUS.IUSNId "
+        strSQL = strSelect & " FROM " & m_userSelection.DataPrefix & "Data D , " & m_userSelection.DataPrefix & "Indicator_Unit_SubGroup IUS , " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I , " & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage & " U , " & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S , " & m_userSelection.DataPrefix & "Area" & m_userSelection.DefaultLanguage & " A , " & m_userSelection.DataPrefix & "TimePeriod T , " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC "
         strSQL += " WHERE  IUS.IUSNID=D.IUSNID  " & _
                         "AND I.Indicator_NId=IUS.Indicator_Nid  " & _
                         "AND U.Unit_Nid=IUS.Unit_Nid  " & _
