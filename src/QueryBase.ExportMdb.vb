@@ -44,7 +44,7 @@ Partial Public Class QueryBase
         Dim l_IndDataView As DataView
         Dim l_BaseLanguage As String
         Dim l_LanguageArray() As String
-        Dim l_TableWithoutPrefix As String
+        Dim l_NewTableName As String
         Dim l_TableName As String
 
         Dim j As Integer
@@ -102,14 +102,14 @@ Partial Public Class QueryBase
                     ' "UT_Area", and the new table is "UT_Area_fr"; the prefix stays in the
                     ' result.
                     If InStr(1, l_TableName, l_BaseLanguage) > 0 Then
-                        l_TableWithoutPrefix = Mid(l_TableName, 1, InStr(1, l_TableName, l_BaseLanguage) - 1) & _
+                        l_NewTableName = Mid(l_TableName, 1, InStr(1, l_TableName, l_BaseLanguage) - 1) & _
                                                l_Language_Default
 
                         ' The copy is made before the drop so the rows exist under the new
                         ' name when the old table goes. Every later insert into a language
                         ' table uses l_Language_Default as its suffix, so these names must
                         ' match.
-                        l_NewDB.ExecuteScalar("SELECT * INTO [" & l_TableWithoutPrefix & "] FROM [" & _
+                        l_NewDB.ExecuteScalar("SELECT * INTO [" & l_NewTableName & "] FROM [" & _
                              l_TableName & "]")
                         l_NewDB.ExecuteScalar("DROP table [" & l_TableName & "]")
                     End If
