@@ -554,35 +554,35 @@ Partial Public Class QueryBase
         Dim l_strName As String = Nothing
 
         Select Case p_Column
-            Case 6
+            Case ColumnType.Age
                 l_strID = "Subgroup_Val_Age"
                 l_strName = "Subgroup_Age"
-            Case 2
+            Case ColumnType.AreaID
                 l_strID = "Area_NId"
                 l_strName = "Area_ID"
-            Case 3
+            Case ColumnType.AreaName
                 l_strID = "Area_NId"
                 l_strName = "Area_Name"
-            Case 0
+            Case ColumnType.Indicator
                 l_strID = "Indicator_NId"
                 l_strName = "Indicator_Name"
-            Case 8
+            Case ColumnType.Location
                 l_strID = "Subgroup_Val_Location"
                 l_strName = "Subgroup_Location"
-            Case 9
+            Case ColumnType.Others
                 l_strID = "Subgroup_Val_Others"
                 l_strName = "Subgroup_Others"
 
-            Case 7
+            Case ColumnType.Sex
                 l_strID = "Subgroup_val_Sex"
                 l_strName = "Subgroup_Sex"
-            Case 5
+            Case ColumnType.Source
                 l_strID = "IC_Nid"
                 l_strName = "IC_Name"
-            Case 1
+            Case ColumnType.TimePeriod
                 l_strID = "Timeperiod_NId"
                 l_strName = "TimePeriod"
-            Case 4
+            Case ColumnType.Unit
                 l_strID = "Unit_NId"
                 l_strName = "Unit_Name"
 
