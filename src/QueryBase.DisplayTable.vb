@@ -657,19 +657,19 @@ Partial Public Class QueryBase
         Dim l_type As String = Nothing
 
         Select Case p_Classification
-            Case Is = 0 'Source
+            Case Is = ClassificationType.Sector 'Source
                 l_type = "SC"
-            Case Is = 2 'Focus
+            Case Is = ClassificationType.CF 'Focus
                 l_type = "CF"
-            Case Is = 6 'Concept
+            Case Is = ClassificationType.Convention 'Concept
                 l_type = "CN"
-            Case Is = 1 'Global
+            Case Is = ClassificationType.Goal 'Global
                 l_type = "GL"
-            Case Is = 5 'International
+            Case Is = ClassificationType.Institution 'International
                 l_type = "IT"
-            Case Is = 4 'Regional
+            Case Is = ClassificationType.Source 'Regional
                 l_type = "SR"
-            Case Is = 3 'Theme
+            Case Is = ClassificationType.Theme 'Theme
                 l_type = "TH"
         End Select
 
