@@ -606,7 +606,7 @@ Partial Public Class QueryBase
             End If
 
             'Apply the filter only if the IDs do not contain the current Id
-            If l_strIDs.ToString.Length > 0 Then
+            If l_strIDs.Length > 0 Then
                 'Add the NOT IN Filter
                 l_strNondefaultfilter = l_strNondefaultfilter & l_strID & " NOT IN (" & l_strIDs & ")"
                 l_dvwAvailableData.RowFilter = l_strFilter & l_strNondefaultfilter

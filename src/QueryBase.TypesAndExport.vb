@@ -138,7 +138,7 @@ Partial Public Class QueryBase
 
             For Each row As DataRow In p_Data.Rows
                 If Not IsDBNull(row("Final")) Then
-                    localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," + row("timenid").ToString() + "," + row("AreaNID").ToString() + ",'" + FormatNumber(Val(row("Final")), p_Decimals, , , TriState.False).ToString() + "'," + row("footnote").ToString() + "," + row("SourceNid").ToString() + ")")
+                    localDB.ExecuteNonQuery("INSERT INTO " + p_NewSettings.DataPrefix + "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," + row("timenid").ToString() + "," + row("AreaNID").ToString() + ",'" + FormatNumber(Val(row("Final")), p_Decimals, , , TriState.False) + "'," + row("footnote").ToString() + "," + row("SourceNid").ToString() + ")")
                 End If
             Next
 
