@@ -270,10 +270,8 @@ Partial Public Class QueryBase
 
     Public Function Map_DistinctLayer() As DataView
         Dim strSQL As String = "SELECT DISTINCT AML.Layer_Nid,AMM.Layer_Name,AML.Start_Date,AML.End_Date FROM " & m_userSelection.DataPrefix & "Area_Map_Layer AML," & m_userSelection.DataPrefix & "Area_Map_Metadata" & m_userSelection.DefaultLanguage & " AMM WHERE AML.Layer_NId=AMM.Layer_NId "
-        Dim dv As DataView
 
-        dv = ExtractDataView(strSQL)
-        Return dv
+        Return ExtractDataView(strSQL)
     End Function
 
     Public Function Area_GetLayers(ByVal p_Destinationpath As String, Optional ByVal p_LayerNids As String = "") As DataView

@@ -111,8 +111,7 @@ Partial Public Class QueryBase
                 l_sWhere = l_sWhere & " AND D.IUSNId=IUS.IUSNId "
             End If
 
-            Dim sSql As String = l_sSelect & l_sFrom & l_sWhere
-            Return ExtractDataView(sSql)
+            Return ExtractDataView(l_sSelect & l_sFrom & l_sWhere)
         End If
     End Function
 
