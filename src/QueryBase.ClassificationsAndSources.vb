@@ -82,7 +82,6 @@ Partial Public Class QueryBase
     Public Function GetICName(ByVal p_IndNId As String, ByVal p_Level As Integer, ByVal p_Classification As String) As DataView
         Dim l_strSQL As String, l_strICSQL As String, l_strICCode As String
         Dim l_lngLevels As Integer, l_lngLevelCnt As Integer
-        Dim l_dvData As DataView
 
 
         l_strSQL = "SELECT DISTINCT IUS.Indicator_Nid, "
@@ -130,8 +129,7 @@ Partial Public Class QueryBase
         Next
 
         Try
-            l_dvData = m_ActiveConnection.ExtractDataView(l_strSQL)
-            Return l_dvData
+            Return m_ActiveConnection.ExtractDataView(l_strSQL)
         Catch ex As Exception
             Throw
         End Try
@@ -145,7 +143,6 @@ Partial Public Class QueryBase
     Public Function GetCAPICName(ByVal p_IndNId As String, ByVal p_Level As Integer, ByVal p_Classification As String) As DataView
         Dim l_strSQL As String, l_strICSQL As String, l_strICCode As String
         Dim l_lngLevels As Integer, l_lngLevelCnt As Integer
-        Dim l_dvData As DataView
 
         l_strSQL = "SELECT DISTINCT IUS.Indicator_Nid, "
 
@@ -192,8 +189,7 @@ Partial Public Class QueryBase
         Next
 
         Try
-            l_dvData = m_ActiveConnection.ExtractDataView(l_strSQL)
-            Return l_dvData
+            Return m_ActiveConnection.ExtractDataView(l_strSQL)
         Catch ex As Exception
             Throw
         End Try
@@ -334,12 +330,10 @@ Partial Public Class QueryBase
 #Region "Table_Source_GetBySourceName"
     Public Function Source_GetBySourceName(ByVal p_SourceName As String) As DataView
         Dim l_strSQL As String
-        Dim l_dvData As DataView
 
         l_strSQL = ""
         l_strSQL = "Select IC_NID,IC_Name from " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " WHERE IC_Name IN(" & p_SourceName & ")"
-        l_dvData = ExtractDataView(l_strSQL)
-        Return l_dvData
+        Return ExtractDataView(l_strSQL)
     End Function
 #End Region
 
@@ -347,7 +341,6 @@ Partial Public Class QueryBase
 #Region "Source_GetAutoSelect"
     Public Function Source_GetAutoSelect(Optional ByVal b_UseArea As Boolean = True, Optional ByVal b_UseIndicators As Boolean = True, Optional ByVal b_UseTime As Boolean = True, Optional ByVal p_NID As Integer = -1) As DataView
         Dim l_strSQL As String
-        Dim l_dvData As DataView
 
         l_strSQL = ""
         l_strSQL = "SELECT DISTINCT S.IC_NId, S.IC_Name FROM " & m_userSelection.DataPrefix & "Data D," & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " S"
@@ -402,21 +395,17 @@ Partial Public Class QueryBase
 
         l_strSQL = l_strSQL & " ORDER BY S.IC_Name"
 
-        l_dvData = ExtractDataView(l_strSQL)
-
-        Return l_dvData
+        Return ExtractDataView(l_strSQL)
     End Function
 #End Region
 
 #Region "SelectAllSource"
     Public Function SelectAllSource() As DataView
         Dim l_strSQL As String
-        Dim l_dvData As DataView
 
         l_strSQL = ""
         l_strSQL = "Select IC_NId,IC_Name From " & m_userSelection.DataPrefix & "Indicator_classifications" & m_userSelection.DefaultLanguage & " Where IC_Type = 'SR' and IC_Parent_Nid <> -1"
-        l_dvData = ExtractDataView(l_strSQL)
-        Return l_dvData
+        Return ExtractDataView(l_strSQL)
 
     End Function
 #End Region
@@ -424,13 +413,11 @@ Partial Public Class QueryBase
 #Region "Source_GetSelection"
     Public Function Source_GetSelection(ByVal p_Selections As String) As DataView
         Dim l_strSQL As String
-        Dim l_dvData As DataView
 
         l_strSQL = ""
         l_strSQL = "Select IC_NID,IC_Name from " & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " WHERE IC_NID in(" & p_Selections & ") ORDER BY IC_Name DESC"
 
-        l_dvData = ExtractDataView(l_strSQL)
-        Return l_dvData
+        Return ExtractDataView(l_strSQL)
     End Function
 #End Region
 
@@ -495,13 +482,10 @@ Partial Public Class QueryBase
 
     Function Report_GetIUSNids(ByVal p_Gids As String) As DataView
 
-        Dim l_DVQueryResults As DataView
         Dim l_SqlQuery As String
 
         l_SqlQuery = "SELECT DISTINCT IUS.IUSNID,I.Indicator_Nid,I.Indicator_GId,I.Indicator_Name FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I, " & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage & " U, " & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S, " & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS WHERE IUS.Indicator_Nid=I.Indicator_Nid AND IUS.Unit_Nid=U.Unit_NId AND IUS.Subgroup_Val_NId=S.Subgroup_Val_NId AND I.Indicator_GId + '{#}' + U.Unit_GId + '{#}' + S.Subgroup_Val_GId IN (" & Replace(p_Gids, "{[#]}", ",") & ")"
-        l_DVQueryResults = ExtractDataView(l_SqlQuery)
-
-        Return (l_DVQueryResults)
+        Return ExtractDataView(l_SqlQuery)
     End Function
 
     Public Function Report_GetIUS(ByVal p_GIds As String) As DataView
