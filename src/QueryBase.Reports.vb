@@ -323,7 +323,6 @@ Partial Public Class QueryBase
 
     Public Function GetDistinctIUS() As DataView
         'Declaration of local variables
-        Dim dtbResultTable As DataView
         Dim dquery As New StringBuilder
 
         Try
@@ -394,9 +393,7 @@ Partial Public Class QueryBase
                 dquery.Append(" AND " & DataBase.GetNumericValues("D.Data_Value", m_userSelection.ServerType))
             End If
 
-            dtbResultTable = ExtractDataView(dquery.ToString)
-
-            Return (dtbResultTable)
+            Return ExtractDataView(dquery.ToString)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
@@ -406,7 +403,6 @@ Partial Public Class QueryBase
 
     Public Function GetDistinctIndicators() As DataView
         'Declaration of local variables
-        Dim dtbResultTable As DataView
         Dim dquery As New StringBuilder
 
         'To get unique entries in INDICATOR_UNIT_SUBGROUP tabale
@@ -478,9 +474,7 @@ Partial Public Class QueryBase
             dquery.Append(" AND " & DataBase.GetNumericValues("D.Data_Value", m_userSelection.ServerType))
         End If
 
-        dtbResultTable = ExtractDataView(dquery.ToString)
-
-        Return (dtbResultTable)
+        Return ExtractDataView(dquery.ToString)
     End Function
 
 #End Region
