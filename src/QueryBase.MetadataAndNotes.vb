@@ -157,9 +157,7 @@ Partial Public Class QueryBase
         End If
 
         With m_ActiveConnection
-            Dim sSql As String = ""
-            sSql = MainQuery(PageData, False, "")
-            Dim OriginalDS As System.Data.DataSet = .ExecuteDataset(sSql)
+            Dim OriginalDS As System.Data.DataSet = .ExecuteDataset(MainQuery(PageData, False, ""))
             ds2 = OriginalDS.Copy()
             If p_SupressPaging Then mRecordsTotal = OriginalDS.Tables.Item(0).Rows.Count
             ds2.Tables(0).TableName = "Parent"
@@ -230,7 +228,6 @@ Partial Public Class QueryBase
     End Function
 
     Public Function Data_GetNotesFilteredDataView(ByVal IsAll As Boolean, ByVal TypeNID As Integer, ByVal NoteNID As Integer, ByVal ProfileNID As Integer, ByVal Condition As Integer, ByVal sDataNIds As String, ByVal bApprovedOnly As Boolean) As DataView
-        Dim dv As New DataView
         Try
 
             Dim sSql As String = ""
@@ -274,8 +271,7 @@ Partial Public Class QueryBase
             End If
 
             m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-            dv = m_ActiveConnection.ExtractDataView(sSql)
-            Return dv
+            Return m_ActiveConnection.ExtractDataView(sSql)
 
         Catch ex As Exception
             Throw
@@ -285,15 +281,13 @@ Partial Public Class QueryBase
     Public Function GetDistinctNIDs(ByVal field As String, ByVal table As String, ByVal sfrom As String, ByVal sDataNIDs As String) As DataView
         'gets the listofvalues to display  in the display tab in the notes tab
         ' take the multiple notes into one note and send for display
-        Dim dists As New DataView
         Dim sSql As String
         Try
             sSql = ""
             sSql = "select distinct " & field & " from " & m_userSelection.DataPrefix & table & " where " & sfrom & " in (" & sDataNIDs & ")"
             m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
 
-            dists = m_ActiveConnection.ExtractDataView(sSql)
-            Return dists
+            Return m_ActiveConnection.ExtractDataView(sSql)
         Catch ex As Exception
             Throw
         End Try
@@ -383,8 +377,7 @@ Partial Public Class QueryBase
         Dim SQL As String
         SQL = "SELECT DB_Available_Databases.AvlDB_Prefix  " & _
               " FROM DB_Available_Databases Where DB_Available_Databases.AvlDB_Default<>0 "
-        Dim v As DataView = m_ActiveConnection.ExtractDataView(SQL)
-        Return v
+        Return m_ActiveConnection.ExtractDataView(SQL)
     End Function
 
     Private Function isEvenNumber(ByVal p_IntegralValue As Integer) As Boolean
