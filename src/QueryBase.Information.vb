@@ -179,7 +179,6 @@ Partial Public Class QueryBase
         Dim ds As DataSet
         Dim dsResult As DataSet
         Dim pkCols(), pkChildCols() As DataColumn
-        Dim dv As DataView
         Dim strSQL, strSelect As String
         Dim mrdQuery As String = ""
 
@@ -295,8 +294,7 @@ Partial Public Class QueryBase
 
         dsResult.Relations.Add("RelFN", dsResult.Tables("Child").Columns("Footnote_NId"), dsResult.Tables("Parent").Columns("Footnote_NId"), False)
         dsResult.Tables("Parent").Columns.Add("Footnote").Expression = "parent(RelFN).Footnote"
-        dv = dsResult.Tables("Parent").DefaultView
-        Return dv
+        Return dsResult.Tables("Parent").DefaultView
     End Function
 
     Public Function Data_GetBlankDSE_Exp() As DataView
