@@ -554,35 +554,35 @@ Partial Public Class QueryBase
         Dim l_strName As String = Nothing
 
         Select Case p_Column
-            Case 6
+            Case ColumnType.Age
                 l_strID = "Subgroup_Val_Age"
                 l_strName = "Subgroup_Age"
-            Case 2
+            Case ColumnType.AreaID
                 l_strID = "Area_NId"
                 l_strName = "Area_ID"
-            Case 3
+            Case ColumnType.AreaName
                 l_strID = "Area_NId"
                 l_strName = "Area_Name"
-            Case 0
+            Case ColumnType.Indicator
                 l_strID = "Indicator_NId"
                 l_strName = "Indicator_Name"
-            Case 8
+            Case ColumnType.Location
                 l_strID = "Subgroup_Val_Location"
                 l_strName = "Subgroup_Location"
-            Case 9
+            Case ColumnType.Others
                 l_strID = "Subgroup_Val_Others"
                 l_strName = "Subgroup_Others"
 
-            Case 7
+            Case ColumnType.Sex
                 l_strID = "Subgroup_val_Sex"
                 l_strName = "Subgroup_Sex"
-            Case 5
+            Case ColumnType.Source
                 l_strID = "IC_Nid"
                 l_strName = "IC_Name"
-            Case 1
+            Case ColumnType.TimePeriod
                 l_strID = "Timeperiod_NId"
                 l_strName = "TimePeriod"
-            Case 4
+            Case ColumnType.Unit
                 l_strID = "Unit_NId"
                 l_strName = "Unit_Name"
 
@@ -606,7 +606,7 @@ Partial Public Class QueryBase
             End If
 
             'Apply the filter only if the IDs do not contain the current Id
-            If l_strIDs.ToString.Length > 0 Then
+            If l_strIDs.Length > 0 Then
                 'Add the NOT IN Filter
                 l_strNondefaultfilter = l_strNondefaultfilter & l_strID & " NOT IN (" & l_strIDs & ")"
                 l_dvwAvailableData.RowFilter = l_strFilter & l_strNondefaultfilter
@@ -657,19 +657,19 @@ Partial Public Class QueryBase
         Dim l_type As String = Nothing
 
         Select Case p_Classification
-            Case Is = 0 'Source
+            Case Is = ClassificationType.Sector 'Source
                 l_type = "SC"
-            Case Is = 2 'Focus
+            Case Is = ClassificationType.CF 'Focus
                 l_type = "CF"
-            Case Is = 6 'Concept
+            Case Is = ClassificationType.Convention 'Concept
                 l_type = "CN"
-            Case Is = 1 'Global
+            Case Is = ClassificationType.Goal 'Global
                 l_type = "GL"
-            Case Is = 5 'International
+            Case Is = ClassificationType.Institution 'International
                 l_type = "IT"
-            Case Is = 4 'Regional
+            Case Is = ClassificationType.Source 'Regional
                 l_type = "SR"
-            Case Is = 3 'Theme
+            Case Is = ClassificationType.Theme 'Theme
                 l_type = "TH"
         End Select
 

@@ -111,8 +111,7 @@ Partial Public Class QueryBase
                 l_sWhere = l_sWhere & " AND D.IUSNId=IUS.IUSNId "
             End If
 
-            Dim sSql As String = l_sSelect & l_sFrom & l_sWhere
-            Return ExtractDataView(sSql)
+            Return ExtractDataView(l_sSelect & l_sFrom & l_sWhere)
         End If
     End Function
 
@@ -408,11 +407,11 @@ Partial Public Class QueryBase
         sSql = sSql & " ORDER BY IUS.Indicator_Nid,IUS.Unit_Nid,IUS.Subgroup_Val_Nid"
 
         With m_ActiveConnection
-            Dim expr As DataSet = .ExecuteDataset(sSql)
+            Dim dsTemp As DataSet = .ExecuteDataset(sSql)
 
-            dvMIUS = expr.Tables(0).Copy.DefaultView
-            expr.Dispose()
-            expr = Nothing
+            dvMIUS = dsTemp.Tables(0).Copy.DefaultView
+            dsTemp.Dispose()
+            dsTemp = Nothing
 
         End With
 
