@@ -416,19 +416,19 @@ Partial Public Class QueryBase_Web
         Dim dvClassifications As DataView
 
         Select Case p_Classification
-            Case 0
+            Case ClassificationType.Sector
                 sClassificationType = "SC"
-            Case 2
+            Case ClassificationType.CF
                 sClassificationType = "CF"
-            Case 6
+            Case ClassificationType.Convention
                 sClassificationType = "CN"
-            Case 1
+            Case ClassificationType.Goal
                 sClassificationType = "GL"
-            Case 5
+            Case ClassificationType.Institution
                 sClassificationType = "IT"
-            Case 4
+            Case ClassificationType.Source
                 sClassificationType = "SR"
-            Case 3
+            Case ClassificationType.Theme
                 sClassificationType = "TH"
         End Select
         With m_ActiveConnection
@@ -457,19 +457,19 @@ Partial Public Class QueryBase_Web
         Dim dvIUS As DataView
         Dim sIUSFilter As String = ""
         Select Case p_Classification
-            Case 0
+            Case ClassificationType.Sector
                 sClassificationType += "SC"
-            Case 2
+            Case ClassificationType.CF
                 sClassificationType += "CF"
-            Case 6
+            Case ClassificationType.Convention
                 sClassificationType += "CN"
-            Case 1
+            Case ClassificationType.Goal
                 sClassificationType += "GL"
-            Case 5
+            Case ClassificationType.Institution
                 sClassificationType += "IT"
-            Case 4
+            Case ClassificationType.Source
                 sClassificationType += "SR"
-            Case 3
+            Case ClassificationType.Theme
                 sClassificationType += "TH"
         End Select
 

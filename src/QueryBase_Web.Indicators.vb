@@ -128,13 +128,13 @@ Partial Public Class QueryBase_Web
 
         sSQL = sSQL & " AND IC.IC_TYPE='"
         Select Case p_Classification
-            Case 0 : sSQL = sSQL & "SC"
-            Case 2 : sSQL = sSQL & "CF"
-            Case 6 : sSQL = sSQL & "CN"
-            Case 1 : sSQL = sSQL & "GL"
-            Case 5 : sSQL = sSQL & "IT"
-            Case 4 : sSQL = sSQL & "SR"
-            Case 3 : sSQL = sSQL & "TH"
+            Case ClassificationType.Sector : sSQL = sSQL & "SC"
+            Case ClassificationType.CF : sSQL = sSQL & "CF"
+            Case ClassificationType.Convention : sSQL = sSQL & "CN"
+            Case ClassificationType.Goal : sSQL = sSQL & "GL"
+            Case ClassificationType.Institution : sSQL = sSQL & "IT"
+            Case ClassificationType.Source : sSQL = sSQL & "SR"
+            Case ClassificationType.Theme : sSQL = sSQL & "TH"
         End Select
         sSQL = sSQL & "' "
 
@@ -496,13 +496,13 @@ Partial Public Class QueryBase_Web
         & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " A" _
         & " WHERE A.IC_Parent_NID=" & p_ParentNId & "  AND A.IC_Type='"
         Select Case p_Classification
-            Case 0 : sSQL = sSQL & "SC"
-            Case 2 : sSQL = sSQL & "CF"
-            Case 6 : sSQL = sSQL & "CN"
-            Case 1 : sSQL = sSQL & "GL"
-            Case 5 : sSQL = sSQL & "IT"
-            Case 4 : sSQL = sSQL & "SR"
-            Case 3 : sSQL = sSQL & "TH"
+            Case ClassificationType.Sector : sSQL = sSQL & "SC"
+            Case ClassificationType.CF : sSQL = sSQL & "CF"
+            Case ClassificationType.Convention : sSQL = sSQL & "CN"
+            Case ClassificationType.Goal : sSQL = sSQL & "GL"
+            Case ClassificationType.Institution : sSQL = sSQL & "IT"
+            Case ClassificationType.Source : sSQL = sSQL & "SR"
+            Case ClassificationType.Theme : sSQL = sSQL & "TH"
         End Select
         sSQL = sSQL & "'"
 

@@ -40,19 +40,19 @@ Partial Public Class QueryBase_Web
             & " A WHERE A.IC_Parent_NID=" & p_ParentNId & "  AND A.IC_Type='"
 
         Select Case p_Classification
-            Case 0  'SC - Subject Classification
+            Case ClassificationType.Sector  'SC - Subject Classification
                 sSql += "SC"
-            Case 2  'CF - Custom Classification
+            Case ClassificationType.CF  'CF - Custom Classification
                 sSql += "CF"
-            Case 6  'CN - Constants
+            Case ClassificationType.Convention  'CN - Constants
                 sSql += "CN"
-            Case 1  'GL - Global Classification
+            Case ClassificationType.Goal  'GL - Global Classification
                 sSql += "GL"
-            Case 5  'IT - International Treaties
+            Case ClassificationType.Institution  'IT - International Treaties
                 sSql += "IT"
-            Case 4  'SR - Source
+            Case ClassificationType.Source  'SR - Source
                 sSql += "SR"
-            Case 3  'TH - Themes
+            Case ClassificationType.Theme  'TH - Themes
                 sSql += "TH"
         End Select
         sSql += "' ORDER BY A.IC_Name"
@@ -233,19 +233,19 @@ Partial Public Class QueryBase_Web
         Dim sType As String = ""
         Dim sSql As String
         Select Case p_ClassificationType
-            Case 0  'SC - Subject Classification
+            Case ClassificationType.Sector  'SC - Subject Classification
                 sType += "SC"
-            Case 1  'GL - Global Classification
+            Case ClassificationType.Goal  'GL - Global Classification
                 sType += "GL"
-            Case 2  'CF - Custom Classification
+            Case ClassificationType.CF  'CF - Custom Classification
                 sType += "CF"
-            Case 3  'TH - Themes
+            Case ClassificationType.Theme  'TH - Themes
                 sType += "TH"
-            Case 4  'SR - Source
+            Case ClassificationType.Source  'SR - Source
                 sType += "SR"
-            Case 5  'IT - International Treaties
+            Case ClassificationType.Institution  'IT - International Treaties
                 sType += "IT"
-            Case 6  'CN - Constants
+            Case ClassificationType.Convention  'CN - Constants
                 sType += "CN"
         End Select
         sSql = "SELECT DISTINCT IC.IC_Name, IC.IC_NId, IC.IC_Parent_NId, IC_GId FROM " + m_userSelection.DataPrefix + "Indicator_Unit_Subgroup  IUS, " + m_userSelection.DataPrefix + "Indicator_Classifications_IUS IC_IUS, " + m_userSelection.DataPrefix + "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC " & _
