@@ -569,7 +569,7 @@ Partial Public Class QueryBase_Web
         Dim p_datadr As Object
         Dim p_bln_DeleteExisting As Boolean
         Select Case p_selectedType
-            Case 1
+            Case SelectionType.Source
                 ' The meaning of SourceDeleted flips with FilterBySource. When the filter is
                 ' off, the list holds Source_NIds and the query returns IUSNID_SourceNId keys
                 ' with indicator, unit and subgroup names. When it is on, the list holds such
@@ -627,7 +627,7 @@ Partial Public Class QueryBase_Web
                         p_sql = p_sql & " AND " & DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & " + '_' + " & DataBase.TypeCastToString("D.Source_NId", m_userSelection.ServerType) & " IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
                     End If
                 End If
-            Case 3
+            Case SelectionType.Subgroup
                 ' Same flip as for sources, keyed on Indicator_NId_Subgroup_Val_NId. With the
                 ' filter on, the query returns distinct Subgroup_Val_NIds.
                 p_bln_DeleteExisting = Not (m_userSelection.FilterBySubGroup)
@@ -672,7 +672,7 @@ Partial Public Class QueryBase_Web
                     End If
 
                 End If
-            Case 2
+            Case SelectionType.Units
                 ' Same flip as for sources, keyed on Indicator_NId_Unit_NId. With the filter
                 ' on, the query returns distinct Unit_NIds.
                 p_bln_DeleteExisting = Not (m_userSelection.FilterByUnit)
@@ -737,13 +737,13 @@ Partial Public Class QueryBase_Web
         Select Case [Type]
 
             Case 0  'All List (will be obsolete )
-            Case 1  'Source List
+            Case SelectionType.Source  'Source List
                 sql = SourceQuery
-            Case 3  'Subgroup List
+            Case SelectionType.Subgroup  'Subgroup List
                 sql = SubgroupQuery
-            Case 2  'Unit List
+            Case SelectionType.Units  'Unit List
                 sql = UnitQuery
-            Case 4  'Indicator List
+            Case SelectionType.Indicator  'Indicator List
                 sql = IndicatorQuery
 
         End Select

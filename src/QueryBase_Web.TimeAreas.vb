@@ -70,46 +70,46 @@ Partial Public Class QueryBase_Web
         '                   4   Indicator
         Select Case iSearchElement
             'Indicator
-            Case 4
+            Case SelectionType.Indicator
                 sSqlString = "SELECT Indicator_NId, Indicator_Name, Indicator_GId, Indicator_Global FROM " + m_userSelection.DataPrefix + "Indicator" & m_userSelection.DefaultLanguage
                 Select Case iSearchType
-                    Case 0
+                    Case SearchType.GUID
                         'GID
                         sSqlString += " WHERE Indicator_GId='" & Replace(sSearchValue, "'", "''") & "'"
-                    Case 1
+                    Case SearchType.NId
                         'NID
                         sSqlString += " WHERE Indicator_NId=" & ToNumberList(sSearchValue) & ""
-                    Case 2
+                    Case SearchType.Name
                         'Name
                         sSqlString += " WHERE Indicator_Name='" & Replace(sSearchValue, "'", "''") & "'"
                 End Select
 
                 'Subgroup
-            Case 3
+            Case SelectionType.Subgroup
                 sSqlString = "SELECT Subgroup_Val_NId, Subgroup_Val, Subgroup_Val_GId, Subgroup_Val_Global FROM " + m_userSelection.DataPrefix + "Subgroup_Vals" & m_userSelection.DefaultLanguage
                 Select Case iSearchType
-                    Case 0
+                    Case SearchType.GUID
                         'GID
                         sSqlString += " WHERE Subgroup_Val_GId='" & Replace(sSearchValue, "'", "''") & "'"
-                    Case 1
+                    Case SearchType.NId
                         'NID
                         sSqlString += " WHERE Subgroup_Val_NId=" & ToNumberList(sSearchValue) & ""
-                    Case 2
+                    Case SearchType.Name
                         'Name
                         sSqlString += " WHERE Subgroup_Val='" & Replace(sSearchValue, "'", "''") & "'"
                 End Select
 
                 'Unit
-            Case 2
+            Case SelectionType.Units
                 sSqlString = "SELECT Unit_NId, Unit_Name, Unit_GId, Unit_Global FROM " + m_userSelection.DataPrefix + "Unit" & m_userSelection.DefaultLanguage
                 Select Case iSearchType
-                    Case 0
+                    Case SearchType.GUID
                         'GId
                         sSqlString += " WHERE Unit_GId='" & Replace(sSearchValue, "'", "''") & "'"
-                    Case 1
+                    Case SearchType.NId
                         'NId
                         sSqlString += " WHERE Unit_NId=" & ToNumberList(sSearchValue) & ""
-                    Case 2
+                    Case SearchType.Name
                         'Unit_Name
                         sSqlString += " WHERE Unit_Name='" & Replace(sSearchValue, "'", "''") & "'"
                 End Select
