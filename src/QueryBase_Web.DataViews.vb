@@ -36,7 +36,7 @@ Partial Public Class QueryBase_Web
             ' A blank Areas selection becomes IN (0) so the statement still has a list. IIf
             ' evaluates both branches, so ToNumericList also runs on the blank string and
             ' simply returns "".
-            strsql = strsql & CStr(IIf(m_userSelection.Areas.ToString.Trim.Length > 0, ToNumericList(m_userSelection.Areas), "0"))
+            strsql = strsql & CStr(IIf(m_userSelection.Areas.Trim.Length > 0, ToNumericList(m_userSelection.Areas), "0"))
         End If
 
         strsql = strsql & ")"

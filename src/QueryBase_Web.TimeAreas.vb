@@ -319,7 +319,7 @@ Partial Public Class QueryBase_Web
     Public Function Time_GetSelections(Optional ByVal p_Selections As String = "")
         Dim sTemp As String = p_Selections
         If sTemp.Trim.Length = 0 Then
-            sTemp = IIf(m_userSelection.Time.ToString.Trim.Length > 0, m_userSelection.Time.ToString, "0")
+            sTemp = IIf(m_userSelection.Time.Trim.Length > 0, m_userSelection.Time, "0")
         End If
         Return m_ActiveConnection.ExecuteReader("Select TimePeriod_NID,TimePeriod from " + m_userSelection.DataPrefix + "TimePeriod WHERE TimePeriod_NID in (" & ToNumberList(sTemp) & ") ORDER BY TimePeriod DESC", CommandBehavior.Default)
     End Function
@@ -335,7 +335,7 @@ Partial Public Class QueryBase_Web
     Public Function Time_GetSelectionsCount(Optional ByVal p_Selections As String = "") As Integer
         Dim sTemp As String = p_Selections
         If sTemp.Trim.Length = 0 Then
-            sTemp = IIf(m_userSelection.Time.ToString.Trim.Length > 0, m_userSelection.Time.ToString, "0")
+            sTemp = IIf(m_userSelection.Time.Trim.Length > 0, m_userSelection.Time, "0")
         End If
         Return CInt(m_ActiveConnection.ExecuteScalar("Select COUNT(TimePeriod_NID) from " + m_userSelection.DataPrefix + "TimePeriod WHERE TimePeriod_NID in (" & ToNumberList(sTemp) & ")"))
     End Function
@@ -602,7 +602,7 @@ Partial Public Class QueryBase_Web
         If p_Selections.Length > 0 Then
             sSql += ToNumberList(p_Selections)
         Else
-            sSql &= IIf(m_userSelection.Areas.ToString.Trim.Length > 0, m_userSelection.Areas, "0")
+            sSql &= IIf(m_userSelection.Areas.Trim.Length > 0, m_userSelection.Areas, "0")
         End If
         sSql += ")"
 
