@@ -108,10 +108,7 @@ Partial Public Class QueryBase_Web
     End Function
 
     Public Function Map_GetLayerObject_Online(ByVal iLyrNId As Integer) As DataView
-        Dim s As String = m_userSelection.DataPrefix
-        Dim dvGetSingleMap As DataView
-        dvGetSingleMap = m_ActiveConnection.ExtractDataView("SELECT Layer_Size, Layer_Shp, Layer_Shx, Layer_Dbf FROM " & s & "Area_Map_Layer WHERE Layer_NId=" & iLyrNId)
-        Return dvGetSingleMap
+        Return m_ActiveConnection.ExtractDataView("SELECT Layer_Size, Layer_Shp, Layer_Shx, Layer_Dbf FROM " & m_userSelection.DataPrefix & "Area_Map_Layer WHERE Layer_NId=" & iLyrNId)
     End Function
 
     Public Function Map_GetLayerObject(ByVal p_DestinationPath As String, ByVal p_LayerNIDs As DataView) As String
@@ -332,7 +329,6 @@ Partial Public Class QueryBase_Web
             End If
         End If
 
-        Dim DvTable As DataView
         With m_ActiveConnection
             Dim oDs As DataSet = .ExecuteDataset(sSqlString)
             ds = oDs.Copy
@@ -407,9 +403,7 @@ Partial Public Class QueryBase_Web
                 oSubgroupDs = Nothing
             End If
         End With
-        DvTable = ds.Tables("Parent").DefaultView
-
-        Return DvTable
+        Return ds.Tables("Parent").DefaultView
     End Function
     Public Function Table_GetClassificationLevels(ByVal p_Classification As Integer) As DataView
         Dim sClassificationType As String

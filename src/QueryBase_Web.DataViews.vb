@@ -229,7 +229,6 @@ Partial Public Class QueryBase_Web
                                          Optional ByVal p_DFIDCall As Boolean = False)
 
         Dim intCount As Integer
-        Dim Datareader As IDataReader
 
         ' The count and the id list read below both come from getQuery with the same
         ' selection arguments, so page bounds computed from the count index into that
@@ -311,10 +310,9 @@ Partial Public Class QueryBase_Web
             m_DFIDDataNids = strReturn
         Else
             m_DFIDDataNids = ""
-            Datareader = m_ActiveConnection.ExecuteReader( _
+            Return m_ActiveConnection.ExecuteReader( _
               MainQuery(strReturn, False, "") _
             )
-            Return Datareader
         End If
 
     End Function
@@ -339,7 +337,6 @@ Partial Public Class QueryBase_Web
         Dim intFromRecord As Integer
         Dim intToRecord As Integer
         Dim intRow As Integer
-        Dim strQuery As String
         Dim dsData As DataSet
         Dim dvData As DataView
         Dim objError As Exception
@@ -387,8 +384,6 @@ Partial Public Class QueryBase_Web
                 strSelection &= myDataView.Item(intRow)(0)
             Next
         End If
-        strQuery = Me.MainQuery(strSelection, False, "")
-
         dsData = m_ActiveConnection.ExecuteDataset( _
           Me.MainQuery(strSelection, False, ""))
         Try

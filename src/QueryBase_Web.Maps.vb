@@ -254,14 +254,7 @@ Partial Public Class QueryBase_Web
 
         Try
 
-            Dim ds As New DataSet
-
-            Dim idatareader As Object =
-                 m_ActiveConnection.ExecuteReader(Me.MainQuery("", True, ""), CommandBehavior.Default)
-
-            Dim sSQL As String = ""
-
-            Return idatareader
+            Return m_ActiveConnection.ExecuteReader(Me.MainQuery("", True, ""), CommandBehavior.Default)
 
         Catch ex As Exception
             Throw
