@@ -171,18 +171,18 @@ Partial Public Class QueryBase_Web
                 End If
             End If
             If m_NumericDataOnly Then sql &= " AND " & DI5_DB.DataBase.GetNumericValues("D.Data_Value", m_userSelection.ServerType)
-            Dim sSortAdded As Boolean = False
+            Dim bSortAdded As Boolean = False
             If (sNIDFields.ToLower.IndexOf("count(".ToLower) = -1) Then
                 If Not IsNothing(m_userSelection.Sort) Then
                     If m_userSelection.Sort.Length > 0 Then
                         sql &= " ORDER BY " & DataBase.GetAccurateSort(m_userSelection.Sort, m_userSelection.ServerType)
-                        sSortAdded = True
+                        bSortAdded = True
                     End If
                 End If
             End If
             If sNIDFields.Length = 0 Then
                 If m_SortDataValue.Length > 0 Then
-                    If sSortAdded Then
+                    If bSortAdded Then
                         sql &= "," & m_SortDataValue
                     Else
                         sql &= " ORDER BY " & m_SortDataValue
@@ -196,16 +196,16 @@ Partial Public Class QueryBase_Web
 
     Private ReadOnly Property MRDQuery_New(ByVal _Dv As DataView) As String
         Get
-            Dim DataNid As Integer
+            Dim IUSNid As Integer
             Dim Area_Nid As Integer
             Dim StrBuilder As New System.Text.StringBuilder
-            DataNid = -1 : Area_Nid = -1
+            IUSNid = -1 : Area_Nid = -1
             _Dv.Sort = " IUSNId, Area_NId, TimePeriod Desc "
 
 
             For Each _RowView As DataRowView In _Dv
-                If DataNid <> _RowView("IUSNId") Or Area_Nid <> _RowView("Area_NId") Then
-                    DataNid = _RowView("IUSNId")
+                If IUSNid <> _RowView("IUSNId") Or Area_Nid <> _RowView("Area_NId") Then
+                    IUSNid = _RowView("IUSNId")
                     Area_Nid = _RowView("Area_NId")
                     StrBuilder.Append(_RowView("Data_NId") & ",")
                 End If
