@@ -111,16 +111,16 @@ Partial Public Class QueryBase_Web
     ''' SortByAreaID says.
     ''' </summary>
     Public Function Area_GetDistinct(Optional ByVal p_NIDs As String = "")
-        Dim pSql As String = "SELECT DISTINCT A.Area_NId, A.Area_Name, A.Area_Global, A.Area_Level, A.Area_ID  FROM " & m_userSelection.DataPrefix & "Area" _
+        Dim strsql As String = "SELECT DISTINCT A.Area_NId, A.Area_Name, A.Area_Global, A.Area_Level, A.Area_ID  FROM " & m_userSelection.DataPrefix & "Area" _
       & m_userSelection.DefaultLanguage & " A "
 
         If p_NIDs.Length > 0 Then
-            pSql += " WHERE A.Area_NId in (" & ToNumericList(p_NIDs) & ")"
+            strsql += " WHERE A.Area_NId in (" & ToNumericList(p_NIDs) & ")"
         End If
 
         '  Sort by area name
-        pSql += " ORDER BY A.Area_Name"
-        Return m_ActiveConnection.ExecuteReader(pSql)
+        strsql += " ORDER BY A.Area_Name"
+        Return m_ActiveConnection.ExecuteReader(strsql)
     End Function
 
     ''Added to detect the applied filter and return corresponding dataview according to web
