@@ -124,13 +124,13 @@ Partial Public Class QueryBase_Web
         Dim LayerSizeArray As String()
         Dim sDestinationShpFileName As String = Nothing
 
-        For Each ClNid_Drv As DataRowView In p_LayerNIDs
+        For Each drvLayer As DataRowView In p_LayerNIDs
 
-            Dim r As Object = m_ActiveConnection.ExecuteReader("SELECT Update_Timestamp, Layer_Size, Layer_Shp, Layer_Shx, Layer_Dbf FROM " & m_userSelection.DataPrefix & "Area_Map_Layer WHERE Layer_NId=" & ClNid_Drv.Item("Layer_NId").ToString, CommandBehavior.SequentialAccess)
+            Dim r As Object = m_ActiveConnection.ExecuteReader("SELECT Update_Timestamp, Layer_Size, Layer_Shp, Layer_Shx, Layer_Dbf FROM " & m_userSelection.DataPrefix & "Area_Map_Layer WHERE Layer_NId=" & drvLayer.Item("Layer_NId").ToString, CommandBehavior.SequentialAccess)
 
             ' Create the Layer_Name.Shp file
 
-            sDestinationShpFileName = p_DestinationPath & "/" & ClNid_Drv.Item("Layer_Name").ToString & ".Shp"
+            sDestinationShpFileName = p_DestinationPath & "/" & drvLayer.Item("Layer_Name").ToString & ".Shp"
             Dim dtLayerFileCreatedDateTime As DateTime = Nothing
             Dim bIsFileNeedToCreated As Boolean = False
             While (r.Read())
@@ -152,7 +152,7 @@ Partial Public Class QueryBase_Web
                     LayerSizeArray = r.GetString(1).Split(","c)
 
                     ReDim bArray(CInt(LayerSizeArray(0)) - 1)
-                    bfsFile = New FileStream(p_DestinationPath & "/" & ClNid_Drv.Item("Layer_Name").ToString & ".Shp", FileMode.Create)
+                    bfsFile = New FileStream(p_DestinationPath & "/" & drvLayer.Item("Layer_Name").ToString & ".Shp", FileMode.Create)
                     biFile = New BinaryWriter(bfsFile)
                     r.GetBytes(2, 0, bArray, 0, CInt(LayerSizeArray(0)))
                     biFile.Write(bArray)
@@ -161,7 +161,7 @@ Partial Public Class QueryBase_Web
                     bfsFile.Close()
 
                     ReDim shxArray(CInt(LayerSizeArray(1)) - 1)
-                    bfsShxFile = New FileStream(p_DestinationPath & "/" & ClNid_Drv.Item("Layer_Name").ToString & ".Shx", FileMode.Create)
+                    bfsShxFile = New FileStream(p_DestinationPath & "/" & drvLayer.Item("Layer_Name").ToString & ".Shx", FileMode.Create)
                     biShxFile = New BinaryWriter(bfsShxFile)
                     r.GetBytes(3, 0, shxArray, 0, CInt(LayerSizeArray(1)))
                     biShxFile.Write(shxArray)
@@ -170,7 +170,7 @@ Partial Public Class QueryBase_Web
                     bfsShxFile.Close()
 
                     ReDim dbfArray(CInt(LayerSizeArray(2)) - 1)
-                    bfsDbfFile = New FileStream(p_DestinationPath & "/" & ClNid_Drv.Item("Layer_Name").ToString & ".Dbf", FileMode.Create)
+                    bfsDbfFile = New FileStream(p_DestinationPath & "/" & drvLayer.Item("Layer_Name").ToString & ".Dbf", FileMode.Create)
                     biDbfFile = New BinaryWriter(bfsDbfFile)
                     r.GetBytes(4, 0, dbfArray, 0, CInt(LayerSizeArray(2)))
                     biDbfFile.Write(dbfArray)
@@ -180,9 +180,9 @@ Partial Public Class QueryBase_Web
 
                     ' Set the Created DateTime of the file similar to Layer create date
                     Try
-                        System.IO.File.SetCreationTime(p_DestinationPath & "/" & ClNid_Drv.Item("Layer_Name").ToString & ".Shp", dtLayerFileCreatedDateTime)
-                        System.IO.File.SetCreationTime(p_DestinationPath & "/" & ClNid_Drv.Item("Layer_Name").ToString & ".Shx", dtLayerFileCreatedDateTime)
-                        System.IO.File.SetCreationTime(p_DestinationPath & "/" & ClNid_Drv.Item("Layer_Name").ToString & ".Dbf", dtLayerFileCreatedDateTime)
+                        System.IO.File.SetCreationTime(p_DestinationPath & "/" & drvLayer.Item("Layer_Name").ToString & ".Shp", dtLayerFileCreatedDateTime)
+                        System.IO.File.SetCreationTime(p_DestinationPath & "/" & drvLayer.Item("Layer_Name").ToString & ".Shx", dtLayerFileCreatedDateTime)
+                        System.IO.File.SetCreationTime(p_DestinationPath & "/" & drvLayer.Item("Layer_Name").ToString & ".Dbf", dtLayerFileCreatedDateTime)
                     Catch exIOFile As Exception
 
                     End Try
@@ -437,17 +437,17 @@ Partial Public Class QueryBase_Web
                                    ByVal p_levels As Integer, _
                                    ByVal p_SelectedClassifications As String) As DataView
 
-        Dim vhRet As DataView
+        Dim dvHierarchy As DataView
         Dim dtClassifications As DataTable
         Dim drParentRow As DataRow
         Dim sSql As String = ""
-        Dim sCaseStr As String = ""
+        Dim sWhereClause As String = ""
         Dim sSelectLevels As String = ""
         Dim sFromLevels As String = ""
         Dim sClassificationType As String
         Dim i As Integer
         Dim sFilter As String = ""
-        Dim iParentClassNid As Integer
+        Dim iRow As Integer
         Dim dvIUS As DataView
         Dim sIUSFilter As String = ""
         Select Case p_Classification
@@ -470,19 +470,19 @@ Partial Public Class QueryBase_Web
         For i = 1 To p_levels
             If sSelectLevels.Length > 0 Then sSelectLevels += ","
             If sFromLevels.Length > 0 Then sFromLevels += ","
-            If sCaseStr.Length > 0 Then sCaseStr += " AND "
+            If sWhereClause.Length > 0 Then sWhereClause += " AND "
 
             sSelectLevels += "L" & i & ".IC_Nid AS [Level" & i & "NID],L" & i & ".IC_Name AS [Level" & i & "Name]"
             sFromLevels += m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " [L" & i & "]"
             If i > 1 Then
-                sCaseStr += "L" & i - 1 & ".IC_NId=L" & i & ".IC_Parent_NId"
+                sWhereClause += "L" & i - 1 & ".IC_NId=L" & i & ".IC_Parent_NId"
             End If
         Next
 
         ' Now Query to accomodate Classification Type in a specific Classification e.g. CLHR, CLWG etc.  
 
-        sSql = "SELECT DISTINCT " & sSelectLevels & " FROM " & sFromLevels & " WHERE " & sCaseStr
-        If sCaseStr.Length > 0 Then sSql += " AND "
+        sSql = "SELECT DISTINCT " & sSelectLevels & " FROM " & sFromLevels & " WHERE " & sWhereClause
+        If sWhereClause.Length > 0 Then sSql += " AND "
         sSql += "L" & p_levels & ".IC_Type='" & sClassificationType & "'"
 
         If p_SelectedClassifications.Length > 0 Then
@@ -491,8 +491,8 @@ Partial Public Class QueryBase_Web
 
         sSelectLevels = ""
 
-        Using ClassDB As DataSet = m_ActiveConnection.ExecuteDataset(sSql)
-            dtClassifications = ClassDB.Tables(0).Copy
+        Using dsClassifications As DataSet = m_ActiveConnection.ExecuteDataset(sSql)
+            dtClassifications = dsClassifications.Tables(0).Copy
         End Using
         With dtClassifications
             .Columns.Add("IUSNID")
@@ -515,11 +515,11 @@ Partial Public Class QueryBase_Web
 
             sIUSFilter = ""
 
-            For iParentClassNid = 0 To dvIUS.Count - 1
+            For iRow = 0 To dvIUS.Count - 1
                 If sIUSFilter.Length > 0 Then
                     sIUSFilter += ","
                 End If
-                sIUSFilter += dvIUS(iParentClassNid).Item("IUSNID").ToString
+                sIUSFilter += dvIUS(iRow).Item("IUSNID").ToString
             Next
             drParentRow.Item("IUSNID") = sIUSFilter
             dvIUS.RowFilter = sFilter
@@ -528,11 +528,11 @@ Partial Public Class QueryBase_Web
 
         dtClassifications.AcceptChanges()
 
-        vhRet = dtClassifications.DefaultView
+        dvHierarchy = dtClassifications.DefaultView
 
         dtClassifications = Nothing
 
-        Return vhRet
+        Return dvHierarchy
 
     End Function
 #End Region
