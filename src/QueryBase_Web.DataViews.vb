@@ -560,9 +560,9 @@ Partial Public Class QueryBase_Web
     ''' blank.
     ''' </summary>
     Public Function Data_ChangeFilter(ByVal p_selectedType As Integer)
-        Dim p_sql As String = ""
-        Dim p_datadr As Object
-        Dim p_bln_DeleteExisting As Boolean
+        Dim strsql As String = ""
+        Dim objDataReader As Object
+        Dim blnDeleteExisting As Boolean
         Select Case p_selectedType
             Case SelectionType.Source
                 ' The meaning of SourceDeleted flips with FilterBySource. When the filter is
@@ -570,21 +570,21 @@ Partial Public Class QueryBase_Web
                 ' with indicator, unit and subgroup names. When it is on, the list holds such
                 ' keys (IUSNID 12 with source 3 is "12_3") and the query returns the distinct
                 ' Source_NIds.
-                p_bln_DeleteExisting = Not (m_userSelection.FilterBySource)
+                blnDeleteExisting = Not (m_userSelection.FilterBySource)
                 If m_userSelection.SourceDeleted.Length > 0 Then
-                    p_sql = "SELECT DISTINCT "
+                    strsql = "SELECT DISTINCT "
 
-                    If p_bln_DeleteExisting Then
-                        p_sql = p_sql & DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & " + '_' + " & DataBase.TypeCastToString("D.Source_NId", m_userSelection.ServerType) & " AS IUSS, I.Indicator_Name,I.indicator_Global,I.Indicator_Nid,U.Unit_Name," & _
+                    If blnDeleteExisting Then
+                        strsql = strsql & DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & " + '_' + " & DataBase.TypeCastToString("D.Source_NId", m_userSelection.ServerType) & " AS IUSS, I.Indicator_Name,I.indicator_Global,I.Indicator_Nid,U.Unit_Name," & _
                          " S.Subgroup_Val,U.Unit_Global,S.Subgroup_Val_Global "
                     Else
-                        p_sql = p_sql & "D.Source_NId"
+                        strsql = strsql & "D.Source_NId"
                     End If
                     ' Source names come from Indicator_Classifications, joined on IC_NId =
                     ' Source_NId.
-                    p_sql = p_sql & ",IC.IC_Name,IC.IC_Global"
+                    strsql = strsql & ",IC.IC_Name,IC.IC_Global"
 
-                    p_sql = p_sql & " FROM " & m_userSelection.DataPrefix & "Indicator_Classifications" _
+                    strsql = strsql & " FROM " & m_userSelection.DataPrefix & "Indicator_Classifications" _
           & m_userSelection.DefaultLanguage & " IC," & m_userSelection.DataPrefix & "Data D," & m_userSelection.DataPrefix & "Subgroup_Vals" _
           & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS," & m_userSelection.DataPrefix & "Unit" _
           & m_userSelection.DefaultLanguage & " U," & m_userSelection.DataPrefix & "Indicator" _
@@ -598,43 +598,43 @@ Partial Public Class QueryBase_Web
                         ' With ShowIUS the Indicators list holds IUSNIDs, so it filters
                         ' D.IUSNID instead of the indicator NId.
                         If Not m_userSelection.ShowIUS Then
-                            p_sql = p_sql & " AND IUS.Indicator_Nid in (" & ToNumericList(m_userSelection.Indicators) & ") "
+                            strsql = strsql & " AND IUS.Indicator_Nid in (" & ToNumericList(m_userSelection.Indicators) & ") "
                         Else
-                            p_sql = p_sql & " AND D.IUSNID in (" & ToNumericList(m_userSelection.Indicators) & ")"
+                            strsql = strsql & " AND D.IUSNID in (" & ToNumericList(m_userSelection.Indicators) & ")"
                         End If
                     End If
 
                     ' Area and time filters apply only when their selection is non-empty, so a
                     ' blank selection does not restrict.
                     If m_userSelection.Areas.Length > 0 Then
-                        p_sql = p_sql & " AND D.Area_NId in (" & ToNumericList(m_userSelection.Areas) & ")"
+                        strsql = strsql & " AND D.Area_NId in (" & ToNumericList(m_userSelection.Areas) & ")"
                     End If
 
                     If m_userSelection.Time.Length > 0 Then
-                        p_sql = p_sql & " AND D.Timeperiod_NId in (" & ToNumericList(m_userSelection.Time) & ")"
+                        strsql = strsql & " AND D.Timeperiod_NId in (" & ToNumericList(m_userSelection.Time) & ")"
                     End If
 
-                    If p_bln_DeleteExisting Then
-                        p_sql = p_sql & " AND D.Source_NId IN (" & ToNumericList(m_userSelection.SourceDeleted) & ")"
+                    If blnDeleteExisting Then
+                        strsql = strsql & " AND D.Source_NId IN (" & ToNumericList(m_userSelection.SourceDeleted) & ")"
                     Else
                         ' The keys are strings, so they go through ToQuotedList, and the SQL
                         ' side builds the same IUSNID_SourceNId form to compare against.
-                        p_sql = p_sql & " AND " & DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & " + '_' + " & DataBase.TypeCastToString("D.Source_NId", m_userSelection.ServerType) & " IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
+                        strsql = strsql & " AND " & DataBase.TypeCastToString("D.IUSNID", m_userSelection.ServerType) & " + '_' + " & DataBase.TypeCastToString("D.Source_NId", m_userSelection.ServerType) & " IN (" & ToQuotedList(m_userSelection.SourceDeleted) & ")"
                     End If
                 End If
             Case SelectionType.Subgroup
                 ' Same flip as for sources, keyed on Indicator_NId_Subgroup_Val_NId. With the
                 ' filter on, the query returns distinct Subgroup_Val_NIds.
-                p_bln_DeleteExisting = Not (m_userSelection.FilterBySubGroup)
+                blnDeleteExisting = Not (m_userSelection.FilterBySubGroup)
                 If m_userSelection.SubgroupDeleted.Length > 0 Then
-                    p_sql = "SELECT DISTINCT "
-                    If p_bln_DeleteExisting Then
-                        p_sql = p_sql & DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DataBase.TypeCastToString("S.Subgroup_Val_NId", m_userSelection.ServerType) & " AS ISG,I.Indicator_Name,I.indicator_Global,I.Indicator_Nid,"
+                    strsql = "SELECT DISTINCT "
+                    If blnDeleteExisting Then
+                        strsql = strsql & DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & " + '_' + " & DataBase.TypeCastToString("S.Subgroup_Val_NId", m_userSelection.ServerType) & " AS ISG,I.Indicator_Name,I.indicator_Global,I.Indicator_Nid,"
                     Else
-                        p_sql = p_sql & "S.Subgroup_Val_NId,"
+                        strsql = strsql & "S.Subgroup_Val_NId,"
                     End If
-                    p_sql = p_sql & "S.Subgroup_Val,S.Subgroup_Val_Global "
-                    p_sql = p_sql & " FROM " & m_userSelection.DataPrefix & "Indicator_Classifications" _
+                    strsql = strsql & "S.Subgroup_Val,S.Subgroup_Val_Global "
+                    strsql = strsql & " FROM " & m_userSelection.DataPrefix & "Indicator_Classifications" _
           & m_userSelection.DefaultLanguage & " IC," & m_userSelection.DataPrefix & "Data D," & m_userSelection.DataPrefix & "Subgroup_Vals" _
                           & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS," & m_userSelection.DataPrefix & "Unit" _
           & m_userSelection.DefaultLanguage & " U," & m_userSelection.DataPrefix & "Indicator" _
@@ -646,40 +646,40 @@ Partial Public Class QueryBase_Web
 
                     If m_userSelection.Indicators.Length > 0 Then
                         If Not m_userSelection.ShowIUS Then
-                            p_sql = p_sql & " AND IUS.Indicator_Nid in (" & ToNumericList(m_userSelection.Indicators) & ") "
+                            strsql = strsql & " AND IUS.Indicator_Nid in (" & ToNumericList(m_userSelection.Indicators) & ") "
                         Else
-                            p_sql = p_sql & " AND D.IUSNID in (" & ToNumericList(m_userSelection.Indicators) & ")"
+                            strsql = strsql & " AND D.IUSNID in (" & ToNumericList(m_userSelection.Indicators) & ")"
                         End If
                     End If
 
                     If m_userSelection.Areas.Length > 0 Then
-                        p_sql = p_sql & " AND D.Area_NId in (" & ToNumericList(m_userSelection.Areas) & ")"
+                        strsql = strsql & " AND D.Area_NId in (" & ToNumericList(m_userSelection.Areas) & ")"
                     End If
 
                     If m_userSelection.Time.Length > 0 Then
-                        p_sql = p_sql & " AND D.Timeperiod_NId in (" & ToNumericList(m_userSelection.Time) & ")"
+                        strsql = strsql & " AND D.Timeperiod_NId in (" & ToNumericList(m_userSelection.Time) & ")"
                     End If
 
-                    If p_bln_DeleteExisting Then
-                        p_sql = p_sql & " AND S.Subgroup_Val_NId IN (" & ToNumericList(m_userSelection.SubgroupDeleted) & ")"
+                    If blnDeleteExisting Then
+                        strsql = strsql & " AND S.Subgroup_Val_NId IN (" & ToNumericList(m_userSelection.SubgroupDeleted) & ")"
                     Else
-                        p_sql = p_sql & " AND " & DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & "+ '_' + " & DataBase.TypeCastToString("S.Subgroup_Val_NId", m_userSelection.ServerType) & " IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
+                        strsql = strsql & " AND " & DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & "+ '_' + " & DataBase.TypeCastToString("S.Subgroup_Val_NId", m_userSelection.ServerType) & " IN (" & ToQuotedList(m_userSelection.SubgroupDeleted) & ")"
                     End If
 
                 End If
             Case SelectionType.Units
                 ' Same flip as for sources, keyed on Indicator_NId_Unit_NId. With the filter
                 ' on, the query returns distinct Unit_NIds.
-                p_bln_DeleteExisting = Not (m_userSelection.FilterByUnit)
+                blnDeleteExisting = Not (m_userSelection.FilterByUnit)
                 If m_userSelection.UnitDeleted.Length > 0 Then
-                    p_sql = "SELECT DISTINCT "
-                    If p_bln_DeleteExisting Then
-                        p_sql = p_sql & DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & "+ '_' + " & DataBase.TypeCastToString("U.Unit_NId", m_userSelection.ServerType) & " AS IU, I.Indicator_Name,I.indicator_Global,I.Indicator_Nid"
+                    strsql = "SELECT DISTINCT "
+                    If blnDeleteExisting Then
+                        strsql = strsql & DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & "+ '_' + " & DataBase.TypeCastToString("U.Unit_NId", m_userSelection.ServerType) & " AS IU, I.Indicator_Name,I.indicator_Global,I.Indicator_Nid"
                     Else
-                        p_sql = p_sql & "U.Unit_Nid"
+                        strsql = strsql & "U.Unit_Nid"
                     End If
-                    p_sql = p_sql & ",U.Unit_Name, U.Unit_Global"
-                    p_sql = p_sql & " FROM " & m_userSelection.DataPrefix & "Indicator_Classifications" _
+                    strsql = strsql & ",U.Unit_Name, U.Unit_Global"
+                    strsql = strsql & " FROM " & m_userSelection.DataPrefix & "Indicator_Classifications" _
           & m_userSelection.DefaultLanguage & " IC," & m_userSelection.DataPrefix & "Data D," & m_userSelection.DataPrefix & "Subgroup_Vals" _
                           & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS," & m_userSelection.DataPrefix & "Unit" _
           & m_userSelection.DefaultLanguage & " U," & m_userSelection.DataPrefix & "Indicator" _
@@ -691,34 +691,34 @@ Partial Public Class QueryBase_Web
 
                     If m_userSelection.Indicators.Length > 0 Then
                         If Not m_userSelection.ShowIUS Then
-                            p_sql = p_sql & " AND IUS.Indicator_Nid in (" & ToNumericList(m_userSelection.Indicators) & ") "
+                            strsql = strsql & " AND IUS.Indicator_Nid in (" & ToNumericList(m_userSelection.Indicators) & ") "
                         Else
-                            p_sql = p_sql & " AND D.IUSNID in (" & ToNumericList(m_userSelection.Indicators) & ")"
+                            strsql = strsql & " AND D.IUSNID in (" & ToNumericList(m_userSelection.Indicators) & ")"
                         End If
                     End If
 
                     If m_userSelection.Areas.Length > 0 Then
-                        p_sql = p_sql & " AND D.Area_NId in (" & ToNumericList(m_userSelection.Areas) & ")"
+                        strsql = strsql & " AND D.Area_NId in (" & ToNumericList(m_userSelection.Areas) & ")"
                     End If
 
                     If m_userSelection.Time.Length > 0 Then
-                        p_sql = p_sql & " AND D.Timeperiod_NId in (" & ToNumericList(m_userSelection.Time) & ")"
+                        strsql = strsql & " AND D.Timeperiod_NId in (" & ToNumericList(m_userSelection.Time) & ")"
                     End If
 
-                    If p_bln_DeleteExisting Then
-                        p_sql = p_sql & " AND U.Unit_NId IN (" & ToNumericList(m_userSelection.UnitDeleted) & ")"
+                    If blnDeleteExisting Then
+                        strsql = strsql & " AND U.Unit_NId IN (" & ToNumericList(m_userSelection.UnitDeleted) & ")"
                     Else
-                        p_sql = p_sql & " AND " & DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & "+ '_' + " & DataBase.TypeCastToString("U.Unit_NId", m_userSelection.ServerType) & " IN (" & ToQuotedList(m_userSelection.UnitDeleted) & ")"
+                        strsql = strsql & " AND " & DataBase.TypeCastToString("I.Indicator_NId", m_userSelection.ServerType) & "+ '_' + " & DataBase.TypeCastToString("U.Unit_NId", m_userSelection.ServerType) & " IN (" & ToQuotedList(m_userSelection.UnitDeleted) & ")"
                     End If
                 End If
         End Select
 
-        ' p_datadr stays Nothing when no branch built a statement.
-        If p_sql.Length > 0 Then
-            p_datadr = m_ActiveConnection.ExecuteReader(p_sql)
+        ' objDataReader stays Nothing when no branch built a statement.
+        If strsql.Length > 0 Then
+            objDataReader = m_ActiveConnection.ExecuteReader(strsql)
         End If
 
-        Return p_datadr
+        Return objDataReader
 
     End Function
 
