@@ -40,19 +40,19 @@ Partial Public Class QueryBase_Web
             & " A WHERE A.IC_Parent_NID=" & p_ParentNId & "  AND A.IC_Type='"
 
         Select Case p_Classification
-            Case 0  'SC - Subject Classification
+            Case ClassificationType.Sector  'SC - Subject Classification
                 sSql += "SC"
-            Case 2  'CF - Custom Classification
+            Case ClassificationType.CF  'CF - Custom Classification
                 sSql += "CF"
-            Case 6  'CN - Constants
+            Case ClassificationType.Convention  'CN - Constants
                 sSql += "CN"
-            Case 1  'GL - Global Classification
+            Case ClassificationType.Goal  'GL - Global Classification
                 sSql += "GL"
-            Case 5  'IT - International Treaties
+            Case ClassificationType.Institution  'IT - International Treaties
                 sSql += "IT"
-            Case 4  'SR - Source
+            Case ClassificationType.Source  'SR - Source
                 sSql += "SR"
-            Case 3  'TH - Themes
+            Case ClassificationType.Theme  'TH - Themes
                 sSql += "TH"
         End Select
         sSql += "' ORDER BY A.IC_Name"
@@ -70,46 +70,46 @@ Partial Public Class QueryBase_Web
         '                   4   Indicator
         Select Case iSearchElement
             'Indicator
-            Case 4
+            Case SelectionType.Indicator
                 sSqlString = "SELECT Indicator_NId, Indicator_Name, Indicator_GId, Indicator_Global FROM " + m_userSelection.DataPrefix + "Indicator" & m_userSelection.DefaultLanguage
                 Select Case iSearchType
-                    Case 0
+                    Case SearchType.GUID
                         'GID
                         sSqlString += " WHERE Indicator_GId='" & Replace(sSearchValue, "'", "''") & "'"
-                    Case 1
+                    Case SearchType.NId
                         'NID
                         sSqlString += " WHERE Indicator_NId=" & ToNumberList(sSearchValue) & ""
-                    Case 2
+                    Case SearchType.Name
                         'Name
                         sSqlString += " WHERE Indicator_Name='" & Replace(sSearchValue, "'", "''") & "'"
                 End Select
 
                 'Subgroup
-            Case 3
+            Case SelectionType.Subgroup
                 sSqlString = "SELECT Subgroup_Val_NId, Subgroup_Val, Subgroup_Val_GId, Subgroup_Val_Global FROM " + m_userSelection.DataPrefix + "Subgroup_Vals" & m_userSelection.DefaultLanguage
                 Select Case iSearchType
-                    Case 0
+                    Case SearchType.GUID
                         'GID
                         sSqlString += " WHERE Subgroup_Val_GId='" & Replace(sSearchValue, "'", "''") & "'"
-                    Case 1
+                    Case SearchType.NId
                         'NID
                         sSqlString += " WHERE Subgroup_Val_NId=" & ToNumberList(sSearchValue) & ""
-                    Case 2
+                    Case SearchType.Name
                         'Name
                         sSqlString += " WHERE Subgroup_Val='" & Replace(sSearchValue, "'", "''") & "'"
                 End Select
 
                 'Unit
-            Case 2
+            Case SelectionType.Units
                 sSqlString = "SELECT Unit_NId, Unit_Name, Unit_GId, Unit_Global FROM " + m_userSelection.DataPrefix + "Unit" & m_userSelection.DefaultLanguage
                 Select Case iSearchType
-                    Case 0
+                    Case SearchType.GUID
                         'GId
                         sSqlString += " WHERE Unit_GId='" & Replace(sSearchValue, "'", "''") & "'"
-                    Case 1
+                    Case SearchType.NId
                         'NId
                         sSqlString += " WHERE Unit_NId=" & ToNumberList(sSearchValue) & ""
-                    Case 2
+                    Case SearchType.Name
                         'Unit_Name
                         sSqlString += " WHERE Unit_Name='" & Replace(sSearchValue, "'", "''") & "'"
                 End Select
@@ -233,19 +233,19 @@ Partial Public Class QueryBase_Web
         Dim sType As String = ""
         Dim sSql As String
         Select Case p_ClassificationType
-            Case 0  'SC - Subject Classification
+            Case ClassificationType.Sector  'SC - Subject Classification
                 sType += "SC"
-            Case 1  'GL - Global Classification
+            Case ClassificationType.Goal  'GL - Global Classification
                 sType += "GL"
-            Case 2  'CF - Custom Classification
+            Case ClassificationType.CF  'CF - Custom Classification
                 sType += "CF"
-            Case 3  'TH - Themes
+            Case ClassificationType.Theme  'TH - Themes
                 sType += "TH"
-            Case 4  'SR - Source
+            Case ClassificationType.Source  'SR - Source
                 sType += "SR"
-            Case 5  'IT - International Treaties
+            Case ClassificationType.Institution  'IT - International Treaties
                 sType += "IT"
-            Case 6  'CN - Constants
+            Case ClassificationType.Convention  'CN - Constants
                 sType += "CN"
         End Select
         sSql = "SELECT DISTINCT IC.IC_Name, IC.IC_NId, IC.IC_Parent_NId, IC_GId FROM " + m_userSelection.DataPrefix + "Indicator_Unit_Subgroup  IUS, " + m_userSelection.DataPrefix + "Indicator_Classifications_IUS IC_IUS, " + m_userSelection.DataPrefix + "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC " & _
@@ -319,7 +319,7 @@ Partial Public Class QueryBase_Web
     Public Function Time_GetSelections(Optional ByVal p_Selections As String = "")
         Dim sTemp As String = p_Selections
         If sTemp.Trim.Length = 0 Then
-            sTemp = IIf(m_userSelection.Time.ToString.Trim.Length > 0, m_userSelection.Time.ToString, "0")
+            sTemp = IIf(m_userSelection.Time.Trim.Length > 0, m_userSelection.Time, "0")
         End If
         Return m_ActiveConnection.ExecuteReader("Select TimePeriod_NID,TimePeriod from " + m_userSelection.DataPrefix + "TimePeriod WHERE TimePeriod_NID in (" & ToNumberList(sTemp) & ") ORDER BY TimePeriod DESC", CommandBehavior.Default)
     End Function
@@ -335,7 +335,7 @@ Partial Public Class QueryBase_Web
     Public Function Time_GetSelectionsCount(Optional ByVal p_Selections As String = "") As Integer
         Dim sTemp As String = p_Selections
         If sTemp.Trim.Length = 0 Then
-            sTemp = IIf(m_userSelection.Time.ToString.Trim.Length > 0, m_userSelection.Time.ToString, "0")
+            sTemp = IIf(m_userSelection.Time.Trim.Length > 0, m_userSelection.Time, "0")
         End If
         Return CInt(m_ActiveConnection.ExecuteScalar("Select COUNT(TimePeriod_NID) from " + m_userSelection.DataPrefix + "TimePeriod WHERE TimePeriod_NID in (" & ToNumberList(sTemp) & ")"))
     End Function
@@ -602,7 +602,7 @@ Partial Public Class QueryBase_Web
         If p_Selections.Length > 0 Then
             sSql += ToNumberList(p_Selections)
         Else
-            sSql &= IIf(m_userSelection.Areas.ToString.Trim.Length > 0, m_userSelection.Areas, "0")
+            sSql &= IIf(m_userSelection.Areas.Trim.Length > 0, m_userSelection.Areas, "0")
         End If
         sSql += ")"
 
