@@ -93,7 +93,7 @@ Partial Public Class QueryBase_Web
 
             ' Checking the existence of IUS_NID
 
-            l_strSQL = "SELECT IC_IUSNId FROM " & l_Prefix & "Indicator_Classifications_IUS" & " WHERE IC_NId=" & CInt(p_ClassNId) & " AND IUSNId=" & CInt(p_IUSNId)
+            l_strSQL = "SELECT IC_IUSNId FROM " & l_Prefix & "Indicator_Classifications_IUS" & " WHERE IC_NId=" & p_ClassNId & " AND IUSNId=" & p_IUSNId
             l_ParentId = l_SourceDB.ExecuteScalar(l_strSQL)
             If IsNothing(l_ParentId) Then
                 If CInt(l_ParentId) <= 0 Then
@@ -115,9 +115,9 @@ Partial Public Class QueryBase_Web
                                 d = Nothing
                             End If
                         End If
-                        l_strSQL = "SELECT IC_IUSNId FROM " & l_Prefix & "Indicator_Classifications_IUS" & " WHERE IC_NId=" & CInt(p_ClassNId) & " AND IUSNId=" & CInt(p_IUSNId)
+                        l_strSQL = "SELECT IC_IUSNId FROM " & l_Prefix & "Indicator_Classifications_IUS" & " WHERE IC_NId=" & p_ClassNId & " AND IUSNId=" & p_IUSNId
                         If IsNothing(l_SourceDB.ExecuteScalar(l_strSQL)) Then
-                            l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Indicator_Classifications_IUS" & "(IC_NID,IUSNID) values(" & p_ClassNId.ToString & "," & CInt(p_IUSNId) & ")")
+                            l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Indicator_Classifications_IUS" & "(IC_NID,IUSNID) values(" & p_ClassNId.ToString & "," & p_IUSNId & ")")
                         End If
 
                     Loop Until CInt(l_ParentId) = -1
@@ -142,7 +142,7 @@ Partial Public Class QueryBase_Web
             For Each l_Row In p_Data.Rows
                 Try
                     If Not IsDBNull(l_Row.Item("Final")) Then
-                        l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," & l_Row.Item("timenid").ToString & "," & l_Row.Item("AreaNID").ToString & ",'" & FormatNumber(Val(l_Row.Item("Final")), p_Decimals, , , TriState.False).ToString & "'," & l_Row.Item("footnote").ToString & "," & l_Row.Item("SourceNid").ToString & ")")
+                        l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," & l_Row.Item("timenid").ToString & "," & l_Row.Item("AreaNID").ToString & ",'" & FormatNumber(Val(l_Row.Item("Final")), p_Decimals, , , TriState.False) & "'," & l_Row.Item("footnote").ToString & "," & l_Row.Item("SourceNid").ToString & ")")
                     End If
                 Catch ex As Exception
                     l_Error = ex.Message
