@@ -27,7 +27,7 @@ Partial Public Class QueryBase_Web
         Dim l_Prefix As String
 
         Dim l_strSQL As String
-        Dim l_In_Nid, l_ius_nId, l_su_nId, l_st_nid As Object
+        Dim l_In_Nid, l_ius_nId, l_Unit_NId, l_SubgroupVal_NId As Object
         Dim l_ret As Integer
 
         Try
@@ -43,32 +43,32 @@ Partial Public Class QueryBase_Web
             End If
 
             l_strSQL = "SELECT Unit_NId FROM " & l_Prefix & "Unit" & p_NewSettings.DefaultLanguage & " WHERE Unit_GID='" & Replace(p_UNITGId, "'", "''") & "'"
-            l_su_nId = l_SourceDB.ExecuteScalar(l_strSQL)
-            If IsNothing(l_su_nId) Then
-                If CInt(l_su_nId) <= 0 Then
+            l_Unit_NId = l_SourceDB.ExecuteScalar(l_strSQL)
+            If IsNothing(l_Unit_NId) Then
+                If CInt(l_Unit_NId) <= 0 Then
                     l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Unit" & p_NewSettings.DefaultLanguage & "(Unit_Name,Unit_GID) values ('" & RemoveQuotes(p_UnitName) & "','" & Replace(p_UNITGId, "'", "''") & "')")
-                    l_su_nId = l_SourceDB.ExecuteScalar("SELECT @@Identity")
+                    l_Unit_NId = l_SourceDB.ExecuteScalar("SELECT @@Identity")
                 End If
             End If
 
             l_strSQL = "SELECT Subgroup_Val_NId FROM " & l_Prefix & "Subgroup_vals" & p_NewSettings.DefaultLanguage & " WHERE Subgroup_Val_gid='" & Replace(p_SubgroupGID, "'", "''") & "'"
-            l_st_nid = l_SourceDB.ExecuteScalar(l_strSQL)
-            If IsNothing(l_st_nid) Then
-                If CInt(l_st_nid) <= 0 Then
+            l_SubgroupVal_NId = l_SourceDB.ExecuteScalar(l_strSQL)
+            If IsNothing(l_SubgroupVal_NId) Then
+                If CInt(l_SubgroupVal_NId) <= 0 Then
                     l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Subgroup_vals" & p_NewSettings.DefaultLanguage & "(Subgroup_Val,Subgroup_Val_GID) values ('" & RemoveQuotes(p_SubgroupName) & "','" & Replace(p_SubgroupGID, "'", "''") & "')")
-                    l_st_nid = l_SourceDB.ExecuteScalar("SELECT @@Identity")
+                    l_SubgroupVal_NId = l_SourceDB.ExecuteScalar("SELECT @@Identity")
                 End If
             End If
 
             l_strSQL = "SELECT IUSNId FROM " & l_Prefix & "Indicator_Unit_Subgroup" & " WHERE Indicator_Nid=" & CInt(l_In_Nid).ToString _
-                    & "  AND Unit_NId=" & CInt(l_su_nId).ToString _
-                    & " AND Subgroup_Val_NId=" & CInt(l_st_nid).ToString
+                    & "  AND Unit_NId=" & CInt(l_Unit_NId).ToString _
+                    & " AND Subgroup_Val_NId=" & CInt(l_SubgroupVal_NId).ToString
 
             l_ius_nId = l_SourceDB.ExecuteScalar(l_strSQL)
             If IsNothing(l_ius_nId) Then
                 If CInt(l_ius_nId) <= 0 Then
                     l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Indicator_Unit_Subgroup" & "(Indicator_NId,Unit_Nid,Subgroup_Val_NId) values (" & _
-                                        CInt(l_In_Nid).ToString & "," & CInt(l_su_nId).ToString & "," & CInt(l_st_nid).ToString & ")")
+                                        CInt(l_In_Nid).ToString & "," & CInt(l_Unit_NId).ToString & "," & CInt(l_SubgroupVal_NId).ToString & ")")
                     l_ius_nId = l_SourceDB.ExecuteScalar("SELECT @@Identity")
                 End If
             End If
