@@ -30,45 +30,45 @@ Partial Public Class QueryBase_Web
             Loop
             l_DataNidReader.close()
             l_DataNidReader = Nothing
-            Dim data_reader = m_ActiveConnection.ExecuteReader("SELECT DISTINCT D.IUSNId, D.Timeperiod_Nid, D.Area_Nid FROM " & m_userSelection.DataPrefix & "DATA AS D," & m_userSelection.DataPrefix & "Notes_Data AS ND," & m_userSelection.DataPrefix & "Notes" & m_userSelection.DefaultLanguage & " AS N WHERE ND.Data_Nid=D.Data_Nid AND ND.Notes_Nid=N.Notes_Nid AND ND.Notes_Nid=" & ToIdList(p_NotesNid), CommandBehavior.Default)
-            Do While data_reader.read
+            Dim l_DataReader = m_ActiveConnection.ExecuteReader("SELECT DISTINCT D.IUSNId, D.Timeperiod_Nid, D.Area_Nid FROM " & m_userSelection.DataPrefix & "DATA AS D," & m_userSelection.DataPrefix & "Notes_Data AS ND," & m_userSelection.DataPrefix & "Notes" & m_userSelection.DefaultLanguage & " AS N WHERE ND.Data_Nid=D.Data_Nid AND ND.Notes_Nid=N.Notes_Nid AND ND.Notes_Nid=" & ToIdList(p_NotesNid), CommandBehavior.Default)
+            Do While l_DataReader.read
                 ' Each list grows by one slot only when the value is not already present, and the
                 ' value is then written into the last slot. For example, IUS rows 5, 5, 9 give
                 ' {"5","9"}.
                 If IsNothing(l_IUSNids) Then
                     ReDim l_IUSNids(0)
                 Else
-                    If Array.IndexOf(l_IUSNids, data_reader.item("IUSNID").ToString) = -1 Then
+                    If Array.IndexOf(l_IUSNids, l_DataReader.item("IUSNID").ToString) = -1 Then
                         ReDim Preserve l_IUSNids(l_IUSNids.Length)
                     End If
                 End If
-                If Array.IndexOf(l_IUSNids, data_reader.item("IUSNID").ToString) = -1 Then
-                    l_IUSNids(l_IUSNids.Length - 1) = data_reader.item("IUSNID").ToString
+                If Array.IndexOf(l_IUSNids, l_DataReader.item("IUSNID").ToString) = -1 Then
+                    l_IUSNids(l_IUSNids.Length - 1) = l_DataReader.item("IUSNID").ToString
                 End If
                 If IsNothing(l_TimeNids) Then
                     ReDim l_TimeNids(0)
                 Else
-                    If Array.IndexOf(l_TimeNids, data_reader.item("timeperiod_Nid").ToString) = -1 Then
+                    If Array.IndexOf(l_TimeNids, l_DataReader.item("timeperiod_Nid").ToString) = -1 Then
                         ReDim Preserve l_TimeNids(l_TimeNids.Length)
                     End If
                 End If
-                If Array.IndexOf(l_TimeNids, data_reader.item("timeperiod_Nid").ToString) = -1 Then
-                    l_TimeNids(l_TimeNids.Length - 1) = data_reader.item("timeperiod_Nid").ToString
+                If Array.IndexOf(l_TimeNids, l_DataReader.item("timeperiod_Nid").ToString) = -1 Then
+                    l_TimeNids(l_TimeNids.Length - 1) = l_DataReader.item("timeperiod_Nid").ToString
                 End If
 
                 If IsNothing(l_AreasNid) Then
                     ReDim l_AreasNid(0)
                 Else
-                    If Array.IndexOf(l_AreasNid, data_reader.item("area_Nid").ToString) = -1 Then
+                    If Array.IndexOf(l_AreasNid, l_DataReader.item("area_Nid").ToString) = -1 Then
                         ReDim Preserve l_AreasNid(l_AreasNid.Length)
                     End If
                 End If
-                If Array.IndexOf(l_AreasNid, data_reader.item("area_Nid").ToString) = -1 Then
-                    l_AreasNid(l_AreasNid.Length - 1) = data_reader.item("area_Nid").ToString
+                If Array.IndexOf(l_AreasNid, l_DataReader.item("area_Nid").ToString) = -1 Then
+                    l_AreasNid(l_AreasNid.Length - 1) = l_DataReader.item("area_Nid").ToString
                 End If
             Loop
-            data_reader.close()
-            data_reader = Nothing
+            l_DataReader.close()
+            l_DataReader = Nothing
         Catch ex As Exception
             Throw
         End Try
@@ -76,18 +76,18 @@ Partial Public Class QueryBase_Web
         ' When IUS display is off, the IUS ids are swapped for their distinct Indicator_Nids.
         ' Indicators then holds indicator ids, which CAP_GetDataView filters on IUS.Indicator_Nid.
         If Not m_userSelection.ShowIUS Then
-            Dim data_rdr = m_ActiveConnection.ExecuteReader("SELECT DISTINCT I.Indicator_Nid FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " AS I," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup AS IUS WHERE I.Indicator_Nid=IUS.Indicator_Nid AND IUS.IUSNID IN (" & String.Join(",", l_IUSNids) & ")", CommandBehavior.Default)
+            Dim l_IndicatorReader = m_ActiveConnection.ExecuteReader("SELECT DISTINCT I.Indicator_Nid FROM " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " AS I," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup AS IUS WHERE I.Indicator_Nid=IUS.Indicator_Nid AND IUS.IUSNID IN (" & String.Join(",", l_IUSNids) & ")", CommandBehavior.Default)
             l_IUSNids = Nothing
-            Do While data_rdr.read
+            Do While l_IndicatorReader.read
                 If IsNothing(l_IUSNids) Then
                     ReDim l_IUSNids(0)
                 Else
                     ReDim Preserve l_IUSNids(l_IUSNids.Length)
                 End If
-                l_IUSNids(l_IUSNids.Length - 1) = data_rdr.item("Indicator_Nid").ToString
+                l_IUSNids(l_IUSNids.Length - 1) = l_IndicatorReader.item("Indicator_Nid").ToString
             Loop
-            data_rdr.close()
-            data_rdr = Nothing
+            l_IndicatorReader.close()
+            l_IndicatorReader = Nothing
         End If
         m_userSelection.Indicators = String.Join(",", l_IUSNids)
         m_userSelection.Time = String.Join(",", l_TimeNids)
@@ -99,36 +99,36 @@ Partial Public Class QueryBase_Web
         Return Data_Notes_Filter(True, -1, -1, True)
     End Function
     Public Function isTALMENEXAssistantAvailable() As Boolean
-        Dim brd As Boolean
+        Dim bAvailable As Boolean
         Dim l_TALMENEXAssistantCount As Boolean
         ' The result shows only whether the count query ran without an exception, for example when
         ' the table exists. It does not depend on the count.
         Try
             l_TALMENEXAssistantCount = CBool(m_ActiveConnection.ExecuteScalar("SELECT COUNT(*) FROM " & m_userSelection.DataPrefix & "Assistant" & m_userSelection.DefaultLanguage))
-            brd = True
+            bAvailable = True
         Catch ex As Exception
-            brd = False
+            bAvailable = False
         End Try
-        Return brd
+        Return bAvailable
     End Function
     Public Function getDataAssistant(ByVal p_ShowGeneralTopic As Boolean)
 
-        Dim cmd As Object
+        Dim drAssistant As Object
         Try
             ' The RIGHT OUTER JOIN keeps every assistant topic. Indicator_Name is null when no
             ' indicator has a matching GID.
             If p_ShowGeneralTopic Then
 
-                cmd = m_ActiveConnection.ExecuteReader("SELECT UT_Ind.Indicator_Name, UT_ASS.Topic_Name, UT_ASS.Topic_Nid FROM  " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " AS UT_Ind RIGHT OUTER JOIN " & m_userSelection.DataPrefix & "Assistant_Topic" & m_userSelection.DefaultLanguage & " AS UT_ASS ON UT_Ind.Indicator_GId = UT_ASS.Indicator_GID", CommandBehavior.Default)
+                drAssistant = m_ActiveConnection.ExecuteReader("SELECT UT_Ind.Indicator_Name, UT_ASS.Topic_Name, UT_ASS.Topic_Nid FROM  " & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " AS UT_Ind RIGHT OUTER JOIN " & m_userSelection.DataPrefix & "Assistant_Topic" & m_userSelection.DefaultLanguage & " AS UT_ASS ON UT_Ind.Indicator_GId = UT_ASS.Indicator_GID", CommandBehavior.Default)
             Else
-                cmd = m_ActiveConnection.ExecuteReader("SELECT * FROM " & m_userSelection.DataPrefix & "Assistant_ebook" & m_userSelection.DefaultLanguage, CommandBehavior.Default)
+                drAssistant = m_ActiveConnection.ExecuteReader("SELECT * FROM " & m_userSelection.DataPrefix & "Assistant_ebook" & m_userSelection.DefaultLanguage, CommandBehavior.Default)
             End If
 
         Catch ex As Exception
         End Try
         ' This returns Nothing when the query throws. Otherwise the caller owns the reader and
         ' must close it.
-        Return cmd
+        Return drAssistant
     End Function
     Public Function getFilterDataAssitant(ByVal p_Indicator_Nid As String)
         Dim sSQL As String = ""
