@@ -251,8 +251,6 @@ Partial Public Class QueryBase_Web
     End Function
     Public Function CAP_GetDataView(ByVal sAreaNid As String, Optional ByVal sIUSNIDs As String = "", Optional ByVal sTimePeriods As String = "", Optional ByVal OrderbyTimeperiod As Boolean = False, Optional ByVal GetGIDs As Boolean = False) As System.Data.DataView
         Dim sSQL As String
-        Dim dView As New System.Data.DataView
-        Dim dbtype As DBServerType
         ' GetGIDs adds the indicator, unit, subgroup and area GIDs and Data_Nid to the columns.
         If GetGIDs Then
             ' ICA is a GL target and ICB its parent, shown as GOAL. ICC must exist as ICB's
@@ -298,10 +296,8 @@ Partial Public Class QueryBase_Web
         m_ActiveConnection = Nothing
 
 
-        dbtype = m_userSelection.ServerType
-        m_ActiveConnection = New DataBase(dbtype, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-        dView = m_ActiveConnection.ExtractDataView(sSQL)
-        Return dView
+        m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
+        Return m_ActiveConnection.ExtractDataView(sSQL)
     End Function
 
     ''' <summary>

@@ -15,7 +15,6 @@ Partial Public Class QueryBase_Web
     ''' <remarks></remarks>
     Function MDG_IndicatorGid(Optional ByVal p_Gid As String = "", Optional ByVal sItmSortOrder As String = "") As System.Data.DataView
         Dim sqlquery As String = ""
-        Dim dv As New System.Data.DataView
 
         sqlquery = "SELECT IUS.IUSNId, I.Indicator_Name, I.Indicator_NID, " & _
             " I.Indicator_Global, U.Unit_Name, U.Unit_Global, SG.Subgroup_Val, " & _
@@ -42,8 +41,7 @@ Partial Public Class QueryBase_Web
         ServerType = m_userSelection.ServerType
         m_ActiveConnection = New DI5_DB.DataBase(ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
 
-        dv = m_ActiveConnection.ExtractDataView(sqlquery)
-        Return dv
+        Return m_ActiveConnection.ExtractDataView(sqlquery)
 
     End Function
 
@@ -94,7 +92,6 @@ Partial Public Class QueryBase_Web
                      Optional ByVal sSubgroupGID As String = "", _
                      Optional ByVal sItmSortOrder As String = "") As System.Data.DataView
         Dim sqlquery As String = ""
-        Dim dv As New System.Data.DataView
 
         sqlquery = "SELECT IUS.IUSNId, I.Indicator_Name, I.Indicator_NID, " & _
             " I.Indicator_Global, U.Unit_Name, U.Unit_Global, SG.Subgroup_Val, " & _
@@ -122,8 +119,7 @@ Partial Public Class QueryBase_Web
         ServerType = m_userSelection.ServerType
         m_ActiveConnection = New DI5_DB.DataBase(ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
 
-        dv = m_ActiveConnection.ExtractDataView(sqlquery)
-        Return dv
+        Return m_ActiveConnection.ExtractDataView(sqlquery)
 
     End Function
 
@@ -198,7 +194,6 @@ Partial Public Class QueryBase_Web
                                 Optional ByVal GetGids As Boolean = False, _
                                 Optional ByVal sTimeperiods As String = "") As DataView
         Dim sqlquery As String
-        Dim dv As New System.Data.DataView
 
         If GetGids = True Then
             sqlquery = "SELECT D.IUSNID,IC.IC_Name,A.Area_NID,I.Indicator_NId,I.Indicator_Name,T.TimePeriod,D.Data_Value,ICIUS.RecommendedSource,A.Area_Id,A.Area_Name,U.Unit_Name,S.Subgroup_Val,D.Source_NId,A.Area_Gid,I.Indicator_Gid,U.Unit_Gid,S.Subgroup_Val_Gid,D.Data_Nid,F.Footnote,F.Footnote_nid  FROM " & _
@@ -257,8 +252,7 @@ Partial Public Class QueryBase_Web
         ServerType = m_userSelection.ServerType
         m_ActiveConnection = New DI5_DB.DataBase(ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
 
-        dv = m_ActiveConnection.ExtractDataView(sqlquery)
-        Return dv
+        Return m_ActiveConnection.ExtractDataView(sqlquery)
 
     End Function
 
@@ -266,7 +260,6 @@ Partial Public Class QueryBase_Web
                                  Optional ByVal TimePeriod_Nids As String = "", _
                                  Optional ByVal IUSNid As String = "") As DataView
         Dim sqlquery As String
-        Dim dv As New System.Data.DataView
         sqlquery = "SELECT I.Indicator_NId,I.Indicator_Name,T.TimePeriod,D.Data_Value,ICIUS.RecommendedSource,A.Area_Nid,D.IUSNID,IC.IC_Name,D.Source_NId,F.Footnote,F.Footnote_nid   FROM " & _
                                 m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S," & _
                                 m_userSelection.DataPrefix & "Footnote" & m_userSelection.DefaultLanguage & " F," & _
@@ -300,8 +293,7 @@ Partial Public Class QueryBase_Web
         ServerType = m_userSelection.ServerType
         m_ActiveConnection = New DI5_DB.DataBase(ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
 
-        dv = m_ActiveConnection.ExtractDataView(sqlquery)
-        Return dv
+        Return m_ActiveConnection.ExtractDataView(sqlquery)
 
     End Function
 

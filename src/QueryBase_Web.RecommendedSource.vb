@@ -219,7 +219,6 @@ Partial Public Class QueryBase_Web
 
 
         Dim this_query As String
-        Dim this_DataView As New DataView
         this_query = "SELECT  D.TimePeriod_NId, D.IUSNID,D.Source_NId FROM " & _
                      m_userSelection.DataPrefix & "Indicator_Classifications_IUS ICIUS," & _
                      m_userSelection.DataPrefix & "Data D  WHERE ICIUS.IC_Nid = D.Source_NId AND ICIUS.IUSNid = D.IUSNid"
@@ -239,14 +238,12 @@ Partial Public Class QueryBase_Web
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
         m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-        this_DataView = m_ActiveConnection.ExtractDataView(this_query)
-        Return this_DataView
+        Return m_ActiveConnection.ExtractDataView(this_query)
     End Function
 
     Public Function Data_CAPGetFilteredDataView_Fast_NEW(Optional ByVal all As Boolean = False) As DataView
 
         Dim this_query As String
-        Dim this_DataView As New DataView
 
         this_query = "SELECT I.Indicator_NId,I.Indicator_Name,T.TimePeriod,D.Data_Value,D.FootNote_Nid,S.Subgroup_val ,U.Unit_Name,IC.IC_Nid,IC.IC_NAME,D.IUSNID, ICB.IC_Name AS 'GOAL',ICA.IC_Name AS 'TARGET',ICIUS.RecommendedSource,T.TimePeriod_Nid,D.Source_Nid,A.Area_Name  FROM " & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage & " U," & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS," & m_userSelection.DataPrefix & "TimePeriod T," & m_userSelection.DataPrefix & "Area" & m_userSelection.DefaultLanguage & " A," & m_userSelection.DataPrefix & "Data D ," & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC, " & m_userSelection.DataPrefix & "Indicator_Classifications_IUS ICIUS," & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " ICA," & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " ICB," & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " ICC WHERE A.Area_NId = D.Area_NId AND T.TimePeriod_NId = D.TimePeriod_NId AND IUS.IUSNId = D.IUSNID And I.Indicator_NId = IUS.Indicator_NId And U.Unit_NId = IUS.Unit_NId AND S.Subgroup_Val_NId = IUS.Subgroup_Val_NId AND D.Source_Nid=IC.IC_Nid AND ICA.IC_Nid = ICIUS.IC_Nid AND ICIUS.IUSNid = IUS.IUSNid AND ICA.IC_Type = 'GL' AND ICB.IC_Nid = ICA.IC_Parent_Nid  AND ICA.IC_Parent_Nid <> -1  AND ICC.IC_Nid = ICB.IC_Parent_Nid  AND ICB.IC_Parent_Nid <> -1 "
         '''EXTRACT FILTERED INDICATIORS
@@ -273,8 +270,7 @@ Partial Public Class QueryBase_Web
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
         m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-        this_DataView = m_ActiveConnection.ExtractDataView(this_query)
-        Return this_DataView
+        Return m_ActiveConnection.ExtractDataView(this_query)
 
 
 
@@ -283,7 +279,6 @@ Partial Public Class QueryBase_Web
     Public Function GetDistinctFootnote_NIDs() As System.Data.DataView
 
         Dim this_query As String
-        Dim this_DataView As New DataView
 
         this_query = "SELECT DISTINCT D.FootNote_Nid,F.Footnote FROM " & m_userSelection.DataPrefix & "FootNote" & m_userSelection.DefaultLanguage & " F," & m_userSelection.DataPrefix & "Subgroup_Vals" & m_userSelection.DefaultLanguage & " S," & m_userSelection.DataPrefix & "Unit" & m_userSelection.DefaultLanguage & " U," & m_userSelection.DataPrefix & "Indicator" & m_userSelection.DefaultLanguage & " I," & m_userSelection.DataPrefix & "Indicator_Unit_Subgroup IUS," & m_userSelection.DataPrefix & "TimePeriod T," & m_userSelection.DataPrefix & "Area" & m_userSelection.DefaultLanguage & " A," & m_userSelection.DataPrefix & "Data D ," & m_userSelection.DataPrefix & "Indicator_Classifications" & m_userSelection.DefaultLanguage & " IC  WHERE F.FootNote_Nid=D.FootNote_Nid and A.Area_NId = D.Area_NId AND T.TimePeriod_NId = D.TimePeriod_NId AND IUS.IUSNId = D.IUSNID And I.Indicator_NId = IUS.Indicator_NId And U.Unit_NId = IUS.Unit_NId AND S.Subgroup_Val_NId = IUS.Subgroup_Val_NId AND D.Source_Nid=IC.IC_Nid"
 
@@ -311,8 +306,7 @@ Partial Public Class QueryBase_Web
         m_ActiveConnection.Dispose()
         m_ActiveConnection = Nothing
         m_ActiveConnection = New DataBase(m_userSelection.ServerType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-        this_DataView = m_ActiveConnection.ExtractDataView(this_query)
-        Return this_DataView
+        Return m_ActiveConnection.ExtractDataView(this_query)
 
     End Function
 

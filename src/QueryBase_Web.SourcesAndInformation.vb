@@ -75,7 +75,6 @@ Partial Public Class QueryBase_Web
 
     Public Function Data_CAPGetLatestAsPerYear(ByVal Indicator_Nids As String, ByVal Area_Nids As String, Optional ByVal TimePeriod_Nids As String = "", Optional ByVal IUSNid As String = "") As DataView
         Dim sSQL As String
-        Dim dsData As New DataView
 
         Dim eDBType As DI5.DBServerType
 
@@ -108,9 +107,7 @@ Partial Public Class QueryBase_Web
         eDBType = m_userSelection.ServerType
 
         m_ActiveConnection = New DI5.DataBase(eDBType, m_userSelection.DbName, m_userSelection.Password, m_userSelection.DBSource, m_userSelection.UserName)
-        dsData = m_ActiveConnection.ExtractDataView(sSQL)
-
-        Data_CAPGetLatestAsPerYear = dsData
+        Data_CAPGetLatestAsPerYear = m_ActiveConnection.ExtractDataView(sSQL)
 
     End Function
 
