@@ -28,12 +28,12 @@ Partial Public Class QueryBase_Web
         Try
             lobjDB = New DataBase(DBServerType.MS_ACCESS, p_NewSettings.DbName, p_NewSettings.Password, "", "")
 
-            Dim fstrBiblioDBPrefix As String = lobjDB.ExecuteScalar("SELECT AvlDB_Prefix FROM DB_Available_Databases WHERE AvlDB_Default=true").ToString() & "_"
+            Dim lstrDBPrefix As String = lobjDB.ExecuteScalar("SELECT AvlDB_Prefix FROM DB_Available_Databases WHERE AvlDB_Default=true").ToString() & "_"
             'Copying Language Data
             ldvData = GetLanguageName(True)
 
             For Each lDRV As DataRowView In ldvData
-                lobjDB.ExecuteNonQuery("INSERT INTO " & fstrBiblioDBPrefix & "Language (Language_Name, Language_Code, Language_Default) " _
+                lobjDB.ExecuteNonQuery("INSERT INTO " & lstrDBPrefix & "Language (Language_Name, Language_Code, Language_Default) " _
                                            & " VALUES('" & RemoveQuotes(lDRV("Language_Name").ToString()) _
                                            & "','" & RemoveQuotes(lDRV("Language_Code").ToString()) _
                                            & "'," & lDRV("Language_Default") & ")")
@@ -64,7 +64,7 @@ Partial Public Class QueryBase_Web
 
                     Dim ltab As Integer
                     For ltab = 0 To UBound(lTablesWithLanguageSuffix_MDB)
-                        lMDBTableName = fstrBiblioDBPrefix & lTablesWithLanguageSuffix_MDB(ltab)
+                        lMDBTableName = lstrDBPrefix & lTablesWithLanguageSuffix_MDB(ltab)
 
                         If InStr(1, lMDBTableName, lCurrentLanguageCode) > 0 Then
                             Dim lEditLanguageTableName As String = Mid(lMDBTableName, 1, InStr(1, lMDBTableName, lCurrentLanguageCode) - 1) & lLanguageCode
@@ -78,7 +78,7 @@ Partial Public Class QueryBase_Web
             ldvData = Export_MDB_GetDataNIds()
 
             ' Will create Indicator_Unit_Subgroup later in proper sequence
-            lobjDB.ExecuteScalar("SELECT *, 0 as Indicator_NId, 0 as Unit_NId, 0 as Subgroup_Val_NId INTO _Data FROM " & fstrBiblioDBPrefix & "Data")
+            lobjDB.ExecuteScalar("SELECT *, 0 as Indicator_NId, 0 as Unit_NId, 0 as Subgroup_Val_NId INTO _Data FROM " & lstrDBPrefix & "Data")
             For Each lDRV As DataRowView In ldvData
                 lSQL = "INSERT INTO _Data (Data_NId, IUSNId, TimePeriod_NId, Area_NId, Data_Value, " _
                   & " Start_Date, End_Date, Data_Denominator, FootNote_NId, Source_NId, " _
@@ -113,7 +113,7 @@ Partial Public Class QueryBase_Web
                     strIndicatorInfo = RemoveQuotes(lDRV("Indicator_Info").ToString())
                 End If
 
-                lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "Indicator" & lLanguageCode & " (Indicator_NId, Indicator_Name, Indicator_GId, Indicator_Info, Indicator_Global) " _
+                lSQL = "INSERT INTO " & lstrDBPrefix & "Indicator" & lLanguageCode & " (Indicator_NId, Indicator_Name, Indicator_GId, Indicator_Info, Indicator_Global) " _
                   & " VALUES (" & lDRV("Indicator_NId").ToString _
                   & ", '" & RemoveQuotes(lDRV("Indicator_Name").ToString()) _
                   & "', '" & RemoveQuotes(lDRV("Indicator_GId").ToString) _
@@ -133,7 +133,7 @@ Partial Public Class QueryBase_Web
 
             ldvData = Data_GetMasters("UNIT", lIndicatorNIds)
             For Each lDRV As DataRowView In ldvData
-                lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "Unit" & lLanguageCode & " (Unit_NId, Unit_Name, Unit_GId, Unit_Global) " _
+                lSQL = "INSERT INTO " & lstrDBPrefix & "Unit" & lLanguageCode & " (Unit_NId, Unit_Name, Unit_GId, Unit_Global) " _
                   & " VALUES (" & lDRV("Unit_NId").ToString _
                   & ", '" & RemoveQuotes(lDRV("Unit_Name").ToString()) _
                   & "', '" & RemoveQuotes(lDRV("Unit_GId").ToString) _
@@ -154,7 +154,7 @@ Partial Public Class QueryBase_Web
             lSubgroupVals = ""
             For Each lDRV As DataRowView In ldvData
 
-                lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "Subgroup_Vals" & lLanguageCode & " (Subgroup_Val_NId, Subgroup_Val, " _
+                lSQL = "INSERT INTO " & lstrDBPrefix & "Subgroup_Vals" & lLanguageCode & " (Subgroup_Val_NId, Subgroup_Val, " _
                   & "Subgroup_Val_GId, Subgroup_Val_Global, Subgroup_Val_Age, Subgroup_Val_Sex, " _
                   & "Subgroup_Val_Location, Subgroup_Val_Others) " _
                   & " VALUES (" & lDRV("Subgroup_Val_NId").ToString _
@@ -193,7 +193,7 @@ Partial Public Class QueryBase_Web
 
                         'Checking if value exists and only then adding
                         If CInt(lDRV("Subgroup_NId")) > -1 Then
-                            lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "Subgroup" & lLanguageCode & " (Subgroup_NId, Subgroup_Name, " _
+                            lSQL = "INSERT INTO " & lstrDBPrefix & "Subgroup" & lLanguageCode & " (Subgroup_NId, Subgroup_Name, " _
                             & "Subgroup_GId, Subgroup_Global, Subgroup_Type) " _
                             & " VALUES (" & lDRV("Subgroup_NId").ToString() _
                             & ", '" & RemoveQuotes(lDRV("Subgroup_Name").ToString()) _
@@ -216,7 +216,7 @@ Partial Public Class QueryBase_Web
             ldvData = lobjDB.ExtractDataView("SELECT DISTINCT IUSNId, Indicator_NId, Unit_NId, Subgroup_Val_NId FROM _Data")
             lstrIUSNIds = ""
             For Each lDRV As DataRowView In ldvData
-                lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "Indicator_Unit_Subgroup " _
+                lSQL = "INSERT INTO " & lstrDBPrefix & "Indicator_Unit_Subgroup " _
                 & "(IUSNId, Indicator_NId, Unit_NId, Subgroup_Val_NId) " _
                 & " VALUES (" & lDRV("IUSNId").ToString _
                 & ", " & lDRV("Indicator_NId").ToString _
@@ -234,7 +234,7 @@ Partial Public Class QueryBase_Web
                 lIndicatorNIds = ""
                 For Each lDRV As DataRowView In ldvData
 
-                    lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "Indicator_Classifications_IUS " _
+                    lSQL = "INSERT INTO " & lstrDBPrefix & "Indicator_Classifications_IUS " _
                     & "(IC_IUSNId, IC_NId, IUSNId) " _
                     & " VALUES (" & lDRV("IC_IUSNId").ToString _
                     & ", " & lDRV("IC_NId").ToString _
@@ -256,7 +256,7 @@ Partial Public Class QueryBase_Web
                     ldvData = Data_GetMasters("IC", lIC_NId)
                     For Each lDRV As DataRowView In ldvData
                         Dim lTempNId As Integer = lDRV("IC_Parent_NId")
-                        lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "Indicator_Classifications" & lLanguageCode & _
+                        lSQL = "INSERT INTO " & lstrDBPrefix & "Indicator_Classifications" & lLanguageCode & _
                         "(IC_NId, IC_Parent_NId, IC_GId, IC_Name, IC_Global, IC_Info, IC_Type) " _
                         & " VALUES (" & lDRV("IC_NId").ToString _
                         & ", " & lTempNId _
@@ -300,7 +300,7 @@ Partial Public Class QueryBase_Web
                 ldvData = Data_GetMasters("AREA", lAreaIds)
                 For Each lDRV As DataRowView In ldvData
                     Dim lTempNId As Integer = lDRV("Area_Parent_NId")
-                    lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "Area" & lLanguageCode & " (Area_NId, Area_Parent_NId, Area_ID, Area_Name, Area_GId, Area_Level, Area_Map, Area_Block, Area_Global) " _
+                    lSQL = "INSERT INTO " & lstrDBPrefix & "Area" & lLanguageCode & " (Area_NId, Area_Parent_NId, Area_ID, Area_Name, Area_GId, Area_Level, Area_Map, Area_Block, Area_Global) " _
                     & " VALUES (" & lDRV("Area_NId").ToString _
                     & ", " & lTempNId _
                     & ", '" & RemoveQuotes(lDRV("Area_ID").ToString()) _
@@ -346,7 +346,7 @@ Partial Public Class QueryBase_Web
                     lIntFeatureTypeNId = CInt(lDRV("Feature_Type_NId"))
                 End If
 
-                lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "Area_Map " _
+                lSQL = "INSERT INTO " & lstrDBPrefix & "Area_Map " _
                 & "(Area_Map_NId, Area_NId, Feature_Layer, Feature_Type_NId, Layer_NId) " _
                 & " VALUES (" & lDRV("Area_Map_NId").ToString _
                 & ", " & lDRV("Area_NId").ToString _
@@ -383,7 +383,7 @@ Partial Public Class QueryBase_Web
                 ldvData = Data_GetMasters("AREA_FEAT", lstrFeatureTypeNId)
                 For Each lDRV As DataRowView In ldvData
 
-                    lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "Area_Feature_Type" & lLanguageCode & " " _
+                    lSQL = "INSERT INTO " & lstrDBPrefix & "Area_Feature_Type" & lLanguageCode & " " _
                     & "(Feature_Type_NId, Feature_Type) " _
                     & " VALUES (" & lDRV("Feature_Type_NId").ToString _
                     & ", '" & RemoveQuotes(lDRV("Feature_Type").ToString) _
@@ -402,13 +402,13 @@ Partial Public Class QueryBase_Web
                     Dim dataadapter As OleDb.OleDbDataAdapter
                     Dim commandbuilder As OleDb.OleDbCommandBuilder
                     Cmd.Connection = lobjDB.GetConnection
-                    Dim strSQL As String = "SELECT Layer_NId, Layer_Size, Layer_Shp, Layer_Shx, Layer_Dbf, Layer_Type, MinX, MinY, MaxX, MaxY, Start_Date, End_Date, Metadata_NId, Update_Timestamp " & " FROM " & fstrBiblioDBPrefix & "Area_Map_Layer"
+                    Dim strSQL As String = "SELECT Layer_NId, Layer_Size, Layer_Shp, Layer_Shx, Layer_Dbf, Layer_Type, MinX, MinY, MaxX, MaxY, Start_Date, End_Date, Metadata_NId, Update_Timestamp " & " FROM " & lstrDBPrefix & "Area_Map_Layer"
                     dataadapter = New OleDb.OleDbDataAdapter(strSQL, lobjDB.ConnectionString)
                     commandbuilder = New OleDb.OleDbCommandBuilder(dataadapter)
-                    Dim dstCArea_Map_Layer As New DataSet(fstrBiblioDBPrefix & "Area_Map_Layer")
+                    Dim dstCArea_Map_Layer As New DataSet(lstrDBPrefix & "Area_Map_Layer")
                     Dim drowNew As DataRow
                     dataadapter.MissingSchemaAction = MissingSchemaAction.AddWithKey
-                    dataadapter.Fill(dstCArea_Map_Layer, fstrBiblioDBPrefix & "Area_Map_Layer")
+                    dataadapter.Fill(dstCArea_Map_Layer, lstrDBPrefix & "Area_Map_Layer")
 
                     For Each lDRV As DataRowView In ldvData
                         Try
@@ -432,7 +432,7 @@ Partial Public Class QueryBase_Web
                         End Try
                     Next
 
-                    dataadapter.Update(dstCArea_Map_Layer, fstrBiblioDBPrefix & "Area_Map_Layer")
+                    dataadapter.Update(dstCArea_Map_Layer, lstrDBPrefix & "Area_Map_Layer")
 
                 Catch ex As Exception
                     Throw ex
@@ -448,7 +448,7 @@ Partial Public Class QueryBase_Web
                         strIndicatorInfo = RemoveQuotes(lDRV("Metadata_Text").ToString())
                     End If
 
-                    lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "Area_Map_Metadata" & lLanguageCode & " " _
+                    lSQL = "INSERT INTO " & lstrDBPrefix & "Area_Map_Metadata" & lLanguageCode & " " _
                     & "(Metadata_NId, Layer_NId, Metadata_Text, Layer_Name) " _
                     & " VALUES (" & lDRV("Metadata_NId").ToString _
                     & ", " & lDRV("Layer_NId").ToString _
@@ -463,7 +463,7 @@ Partial Public Class QueryBase_Web
             lIndicatorNIds = ""
             ldvData = Data_GetMasters("AREA_LVL", lIndicatorNIds)
             For Each lDRV As DataRowView In ldvData
-                lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "Area_Level" & lLanguageCode & " " _
+                lSQL = "INSERT INTO " & lstrDBPrefix & "Area_Level" & lLanguageCode & " " _
                 & "(Level_NId, Area_Level, Area_Level_Name) " _
                 & " VALUES (" & lDRV("Level_NId").ToString _
                 & ", " & lDRV("Area_Level").ToString _
@@ -487,7 +487,7 @@ Partial Public Class QueryBase_Web
                     lstrFootNote = RemoveQuotes(lDRV("FootNote").ToString())
                 End If
 
-                lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "FootNote" & lLanguageCode & " (FootNote_NId, FootNote, FootNote_GId) " _
+                lSQL = "INSERT INTO " & lstrDBPrefix & "FootNote" & lLanguageCode & " (FootNote_NId, FootNote, FootNote_GId) " _
                 & " VALUES (" & lDRV("FootNote_NId").ToString _
                 & ", '" & lstrFootNote _
                 & "', '" & RemoveQuotes(IIf(IsDBNull(lDRV("FootNote_GId")), "", lDRV("FootNote_GId")).ToString) _
@@ -505,7 +505,7 @@ Partial Public Class QueryBase_Web
 
             ldvData = Data_GetMasters("TIME", lIndicatorNIds)
             For Each lDRV As DataRowView In ldvData
-                lSQL = "INSERT INTO " & fstrBiblioDBPrefix & "TimePeriod (TimePeriod_NId, TimePeriod) " _
+                lSQL = "INSERT INTO " & lstrDBPrefix & "TimePeriod (TimePeriod_NId, TimePeriod) " _
                 & " VALUES (" & lDRV("TimePeriod_NId").ToString _
                 & ", '" & RemoveQuotes(lDRV("TimePeriod").ToString()) _
                 & "')"
@@ -513,7 +513,7 @@ Partial Public Class QueryBase_Web
             Next
 
             ' Data
-            lobjDB.ExecuteNonQuery("INSERT INTO " & fstrBiblioDBPrefix & "Data " _
+            lobjDB.ExecuteNonQuery("INSERT INTO " & lstrDBPrefix & "Data " _
                 & " Select Data_NId, IUSNId, TimePeriod_NId, Area_NId, Data_Value, Start_Date, End_Date, " _
                 & " Data_Denominator, FootNote_NId, Source_NId FROM _Data")
 
