@@ -27,7 +27,7 @@ Partial Public Class QueryBase_Web
         Dim l_Prefix As String
 
         Dim l_strSQL As String
-        Dim l_In_Nid, l_ius_nId, l_su_nId, l_st_nid As Object
+        Dim l_In_Nid, l_ius_nId, l_Unit_NId, l_SubgroupVal_NId As Object
         Dim l_ret As Integer
 
         Try
@@ -43,32 +43,32 @@ Partial Public Class QueryBase_Web
             End If
 
             l_strSQL = "SELECT Unit_NId FROM " & l_Prefix & "Unit" & p_NewSettings.DefaultLanguage & " WHERE Unit_GID='" & Replace(p_UNITGId, "'", "''") & "'"
-            l_su_nId = l_SourceDB.ExecuteScalar(l_strSQL)
-            If IsNothing(l_su_nId) Then
-                If CInt(l_su_nId) <= 0 Then
+            l_Unit_NId = l_SourceDB.ExecuteScalar(l_strSQL)
+            If IsNothing(l_Unit_NId) Then
+                If CInt(l_Unit_NId) <= 0 Then
                     l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Unit" & p_NewSettings.DefaultLanguage & "(Unit_Name,Unit_GID) values ('" & RemoveQuotes(p_UnitName) & "','" & Replace(p_UNITGId, "'", "''") & "')")
-                    l_su_nId = l_SourceDB.ExecuteScalar("SELECT @@Identity")
+                    l_Unit_NId = l_SourceDB.ExecuteScalar("SELECT @@Identity")
                 End If
             End If
 
             l_strSQL = "SELECT Subgroup_Val_NId FROM " & l_Prefix & "Subgroup_vals" & p_NewSettings.DefaultLanguage & " WHERE Subgroup_Val_gid='" & Replace(p_SubgroupGID, "'", "''") & "'"
-            l_st_nid = l_SourceDB.ExecuteScalar(l_strSQL)
-            If IsNothing(l_st_nid) Then
-                If CInt(l_st_nid) <= 0 Then
+            l_SubgroupVal_NId = l_SourceDB.ExecuteScalar(l_strSQL)
+            If IsNothing(l_SubgroupVal_NId) Then
+                If CInt(l_SubgroupVal_NId) <= 0 Then
                     l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Subgroup_vals" & p_NewSettings.DefaultLanguage & "(Subgroup_Val,Subgroup_Val_GID) values ('" & RemoveQuotes(p_SubgroupName) & "','" & Replace(p_SubgroupGID, "'", "''") & "')")
-                    l_st_nid = l_SourceDB.ExecuteScalar("SELECT @@Identity")
+                    l_SubgroupVal_NId = l_SourceDB.ExecuteScalar("SELECT @@Identity")
                 End If
             End If
 
             l_strSQL = "SELECT IUSNId FROM " & l_Prefix & "Indicator_Unit_Subgroup" & " WHERE Indicator_Nid=" & CInt(l_In_Nid).ToString _
-                    & "  AND Unit_NId=" & CInt(l_su_nId).ToString _
-                    & " AND Subgroup_Val_NId=" & CInt(l_st_nid).ToString
+                    & "  AND Unit_NId=" & CInt(l_Unit_NId).ToString _
+                    & " AND Subgroup_Val_NId=" & CInt(l_SubgroupVal_NId).ToString
 
             l_ius_nId = l_SourceDB.ExecuteScalar(l_strSQL)
             If IsNothing(l_ius_nId) Then
                 If CInt(l_ius_nId) <= 0 Then
                     l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Indicator_Unit_Subgroup" & "(Indicator_NId,Unit_Nid,Subgroup_Val_NId) values (" & _
-                                        CInt(l_In_Nid).ToString & "," & CInt(l_su_nId).ToString & "," & CInt(l_st_nid).ToString & ")")
+                                        CInt(l_In_Nid).ToString & "," & CInt(l_Unit_NId).ToString & "," & CInt(l_SubgroupVal_NId).ToString & ")")
                     l_ius_nId = l_SourceDB.ExecuteScalar("SELECT @@Identity")
                 End If
             End If
@@ -93,7 +93,7 @@ Partial Public Class QueryBase_Web
 
             ' Checking the existence of IUS_NID
 
-            l_strSQL = "SELECT IC_IUSNId FROM " & l_Prefix & "Indicator_Classifications_IUS" & " WHERE IC_NId=" & CInt(p_ClassNId) & " AND IUSNId=" & CInt(p_IUSNId)
+            l_strSQL = "SELECT IC_IUSNId FROM " & l_Prefix & "Indicator_Classifications_IUS" & " WHERE IC_NId=" & p_ClassNId & " AND IUSNId=" & p_IUSNId
             l_ParentId = l_SourceDB.ExecuteScalar(l_strSQL)
             If IsNothing(l_ParentId) Then
                 If CInt(l_ParentId) <= 0 Then
@@ -115,9 +115,9 @@ Partial Public Class QueryBase_Web
                                 d = Nothing
                             End If
                         End If
-                        l_strSQL = "SELECT IC_IUSNId FROM " & l_Prefix & "Indicator_Classifications_IUS" & " WHERE IC_NId=" & CInt(p_ClassNId) & " AND IUSNId=" & CInt(p_IUSNId)
+                        l_strSQL = "SELECT IC_IUSNId FROM " & l_Prefix & "Indicator_Classifications_IUS" & " WHERE IC_NId=" & p_ClassNId & " AND IUSNId=" & p_IUSNId
                         If IsNothing(l_SourceDB.ExecuteScalar(l_strSQL)) Then
-                            l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Indicator_Classifications_IUS" & "(IC_NID,IUSNID) values(" & p_ClassNId.ToString & "," & CInt(p_IUSNId) & ")")
+                            l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Indicator_Classifications_IUS" & "(IC_NID,IUSNID) values(" & p_ClassNId.ToString & "," & p_IUSNId & ")")
                         End If
 
                     Loop Until CInt(l_ParentId) = -1
@@ -142,7 +142,7 @@ Partial Public Class QueryBase_Web
             For Each l_Row In p_Data.Rows
                 Try
                     If Not IsDBNull(l_Row.Item("Final")) Then
-                        l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," & l_Row.Item("timenid").ToString & "," & l_Row.Item("AreaNID").ToString & ",'" & FormatNumber(Val(l_Row.Item("Final")), p_Decimals, , , TriState.False).ToString & "'," & l_Row.Item("footnote").ToString & "," & l_Row.Item("SourceNid").ToString & ")")
+                        l_SourceDB.ExecuteNonQuery("INSERT INTO " & l_Prefix & "Data (IUSNID,Timeperiod_NId,Area_NID,Data_Value,Footnote_Nid,Source_NId) values (" & p_IUSNid & "," & l_Row.Item("timenid").ToString & "," & l_Row.Item("AreaNID").ToString & ",'" & FormatNumber(Val(l_Row.Item("Final")), p_Decimals, , , TriState.False) & "'," & l_Row.Item("footnote").ToString & "," & l_Row.Item("SourceNid").ToString & ")")
                     End If
                 Catch ex As Exception
                     l_Error = ex.Message
