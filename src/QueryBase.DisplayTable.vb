@@ -657,19 +657,19 @@ Partial Public Class QueryBase
         Dim l_type As String = Nothing
 
         Select Case p_Classification
-            Case Is = ClassificationType.Sector 'Source
+            Case Is = ClassificationType.Sector
                 l_type = "SC"
-            Case Is = ClassificationType.CF 'Focus
+            Case Is = ClassificationType.CF
                 l_type = "CF"
-            Case Is = ClassificationType.Convention 'Concept
+            Case Is = ClassificationType.Convention
                 l_type = "CN"
-            Case Is = ClassificationType.Goal 'Global
+            Case Is = ClassificationType.Goal
                 l_type = "GL"
-            Case Is = ClassificationType.Institution 'International
+            Case Is = ClassificationType.Institution
                 l_type = "IT"
-            Case Is = ClassificationType.Source 'Regional
+            Case Is = ClassificationType.Source
                 l_type = "SR"
-            Case Is = ClassificationType.Theme 'Theme
+            Case Is = ClassificationType.Theme
                 l_type = "TH"
         End Select
 

@@ -230,7 +230,7 @@ Partial Public Class QueryBase_Web
 
         Dim intCount As Integer
 
-        ' The count and the id list read below both come from getQuery with the same
+        ' The count and the id list read below both come from MainQuery with the same
         ' selection arguments, so page bounds computed from the count index into that
         ' list.
         intCount = CInt(m_ActiveConnection.ExecuteScalar(Me.MainQuery("", True, "count(D.Data_Nid)")))
